@@ -1,0 +1,370 @@
+Imports System.Data.DataRelationCollection
+Imports System.Runtime.InteropServices
+Imports System.IO
+Imports LorriNo
+Imports LorriNo.SBOTools
+
+Public Class clsUpdateLinesDocs
+    Inherits clsExtensionBase
+
+#Region "Variables Globales"
+
+
+#Region "Controls"
+#Region "Form 'SYMETIX_frmupdl' "
+
+    Shared IXVINOR_UpdateZU As Integer = 0
+    Shared ColTableVente As New Hashtable
+    Shared ColTableAchat As New Hashtable
+
+    Dim tempPath As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\SYMETIX_UPDDOCLINES"
+
+    Dim logoPath As String = tempPath & "\LogoRightClick.jpg"
+
+
+#End Region
+#End Region
+#End Region
+
+
+    Structure StructDocWithDescripion
+        Dim Value As String
+        Dim Description As String
+    End Structure
+
+    Dim strucDoc As StructDocWithDescripion
+
+    Dim collTypeDocument As Collection = Nothing
+
+#Region "Methodes propres à cet AddOn"
+    Private Sub ajouteElement(ByVal ValueType As String, ByVal description As String)
+
+        strucDoc = Nothing
+
+
+        strucDoc.Value = ValueType
+        strucDoc.Description = description
+
+
+        collTypeDocument.Add(strucDoc)
+
+    End Sub
+
+    Private Sub UpdateCollTypeDocument()
+        collTypeDocument = New Collection
+
+        ajouteElement("149", "Devis client")
+        ajouteElement("139", "Commande client")
+        ajouteElement("140", "BL client")
+        ajouteElement("180", "Retour client")
+        ajouteElement("133", "Facture client")
+        ajouteElement("179", "Avoir client")
+        ajouteElement("60091", "Facture de prép. client")
+        ajouteElement("65308", "Demande d'acompte client")
+        ajouteElement("65300", "Facture d'acompte client")
+
+        ajouteElement("540000988", "Appel d'offre")
+        ajouteElement("142", "Commande fournisseur")
+        ajouteElement("143", "BL fournisseur")
+        ajouteElement("182", "Retour fournisseur")
+        ajouteElement("141", "Facture fournisseur")
+        ajouteElement("181", "Avoir fournisseur")
+        ajouteElement("60092", "Facture de prép. four.")
+        ajouteElement("65309", "Demande d'acompte four.")
+        ajouteElement("65301", "Facture d'acompte four.")
+
+        ajouteElement("940", "Transfert de stock")
+        ajouteElement("721", "Entrée de Stock")
+        ajouteElement("720", "Sortie de stock")
+
+    End Sub
+
+
+
+
+    Sub New()
+        'Chargement des images
+        If Not Directory.Exists(tempPath) Then
+            Directory.CreateDirectory(tempPath)
+        End If
+        My.Resources.LogoRightClick.Save(logoPath, System.Drawing.Imaging.ImageFormat.Jpeg)
+    End Sub
+#End Region
+
+    Private Sub DefineRightClick_AndDataLoadFilter(ByRef filter As SAPbouiCOM.EventFilter)
+        Dim ColType As New Hashtable
+        Dim cfl As SAPbobsCOM.SBObob
+        Dim rs As SAPbobsCOM.Recordset
+
+        'verification qu existe pas deja
+        For i As Integer = 0 To filter.Count - 1
+            ColType.Add(filter.Item(i).StringValue, filter.Item(i).StringValue)
+        Next
+
+
+        cfl = CType(sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SAPbobsCOM.SBObob)
+        rs = cfl.GetFieldValidValues("@SYMETIX_DIMAJ_DOCL", "U_FormType")
+
+        While Not rs.EoF
+            If Not ColType.Contains(rs.Fields.Item(0).Value.ToString) Then
+                filter.AddEx(rs.Fields.Item(0).Value.ToString)
+            End If
+
+            rs.MoveNext()
+        End While
+
+
+    End Sub
+    Private Sub DefineItemPressedFilter(ByRef filter As SAPbouiCOM.EventFilter)
+        Dim Col As New Hashtable
+
+        'verification qu existe pas deja
+        For i As Integer = 0 To filter.Count - 1
+            Col.Add(filter.Item(i).StringValue, filter.Item(i).StringValue)
+        Next
+        If Not Col.Contains("SYMETIX_frmupdl") Then
+            filter.AddEx("SYMETIX_frmupdl")
+        End If
+
+    End Sub
+    Private Sub DefineFormCloseFilter(ByRef filter As SAPbouiCOM.EventFilter)
+        Dim Col As New Hashtable
+
+        'verification qu existe pas deja
+        For i As Integer = 0 To filter.Count - 1
+            Col.Add(filter.Item(i).StringValue, filter.Item(i).StringValue)
+        Next
+        If Not Col.Contains("SYMETIX_frmupdl") Then
+            filter.AddEx("SYMETIX_frmupdl")
+        End If
+
+    End Sub
+
+
+    Dim DocUpdated As New List(Of String)
+
+    Private Sub InitDocUpdated()
+        DocUpdated.Clear()
+    End Sub
+    Private Sub AddUpdatedDoc(ByVal ObjType As Integer, ByVal DocEntry As Integer)
+        Dim cle As String = ObjType.ToString & "-" & DocEntry.ToString
+
+        If Not DocUpdated.Contains(cle) Then
+            DocUpdated.Add(cle)
+        End If
+    End Sub
+
+    Private Function CommitUpdatedDoc() As Boolean
+        Using goBOM As SBOTools.DI.BusinessObjectManager = New SBOTools.DI.BusinessObjectManager(Nothing)
+            With goBOM
+                Dim rs As SAPbobsCOM.Recordset = goBOM.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+                For Each cle As String In DocUpdated
+                    If SBOTools.IsB1HVersion Then
+                        rs.DoQuery("CALL ""SYMETIX_DIMAJ_spTransactionNotification"" ('" & cle.Split("-")(0) & "','U',1,'DocEntry','" & cle.Split("-")(1) & "')")
+                    Else
+                        rs.DoQuery("EXEC ""SYMETIX_DIMAJ_spTransactionNotification"" '" & cle.Split("-")(0) & "','U',1,'DocEntry','" & cle.Split("-")(1) & "'")
+                    End If
+                    If SBOTools.IsB1HVersion AndAlso Not rs.EoF AndAlso rs.Fields.Item(0).Value <> 0 AndAlso rs.Fields.Item(1).Value.ToString.StartsWith("@CALL") Then
+                        rs.DoQuery(rs.Fields.Item(1).Value.ToString.Substring(1))
+                    End If
+
+                    If Not rs.EoF AndAlso rs.Fields.Item(0).Value <> 0 Then
+                        sboapp.StatusBar.SetText("Echec lors de la mise à jour des lignes : (" & rs.Fields.Item(0).Value.ToString & ") " & rs.Fields.Item(1).Value.ToString, CType(5, SAPbouiCOM.BoMessageTime), SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                        Return False
+
+                    End If
+
+                Next
+
+
+            End With
+        End Using
+
+
+        Return True
+    End Function
+
+    Private Sub UpdateTargets(ByVal BaseTableName As String, ByVal FieldName As String, ByVal fieldValue As String, ByVal BaseKey As String, ByVal BaseLine As String)
+        If ColTableVente.ContainsKey(BaseTableName) Then
+
+            Dim rs As SAPbobsCOM.Recordset
+            Dim rs2 As SAPbobsCOM.Recordset
+            rs = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs2 = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+            rs.DoQuery("Select ""ObjType"", ""DocEntry"", ""LineNum"" from """ & BaseTableName & "1"" where ""DocEntry""='" & BaseKey & "' and ""LineNum""=" & BaseLine)
+            If Not rs.EoF Then
+                Dim Query As String = ""
+                For Each key As String In ColTableVente.Keys
+                    If Query <> "" Then Query &= " Union "
+                    Query &= " select '" & key & "', ""DocEntry"", ""LineNum"" , ""ObjType"" from " & key & "1 where ""BaseType""=" & rs.Fields.Item(0).Value.ToString & " and ""BaseEntry""=" & rs.Fields.Item(1).Value.ToString & " and ""BaseLine""=" & rs.Fields.Item(2).Value.ToString
+                Next
+                rs.DoQuery(Query)
+                While Not rs.EoF
+                    Dim ObjTableName As String = (rs.Fields.Item(0).Value.ToString)
+                    Dim DocEntry As String = (rs.Fields.Item(1).Value.ToString)
+                    Dim LineNum As String = (rs.Fields.Item(2).Value.ToString)
+                    Dim ObjType As String = (rs.Fields.Item(3).Value.ToString)
+
+                    rs2.DoQuery("Update """ & ObjTableName & "1"" set """ & FieldName & """=" & fieldValue & " where  ""DocEntry""='" & DocEntry & "' and ""LineNum""=" & LineNum)
+
+
+                    AddUpdatedDoc(ObjType, DocEntry)
+                    UpdateTargets(ObjTableName, FieldName, fieldValue, DocEntry, LineNum)
+                    rs.MoveNext()
+                End While
+            End If
+
+        Else
+            If ColTableAchat.ContainsKey(BaseTableName) Then
+                Dim rs As SAPbobsCOM.Recordset
+                Dim rs2 As SAPbobsCOM.Recordset
+                rs = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                rs2 = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+                rs.DoQuery("Select ""ObjType"", ""DocEntry"", ""LineNum"" from """ & BaseTableName & "1"" where ""DocEntry""='" & BaseKey & "' and ""LineNum""=" & BaseLine)
+
+                If Not rs.EoF Then
+                    Dim Query As String = ""
+                    For Each key As String In ColTableAchat.Keys
+                        If Query <> "" Then Query &= " Union "
+                        Query &= " select '" & key & "', ""DocEntry"", ""LineNum"" , ""ObjType"" from " & key & "1 where ""BaseType""=" & rs.Fields.Item(0).Value.ToString & " and ""BaseEntry""=" & rs.Fields.Item(1).Value.ToString & " and ""BaseLine""=" & rs.Fields.Item(2).Value.ToString
+                    Next
+                    rs.DoQuery(Query)
+                    While Not rs.EoF
+                        Dim ObjTableName As String = (rs.Fields.Item(0).Value.ToString)
+                        Dim DocEntry As String = (rs.Fields.Item(1).Value.ToString)
+                        Dim LineNum As String = (rs.Fields.Item(2).Value.ToString)
+                        Dim ObjType As String = (rs.Fields.Item(3).Value.ToString)
+
+                        rs2.DoQuery("Update """ & ObjTableName & "1"" set """ & FieldName & """=" & fieldValue & " where  ""DocEntry""='" & DocEntry & "' and ""LineNum""=" & LineNum)
+
+
+                        AddUpdatedDoc(ObjType, DocEntry)
+                        UpdateTargets(ObjTableName, FieldName, fieldValue, DocEntry, LineNum)
+                        rs.MoveNext()
+                    End While
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub UpdateBases(ByVal TargetTableName As String, ByVal FieldName As String, ByVal fieldValue As String, ByVal TargetKey As String, ByVal TargetLine As String, ByRef Aborded As Hashtable)
+        If ColTableVente.Count = 0 Then
+            ColTableVente.Clear()
+            ColTableAchat.Clear()
+
+            ColTableVente.Add("QUT", "Devis client")
+            ColTableVente.Add("RDR", "Commande client")
+            ColTableVente.Add("DLN", "BL client")
+            ColTableVente.Add("RDN", "Retour client")
+            ColTableVente.Add("INV", "Facture client")
+            ColTableVente.Add("RIN", "Avoir client")
+
+            If sbocomp.Version > 881000 Then
+                ColTableAchat.Add("PQT", "Appel d'offre")
+            End If
+
+            ColTableAchat.Add("POR", "Commande fournisseur")
+            ColTableAchat.Add("PDN", "BL fournisseur")
+            ColTableAchat.Add("RPD", "Retour fournisseur")
+            ColTableAchat.Add("PCH", "Facture fournisseur")
+            ColTableAchat.Add("RPC", "Avoir fournisseur")
+
+        End If
+        If ColTableVente.ContainsKey(TargetTableName) Then
+            Dim rs As SAPbobsCOM.Recordset
+            Dim rs2 As SAPbobsCOM.Recordset
+            rs = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs2 = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+            rs.DoQuery("Select ""BaseType"", ""BaseEntry"", ""BaseLine"", ""Quantity"" from " & TargetTableName & "1 where ""DocEntry""='" & TargetKey & "' and ""LineNum""=" & TargetLine)
+            If Not rs.EoF Then
+                Dim Query As String = ""
+                Dim TtQte As Double = rs.Fields.Item(3).Value
+
+
+                For Each key As String In ColTableVente.Keys
+                    If Query <> "" Then Query &= " Union "
+                    Query &= " select '" & key & "', ""DocEntry"", ""LineNum"", ""Quantity"", ""VisOrder""+1 as ""VisualLine"", ""ObjType"" from """ & key & "1"" where ""ObjType""=" & rs.Fields.Item(0).Value.ToString & " and ""DocEntry""=" & rs.Fields.Item(1).Value.ToString & " and ""LineNum""=" & rs.Fields.Item(2).Value.ToString
+                Next
+                rs.DoQuery(Query)
+                While Not rs.EoF
+                    Dim ObjTableName As String = (rs.Fields.Item(0).Value.ToString)
+                    Dim DocEntry As String = (rs.Fields.Item(1).Value.ToString)
+                    Dim LineNum As String = (rs.Fields.Item(2).Value.ToString)
+                    Dim BaseQte As Double = rs.Fields.Item(3).Value
+                    Dim LineVisuelleNum As String = rs.Fields.Item(4).Value.ToString
+                    Dim ObjType As String = (rs.Fields.Item(5).Value.ToString)
+
+                    If BaseQte = TtQte Then
+                        AddUpdatedDoc(ObjType, DocEntry)
+                        rs2.DoQuery("Update """ & ObjTableName & "1"" set """ & FieldName & """=" & fieldValue & " where  ""DocEntry""='" & DocEntry & "' and ""LineNum""=" & LineNum)
+
+                        UpdateBases(ObjTableName, FieldName, fieldValue, DocEntry, LineNum, Aborded)
+                    Else
+                        rs2.DoQuery("Select ""DocNum"" from O" & ObjTableName & " where ""DocEntry""='" & DocEntry & "'")
+                        If Not rs.EoF Then
+                            Dim MsgAb As String = ColTableVente.Item(ObjTableName) + " n° " + rs2.Fields.Item(0).Value.ToString + "(Ligne " + LineVisuelleNum + ")"
+                            If Not Aborded.ContainsValue(MsgAb) Then
+                                Aborded.Add(Aborded.Count, MsgAb)
+                            End If
+                        End If
+                    End If
+
+                    rs.MoveNext()
+                End While
+
+            End If
+
+        Else
+            If ColTableAchat.ContainsKey(TargetTableName) Then
+                Dim rs As SAPbobsCOM.Recordset
+                Dim rs2 As SAPbobsCOM.Recordset
+                rs = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                rs2 = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+                rs.DoQuery("Select ""BaseType"", ""BaseEntry"", ""BaseLine"", ""Quantity"" from " & TargetTableName & "1 where ""DocEntry""='" & TargetKey & "' and ""LineNum""=" & TargetLine)
+                If Not rs.EoF Then
+                    Dim Query As String = ""
+                    Dim TtQte As Double = rs.Fields.Item(3).Value
+
+                    For Each key As String In ColTableAchat.Keys
+                        If Query <> "" Then Query &= " Union "
+                        Query &= " select '" & key & "', ""DocEntry"", ""LineNum"", ""Quantity"", ""VisOrder""+1 as ""VisualLine"", ""ObjType"" from """ & key & "1"" where ""ObjType""=" & rs.Fields.Item(0).Value.ToString & " and ""DocEntry""=" & rs.Fields.Item(1).Value.ToString & " and ""LineNum""=" & rs.Fields.Item(2).Value.ToString
+                    Next
+                    rs.DoQuery(Query)
+                    While Not rs.EoF
+                        Dim ObjTableName As String = (rs.Fields.Item(0).Value.ToString)
+                        Dim DocEntry As String = (rs.Fields.Item(1).Value.ToString)
+                        Dim LineNum As String = (rs.Fields.Item(2).Value.ToString)
+                        Dim BaseQte As Double = rs.Fields.Item(3).Value
+                        Dim LineVisuelleNum As String = rs.Fields.Item(4).Value.ToString
+                        Dim ObjType As String = (rs.Fields.Item(5).Value.ToString)
+
+                        If BaseQte = TtQte Then
+
+                            AddUpdatedDoc(ObjType, DocEntry)
+                            rs2.DoQuery("Update """ & ObjTableName & "1"" set """ & FieldName & """=" & fieldValue & " where  ""DocEntry""='" & DocEntry & "' and ""LineNum""=" & LineNum)
+
+
+                            UpdateBases(ObjTableName, FieldName, fieldValue, DocEntry, LineNum, Aborded)
+                        Else
+                            rs2.DoQuery("Select ""DocNum"" from O" & ObjTableName & " where ""DocEntry""='" & DocEntry & "'")
+                            If Not rs.EoF Then
+                                Dim MsgAb As String = ColTableAchat.Item(ObjTableName) + " n° " + rs2.Fields.Item(0).Value.ToString + "(Ligne " + LineVisuelleNum + ")"
+                                If Not Aborded.ContainsValue(MsgAb) Then
+                                    Aborded.Add(Aborded.Count, MsgAb)
+                                End If
+                            End If
+                        End If
+                        rs.MoveNext()
+                    End While
+                End If
+            End If
+
+        End If
+    End Sub
+
+End Class
