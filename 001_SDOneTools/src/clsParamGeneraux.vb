@@ -79,10 +79,10 @@ Public Class clsParamGeneraux
                     _sqlParams.Login = aRS.Fields.Item(0).Value
                     _sqlParams.Password = StrDecrypt(aRS.Fields.Item(1).Value, PassKey)
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRS)
+                ObsaTix.Objets.ReleaseComObject(aRS)
                 Return _sqlParams
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRS)
+                ObsaTix.Objets.ReleaseComObject(aRS)
                 Throw
             End Try
         End Get
@@ -143,10 +143,10 @@ Public Class clsParamGeneraux
                     _AssistantValidationCommandeParams.Recode_prospect_SQL = aRs.Fields.Item("U_ASSVC_RECODSQL").Value.ToString()
                     _AssistantValidationCommandeParams.isDefined = True
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+                ObsaTix.Objets.ReleaseComObject(aRs)
                 Return _AssistantValidationCommandeParams
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+                ObsaTix.Objets.ReleaseComObject(aRs)
                 Throw
             End Try
         End Get
@@ -170,10 +170,10 @@ Public Class clsParamGeneraux
                     _dossiersParams.ActCour = (aRs.Fields.Item("U_ActCour").Value = "Y")
                     _dossiersParams.isDefined = True
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+                ObsaTix.Objets.ReleaseComObject(aRs)
                 Return _dossiersParams
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+                ObsaTix.Objets.ReleaseComObject(aRs)
                 Throw
             End Try
         End Get
@@ -209,10 +209,10 @@ Public Class clsParamGeneraux
                     _MargeDossierParams.MargeISupR = aRs.Fields.Item("U_MargeISupR").Value
                     _MargeDossierParams.isDefined = True
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+                ObsaTix.Objets.ReleaseComObject(aRs)
                 Return _MargeDossierParams
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+                ObsaTix.Objets.ReleaseComObject(aRs)
                 Throw
             End Try
 
@@ -267,9 +267,9 @@ Public Class clsParamGeneraux
                             """U_ManDoss""= '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("ManDoss").ValueEx) & "'," & _
                             """U_SerieModele"" = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("SerieModel").ValueEx) & "'")
             End With
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+            ObsaTix.Objets.ReleaseComObject(aRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+            ObsaTix.Objets.ReleaseComObject(aRs)
             Throw
         End Try
     End Sub
@@ -293,7 +293,7 @@ Public Class clsParamGeneraux
         Try
             aRs.DoQuery("UPDATE " & TableNameForSQL & " SET ""U_SQLLogin"" = '" & StrClean(pLogin) & "' , ""U_SQLPass"" = '" & StrClean(StrCrypt(pPassword, PassKey)) & "'")
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+            ObsaTix.Objets.ReleaseComObject(aRs)
             Throw
         End Try
     End Sub
@@ -311,7 +311,7 @@ Public Class clsParamGeneraux
                                                              """U_ActClot"", ""U_ActCour"", ""U_RechercheAv"", ""U_NbNiveau"") " & _
                                                              "VALUES ('1', '1', 'Y', 'N', 'N', 'N', 'N', 'N', 'N', 1)")
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+            ObsaTix.Objets.ReleaseComObject(aRs)
             Throw
         End Try
     End Sub
@@ -366,9 +366,9 @@ Public Class clsParamGeneraux
             Else
                 InsertDefaultParams()
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+            ObsaTix.Objets.ReleaseComObject(aRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(aRs)
+            ObsaTix.Objets.ReleaseComObject(aRs)
         End Try
     End Sub
 

@@ -130,7 +130,7 @@ Partial Public Class LicenseLib
             & "', '" & StrClean(_InstallNr, False) & "', " & ValClean(_NbUsers, False, True) & ", '" & Format(_ExpirationDate, "yyyyMMdd") & "', '" & StrClean(_Options, False) & "', '" & StrClean(_Signature, False) & "')"
         oRset.DoQuery(r)
 
-        Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
     End Sub
 
     Friend Shared Sub SaveInReg()
@@ -218,7 +218,7 @@ Partial Public Class LicenseLib
         End Select
 
         If _Statut = enLicenseStatut.Empty Then
-            If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
             Return _Statut
         Else
 
@@ -238,7 +238,7 @@ Partial Public Class LicenseLib
                     End If
                 Else
                     _Statut = enLicenseStatut.Corrupted
-                    If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+                    If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
                     Return _Statut
                 End If
             End If
@@ -252,7 +252,7 @@ Partial Public Class LicenseLib
 
             If Not TempValidity Then
                 _Statut = enLicenseStatut.Corrupted
-                If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+                If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
                 Return _Statut
             End If
         End If
@@ -271,7 +271,7 @@ Partial Public Class LicenseLib
                 End If
                 If strDbInstallNr <> _InstallNr Then 'reinstallation du service ou autre ?
                     _Statut = enLicenseStatut.InvalidInstallNr
-                    If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+                    If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
                     Return _Statut
                 End If
             End If
@@ -280,7 +280,7 @@ Partial Public Class LicenseLib
         'Test si pas expiré
         If ExpirationDate <= Now.AddDays(-1) Then
             _Statut = enLicenseStatut.Expired
-            If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
             Return _Statut
         ElseIf (ExpirationDate - Now).TotalDays < 15 AndAlso pReadFrom = en_StorageType.Database Then
             If SBOapp Is Nothing = False Then
@@ -296,7 +296,7 @@ Partial Public Class LicenseLib
             If oRset.Fields.Item(0).Value > NbUsers Then
                 'il y a trop d'utilisateurs
                 _Statut = enLicenseStatut.TooManyUsers
-                If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+                If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
                 Return _Statut
             End If
 
@@ -306,7 +306,7 @@ Partial Public Class LicenseLib
                 If oRset.EoF Then
                     'l'utilisateur n'a pas de licence
                     _Statut = enLicenseStatut.InvalidUser
-                    If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+                    If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
                     Return _Statut
                 End If
             End If
@@ -314,7 +314,7 @@ Partial Public Class LicenseLib
 
 
         _Statut = enLicenseStatut.Valid
-        If oRset Is Nothing = False Then Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+        If oRset Is Nothing = False Then ObsaTix.Objets.ReleaseComObject(oRset)
         Return _Statut
     End Function
 
@@ -405,7 +405,7 @@ Partial Public Class LicenseLib
             oUserTablesMD.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             lRetCode = oUserTablesMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer la table IXVINOR_Lic : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserTablesMD)
+            ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
             Modif = True
         End If
 
@@ -419,7 +419,7 @@ Partial Public Class LicenseLib
             oUserFieldsMD.Size = 30
             lRetCode = oUserFieldsMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer le champ 'InstallNr' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             Modif = True
         End If
 
@@ -432,7 +432,7 @@ Partial Public Class LicenseLib
             oUserFieldsMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             lRetCode = oUserFieldsMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer le champ 'NbUsers' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             Modif = True
         End If
 
@@ -444,7 +444,7 @@ Partial Public Class LicenseLib
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Date
             lRetCode = oUserFieldsMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer le champ 'Expire' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             Modif = True
         End If
 
@@ -456,7 +456,7 @@ Partial Public Class LicenseLib
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             lRetCode = oUserFieldsMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer le champ 'Options' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             Modif = True
         End If
 
@@ -468,7 +468,7 @@ Partial Public Class LicenseLib
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             lRetCode = oUserFieldsMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer le champ 'Signature' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             Modif = True
         End If
 
@@ -490,7 +490,7 @@ Partial Public Class LicenseLib
             lRetCode = oUserFieldsMD.Add
             If lRetCode <> 0 Then Throw New Exception("Impossible de créer le champ '" & _ZUName_sans_U & "' pour la table 'OUSR' : " & oCompany.GetLastErrorDescription)
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
 
             Modif = True
         End If

@@ -39,13 +39,13 @@ Partial Public Class SBOTools
                 If pUDFname <> "" Then oldQuot.UserFields.Fields.Item(pUDFname).Value = pUDFvalue
                 If oldQuot.Update <> 0 Then
                     SBOcomp.GetLastError(LastErrorNum, LastErrorString)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oldQuot)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(newQuot)
+                    ObsaTix.Objets.ReleaseComObject(oldQuot)
+                    ObsaTix.Objets.ReleaseComObject(newQuot)
                     Return ""
                 End If
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oldQuot)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(newQuot)
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             Return pDocEntry
         End If
 
@@ -132,16 +132,16 @@ Partial Public Class SBOTools
             newQuot.TaxDate = Now
         End If
         If newQuot.Add = 0 Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oldQuot)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(newQuot)
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             ' GetNewObjectKey gives the DocEntry of the quotation just added, so it is read before
             ' any other object is added.
             Return SBOcomp.GetNewObjectKey()
         Else
             SBOcomp.GetLastError(LastErrorNum, LastErrorString)
             xmlDoc.Save("c:\dbg_qut_xml.xml")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oldQuot)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(newQuot)
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             Return ""
         End If
     End Function
@@ -159,14 +159,14 @@ Partial Public Class SBOTools
             LastErrorSource = "QuotationSuperUpdate(pDocNum=" & pDocNum & ", " & pNewCardCode & ", " & pShipTo & ")"
             LastErrorString = "Devis N°" & pDocNum & " introuvable."
             LastErrorNum = -1
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            ObsaTix.Objets.ReleaseComObject(rs)
             Return ""
         Else
             docentry = rs.Fields.Item("DocEntry").Value.ToString
             res = QuotationSuperUpdate(docentry, pNewCardCode, pKeepSalesPerson, pKeepPaymentMethod, pShipTo, pUDFname, pUDFvalue, pNewSouche, pInitDate, pForceNouveauDevis, pUDF2name, pUDF2value)
             If res = "" Then
                 'LastErrorString cannot be to 0 so don't touch it
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                ObsaTix.Objets.ReleaseComObject(rs)
                 Return ""
             Else
                 ' res is the DocEntry produced by the String overload.
@@ -175,11 +175,11 @@ Partial Public Class SBOTools
                     LastErrorSource = "QuotationSuperUpdate(pDocNum=" & pDocNum & ", " & pNewCardCode & ", " & pShipTo & ")"
                     LastErrorString = "Nouvau devis DocEntry=" & res & " introuvable."
                     LastErrorNum = -1
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                    ObsaTix.Objets.ReleaseComObject(rs)
                     Return ""
                 Else
                     Dim docnum As String = rs.Fields.Item("DocNum").Value
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                    ObsaTix.Objets.ReleaseComObject(rs)
                     Return docnum
                 End If
             End If
@@ -240,14 +240,14 @@ Partial Public Class SBOTools
         End If
         If newQuot.Add = 0 Then
             Dim res As String = SBOcomp.GetNewObjectKey()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oldQuot)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(newQuot)
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             Return res
         Else
             SBOcomp.GetLastError(LastErrorNum, LastErrorString)
             xmlDoc.Save("c:\dbg_qut_xml.xml")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oldQuot)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(newQuot)
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             Return ""
         End If
     End Function
@@ -264,14 +264,14 @@ Partial Public Class SBOTools
             LastErrorSource = "DuplicateClosedQuotations(pDocNum=" & pDocNum & ")"
             LastErrorString = "Devis N°" & pDocNum & " introuvable."
             LastErrorNum = -1
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            ObsaTix.Objets.ReleaseComObject(rs)
             Return ""
         Else
             docentry = rs.Fields.Item("DocEntry").Value.ToString
             res = DuplicateClosedQuotations(docentry, pNewSouche, pInitDate)
             If res = "" Then
                 'LastErrorString cannot be equal to 0 so don't touch it
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                ObsaTix.Objets.ReleaseComObject(rs)
                 Return ""
             Else
                 rs.DoQuery("SELECT ""DocNum"" FROM ""OQUT"" WHERE ""DocEntry""=" & res)
@@ -279,11 +279,11 @@ Partial Public Class SBOTools
                     LastErrorSource = "DuplicateClosedQuotations(pDocNum=" & pDocNum & ")"
                     LastErrorString = "Nouvau devis DocEntry=" & res & " introuvable."
                     LastErrorNum = -1
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                    ObsaTix.Objets.ReleaseComObject(rs)
                     Return ""
                 Else
                     Dim docnum As String = rs.Fields.Item("DocNum").Value
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                    ObsaTix.Objets.ReleaseComObject(rs)
                     Return docnum
                 End If
             End If
@@ -300,13 +300,13 @@ Partial Public Class SBOTools
             ' highest ContractID of 57 gives 58. With no contracts, the subquery yields NULL.
             ' Object code 190 is the row this update targets.
             oRS.DoQuery("UPDATE ""ONNM"" SET ""AutoKey""=(SELECT MAX(""ContractID"")+1 FROM ""OCTR"") WHERE ""ObjectCode""='190'")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            ObsaTix.Objets.ReleaseComObject(oRS)
             Return True
         Catch ex As Exception
             LastErrorNum = -1
             LastErrorSource = "CorrectServiceContractNextKey()"
             LastErrorString = "Echec à la correction du prochain numéro de contrat : " & ex.Message
-            If oRS IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            If oRS IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oRS)
             Return False
         End Try
     End Function

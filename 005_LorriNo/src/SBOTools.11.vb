@@ -245,7 +245,7 @@ Partial Public Class SBOTools
             oBP.DefaultBankCode = Nothing
         End If
 
-        Marshal.ReleaseComObject(oRs)
+        ObsaTix.Objets.ReleaseComObject(oRs)
 
     End Sub
 
@@ -343,7 +343,7 @@ Partial Public Class SBOTools
             ' True only when the user row exists and SUPERUSER is exactly "Y". Any error gives
             ' False.
             IsSuperUser = If(oRs.EoF OrElse oRs.Fields.Item(0).Value.ToString <> "Y", False, True)
-            Marshal.ReleaseComObject(oRs)
+            ObsaTix.Objets.ReleaseComObject(oRs)
         Catch ex As Exception
             IsSuperUser = False
         End Try

@@ -261,7 +261,7 @@ Partial Public Class SBOTools
             oUserTablesMD.TableDescription = "Paramètres B1A"
             oUserTablesMD.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             ret = oUserTablesMD.Add()
-            Marshal.ReleaseComObject(oUserTablesMD)
+            ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
 
             ' Each metadata object is released before the next one is created. The DI API allows
             ' only one live metadata object at a time.
@@ -275,7 +275,7 @@ Partial Public Class SBOTools
             ' One character holds the "Y"/"N" flag.
             oUserFieldsMD.EditSize = 1
             ret = oUserFieldsMD.Add()
-            Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If ret <> 0 Then Return False
 
             oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -285,7 +285,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.EditSize = 250
             ret = oUserFieldsMD.Add()
-            Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If ret <> 0 Then Return False
 
             oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -295,7 +295,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.EditSize = 250
             ret = oUserFieldsMD.Add()
-            Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If ret <> 0 Then Return False
 
             oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -305,7 +305,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.EditSize = 250
             ret = oUserFieldsMD.Add()
-            Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If ret <> 0 Then Return False
 
             oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -315,7 +315,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.EditSize = 250
             ret = oUserFieldsMD.Add()
-            Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If ret <> 0 Then Return False
         End If
         oUserTablesMD = Nothing

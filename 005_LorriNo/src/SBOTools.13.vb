@@ -86,7 +86,7 @@ Partial Public Class SBOTools
                 pCLB.Items.Add(RS.Fields.Item("WhsName").Value.ToString, False)
                 RS.MoveNext()
             End While
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(RS)
+            ObsaTix.Objets.ReleaseComObject(RS)
         End If
     End Sub
 
@@ -104,10 +104,10 @@ Partial Public Class SBOTools
                     rsZU.MoveNext()
                 End While
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsZU)
+            ObsaTix.Objets.ReleaseComObject(rsZU)
         Catch ex As Exception
             ' The recordset is released on the error path too, before the message is shown.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rsZU)
+            ObsaTix.Objets.ReleaseComObject(rsZU)
             SetStatusBarMessage("SBOTools : CLBLoadZU : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long, True)
         End Try
     End Sub
@@ -122,7 +122,7 @@ Partial Public Class SBOTools
                 pCB.Items.Add(RS.Fields.Item("ListName").Value.ToString)
                 RS.MoveNext()
             End While
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(RS)
+            ObsaTix.Objets.ReleaseComObject(RS)
         End If
     End Sub
 

@@ -154,7 +154,7 @@ Partial Public Class SBOTools
                 CodeEtatFederal = CStr(oRcSet.Fields.Item("Code").Value)
                 EtatFederal = CStr(oRcSet.Fields.Item("Name").Value)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRcSet)
+            ObsaTix.Objets.ReleaseComObject(oRcSet)
             oRcSet = Nothing
             Return Me.ToString(vFormat)
         End Function
@@ -208,7 +208,7 @@ Partial Public Class SBOTools
                     oForm.Items.Item("1").Click()
                 End If
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRcSet)
+            ObsaTix.Objets.ReleaseComObject(oRcSet)
         End Function
 
         Public Shared Sub LoadFilters(pFileName As String, Optional ByRef pSboApp As SAPbouiCOM.Application = Nothing)

@@ -102,7 +102,7 @@ Partial Public Class SBOTools
                 ' If several queries share the name, only the first row's IntrnalKey is used.
                 oRecSet.DoQuery("SELECT IntrnalKey FROM OUQR WHERE QName='" & Objets.StrClean(QueryName) & "'")
                 If oRecSet.EoF Then
-                    Marshal.ReleaseComObject(oRecSet)
+                    ObsaTix.Objets.ReleaseComObject(oRecSet)
                     Return -1
                 End If
 
@@ -148,14 +148,14 @@ Partial Public Class SBOTools
                     If oRecSet.EoF Then lngRetCode = FrmtSearch.Add() Else lngRetCode = FrmtSearch.Update()
 
                     If lngRetCode <> 0 Then
-                        Marshal.ReleaseComObject(FrmtSearch)
-                        Marshal.ReleaseComObject(oRecSet)
+                        ObsaTix.Objets.ReleaseComObject(FrmtSearch)
+                        ObsaTix.Objets.ReleaseComObject(oRecSet)
                         Return -1
                     End If
 
-                    Marshal.ReleaseComObject(FrmtSearch)
+                    ObsaTix.Objets.ReleaseComObject(FrmtSearch)
                 End If
-                Marshal.ReleaseComObject(oRecSet)
+                ObsaTix.Objets.ReleaseComObject(oRecSet)
                 Return 0
             End Function
 
@@ -202,7 +202,7 @@ Partial Public Class SBOTools
             dt = RecordsetToDatatable(oRecSet)
             ' The recordset is released once it is turned into a DataTable, before the file is
             ' written.
-            Marshal.ReleaseComObject(oRecSet)
+            ObsaTix.Objets.ReleaseComObject(oRecSet)
             Objets.WriteDataTableInFile(dt, pFileName, pSeparator, pIncludeFieldName, pEncoding, pAppend)
         End Sub
 
@@ -555,8 +555,8 @@ Partial Public Class SBOTools
                     End If
 
                     ' The two working copies are released only on this normal path.
-                    If CreatedDoc IsNot Nothing Then Marshal.ReleaseComObject(CreatedDoc)
-                    If doc IsNot Nothing Then Marshal.ReleaseComObject(doc)
+                    If CreatedDoc IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(CreatedDoc)
+                    If doc IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(doc)
                     Return ret
 
                 Catch ex As Exception

@@ -447,7 +447,7 @@ Partial Public Class SBOTools
                         ' A failed release is ignored so that the remaining objects are still
                         ' released.
                         Try
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(comptaObject)
+                            ObsaTix.Objets.ReleaseComObject(comptaObject)
                         Catch ex As Exception
 
                         End Try
@@ -711,7 +711,7 @@ Partial Public Class SBOTools
 
                 ' The recordset is released explicitly because it is not obtained through
                 ' BusinessObjectManager.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                ObsaTix.Objets.ReleaseComObject(rs)
             End Sub
 
 

@@ -187,7 +187,7 @@ Partial Public Class SBOTools
 
 
                 ' The recordset is released after its last use in this method.
-                Marshal.ReleaseComObject(rs)
+                ObsaTix.Objets.ReleaseComObject(rs)
 
                 ' Returns True when at least one table, field or index is missing.
                 If ColTablesToCreate.Count <= 0 AndAlso ColFieldsToCreate.Count <= 0 AndAlso ColIndexsToCreate.Count <= 0 Then Return False

@@ -84,7 +84,7 @@ Partial Public Class SBOTools
 
                     ' Each metadata object is released before the next loop pass creates
                     ' another one.
-                    Marshal.ReleaseComObject(oUserTablesMD)
+                    ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
                     DoneActions += 1
                     If BCreateProgressBar Then
                         ProgressBari.Value = DoneActions
@@ -179,7 +179,7 @@ Partial Public Class SBOTools
                         Throw New Exception("Impossible de créer le champ " & iUFName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
 
-                    Marshal.ReleaseComObject(oUserFieldsMD)
+                    ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                     DoneActions += 1
                     If BCreateProgressBar Then
                         ProgressBari.Value = DoneActions
@@ -231,7 +231,7 @@ Partial Public Class SBOTools
                         Throw New Exception("Impossible de créer l'index " & iIndexName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
 
-                    Marshal.ReleaseComObject(oUserKeysMD)
+                    ObsaTix.Objets.ReleaseComObject(oUserKeysMD)
                     DoneActions += 1
                     If BCreateProgressBar Then
                         ProgressBari.Value = DoneActions
@@ -243,7 +243,7 @@ Partial Public Class SBOTools
 
                 If BCreateProgressBar Then
                     ProgressBari.Stop()
-                    Marshal.ReleaseComObject(ProgressBari)
+                    ObsaTix.Objets.ReleaseComObject(ProgressBari)
                 End If
 
                 If AppliSBOExists Then
@@ -500,10 +500,10 @@ Partial Public Class SBOTools
                 If RetCode <> 0 Then
                     ' The object is released here because the throw below skips the release
                     ' after End If.
-                    Marshal.ReleaseComObject(oUserFieldsMD)
+                    ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                     Throw New Exception("Erreur lors de la suppression de la ZU " & pTableID & ".U_" & pZUName & " avec le message suivant : " & SBOTools.SBOcomp.GetLastErrorDescription)
                 End If
-                Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             End Sub
         End Class
 #End Region

@@ -44,12 +44,12 @@ Partial Public Class SBOTools
 
                         MsgBox("Ajout dans la ZU " & pTableID & ".U_" & pZUName & " de l'élément '" & pValidValue & "'", vbInformation)
 
-                        Runtime.InteropServices.Marshal.ReleaseComObject(lUserFieldsMD)
+                        ObsaTix.Objets.ReleaseComObject(lUserFieldsMD)
                         Return True
                     End If
                 End With
 
-                Runtime.InteropServices.Marshal.ReleaseComObject(lUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(lUserFieldsMD)
                 Return False
 
             End Function
@@ -389,7 +389,7 @@ Partial Public Class SBOTools
                 Dim lNewRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 lNewRecordSet.DoQuery("SELECT 1 from ""@OPT1_CTR_STATUS"" ")
                 If lNewRecordSet.EoF Then lNewRecordSet.DoQuery("Insert into ""@OPT1_CTR_STATUS"" (""Code"", ""Name"") values ('1','1')")
-                Runtime.InteropServices.Marshal.ReleaseComObject(lNewRecordSet)
+                ObsaTix.Objets.ReleaseComObject(lNewRecordSet)
                 Return lReturnValue
             End Function
 
@@ -420,7 +420,7 @@ Partial Public Class SBOTools
                         ScsApproved = lNewRecordSet.Fields.Item("U_ApprovedValue").Value
                         ScsTerminated = lNewRecordSet.Fields.Item("U_TerminatedValue").Value
                     End If
-                    Runtime.InteropServices.Marshal.ReleaseComObject(lNewRecordSet)
+                    ObsaTix.Objets.ReleaseComObject(lNewRecordSet)
                 End If
                 Select Case pRequiredStatus
                     Case SAPbobsCOM.BoSvcContractStatus.scs_Approved

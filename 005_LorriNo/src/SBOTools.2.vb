@@ -143,7 +143,7 @@ Partial Public Class SBOTools
         Dim bResult As Boolean
         oRset.DoQuery("SELECT 1 FROM ""CUFD"" WHERE UPPER(""TableID"") =UPPER('" & StrClean(sTable) & "') AND UPPER(""AliasID"") =UPPER('" & StrClean(sNomUDF) & "')")
         bResult = Not oRset.EoF
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return bResult
     End Function
 
@@ -190,7 +190,7 @@ Partial Public Class SBOTools
         Dim bResult As Boolean
         oRset.DoQuery("SELECT 1 FROM ""CUFD"" INNER JOIN ""UFD1"" ON ""UFD1"".""TableID""=""CUFD"".""TableID"" AND ""UFD1"".""FieldID""=""CUFD"".""FieldID"" WHERE UPPER(""CUFD"".""TableID"")=UPPER('" & StrClean(sTable) & "') AND UPPER(""CUFD"".""AliasID"")=UPPER('" & StrClean(sNomUDF) & "')AND UPPER(""UFD1"".""FldValue"")=UPPER('" & StrClean(pValue) & "')")
         bResult = Not oRset.EoF
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return bResult
     End Function
 
@@ -206,7 +206,7 @@ Partial Public Class SBOTools
             oRset.DoQuery("select * from ""OUKD""  where UPPER(""TableName"") = UPPER('@" & StrClean(pTable) & "') and UPPER(""KeyName"") =UPPER('" & StrClean(pIndexName) & "')")
         End If
         bResult = Not oRset.EoF
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return bResult
     End Function
 
@@ -241,7 +241,7 @@ Partial Public Class SBOTools
             oKey.Unique = SAPbobsCOM.BoYesNoEnum.tNO
         End If
         iResult = oKey.Add()
-        Marshal.ReleaseComObject(oKey)
+        ObsaTix.Objets.ReleaseComObject(oKey)
         Return iResult
     End Function
 
@@ -257,7 +257,7 @@ Partial Public Class SBOTools
         Else
             iResult = 0
         End If
-        Marshal.ReleaseComObject(oUDT)
+        ObsaTix.Objets.ReleaseComObject(oUDT)
         Return iResult
     End Function
 
@@ -272,7 +272,7 @@ Partial Public Class SBOTools
         Else
             iResult = 0
         End If
-        Marshal.ReleaseComObject(oUDT)
+        ObsaTix.Objets.ReleaseComObject(oUDT)
         Return iResult
     End Function
 
@@ -292,7 +292,7 @@ Partial Public Class SBOTools
         Else
             iResult = 0
         End If
-        Marshal.ReleaseComObject(oUDF)
+        ObsaTix.Objets.ReleaseComObject(oUDF)
         Return iResult
     End Function
 
@@ -308,7 +308,7 @@ Partial Public Class SBOTools
         Else
             iResult = 0
         End If
-        Marshal.ReleaseComObject(oUDF)
+        ObsaTix.Objets.ReleaseComObject(oUDF)
         Return iResult
     End Function
 
@@ -325,7 +325,7 @@ Partial Public Class SBOTools
         Else
             iResult = 0
         End If
-        Marshal.ReleaseComObject(oUDF)
+        ObsaTix.Objets.ReleaseComObject(oUDF)
         Return iResult
     End Function
 
@@ -341,7 +341,7 @@ Partial Public Class SBOTools
         Else
             sResult = CStr(oRset.Fields.Item(0).Value)
         End If
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return sResult
     End Function
 
@@ -366,7 +366,7 @@ Partial Public Class SBOTools
         Else
             sResult = CStr(oRset.Fields.Item(0).Value)
         End If
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return sResult
     End Function
 
@@ -391,7 +391,7 @@ Partial Public Class SBOTools
         Else
             iResult = CInt(oRset.Fields.Item(0).Value)
         End If
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return iResult
     End Function
 
@@ -417,7 +417,7 @@ Partial Public Class SBOTools
         Else
             iResult = CInt(oRset.Fields.Item(0).Value)
         End If
-        Marshal.ReleaseComObject(oRset)
+        ObsaTix.Objets.ReleaseComObject(oRset)
         Return iResult
     End Function
 #End Region

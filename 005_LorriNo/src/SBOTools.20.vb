@@ -359,7 +359,7 @@ Partial Public Class SBOTools
                         ' A non-zero return from Add is a DI API failure. Rows added before the
                         ' failing one stay in the table.
                         If table.Add <> 0 Then
-                            Marshal.ReleaseComObject(table)
+                            ObsaTix.Objets.ReleaseComObject(table)
                             Throw New Exception("Erreur lors de l'ajout de la ligne suivante dans la table 'OPT1_DEEE' : '" & line & "'" & vbCrLf & "Avec le message suivant : " & SBOCOMP.GetLastErrorDescription)
                         End If
                         line = reader.ReadLine
@@ -368,7 +368,7 @@ Partial Public Class SBOTools
                         End If
                         values = line.Split(ControlChars.Tab)
                     End While
-                    Marshal.ReleaseComObject(table)
+                    ObsaTix.Objets.ReleaseComObject(table)
                     res = True
                 End If
             Catch ex As Exception
@@ -478,7 +478,7 @@ Partial Public Class SBOTools
                         ' A non-zero return from Add is a DI API failure. Rows added before the
                         ' failing one stay in the table.
                         If table.Add <> 0 Then
-                            Marshal.ReleaseComObject(table)
+                            ObsaTix.Objets.ReleaseComObject(table)
                             Throw New Exception("Erreur lors de l'ajout de la ligne suivante dans la table 'OPT1_SORECOP' : '" & line & "'" & vbCrLf & "Avec le message suivant : " & SBOCOMP.GetLastErrorDescription)
                         End If
                         line = reader.ReadLine
@@ -487,7 +487,7 @@ Partial Public Class SBOTools
                         End If
                         values = line.Split(ControlChars.Tab)
                     End While
-                    Marshal.ReleaseComObject(table)
+                    ObsaTix.Objets.ReleaseComObject(table)
                     res = True
                 End If
             Catch ex As Exception
@@ -587,7 +587,7 @@ Partial Public Class SBOTools
             Catch ex As Exception
                 ' On failure the COM object is released before the exception is rethrown
                 ' unchanged.
-                Runtime.InteropServices.Marshal.ReleaseComObject(cuf)
+                ObsaTix.Objets.ReleaseComObject(cuf)
                 Throw
             End Try
         End Sub

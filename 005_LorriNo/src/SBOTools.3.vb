@@ -259,8 +259,8 @@ Partial Public Class SBOTools
 
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(pBindAlias).ValueEx = oRecordSet.Fields.Item(0).Value.ToString
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oSBObob)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                    ObsaTix.Objets.ReleaseComObject(oSBObob)
+                    ObsaTix.Objets.ReleaseComObject(oRecordSet)
             End Select
         Catch ex As Exception
             ' The LastError fields are written only on failure and are never cleared here, so they
@@ -299,7 +299,7 @@ Partial Public Class SBOTools
             If ThousSep <> "" AndAlso ThousSep <> " " Then ThousSepExists = True
             If DecSep <> "." Then DecSepExists = True
             CheckVariable = True
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRst)
+            ObsaTix.Objets.ReleaseComObject(oRst)
         End If
         If ThousSepExists = True Then
             If DecSepExists = True Then
@@ -334,7 +334,7 @@ Partial Public Class SBOTools
             End If
             If ReplaceVar <> "." Then ReplaceExists = True
             CheckVariable = True
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(DRst)
+            ObsaTix.Objets.ReleaseComObject(DRst)
         End If
         If ReplaceExists = True Then
             ' Str always writes "." and adds a leading space for values that are not negative, and
@@ -399,7 +399,7 @@ Partial Public Class SBOTools
         Else
             GetIntituleSerie = oRecordSet.Fields.Item("SeriesName").Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+        ObsaTix.Objets.ReleaseComObject(oRecordSet)
     End Function
     Public Shared Function GetUnitCode(ByVal pStrUnite As String, Optional ByVal pLike As Boolean = False) As Integer
         Dim oRecordSet As SAPbobsCOM.Recordset
@@ -418,7 +418,7 @@ Partial Public Class SBOTools
         Else
             GetUnitCode = oRecordSet.Fields.Item("UnitCode").Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+        ObsaTix.Objets.ReleaseComObject(oRecordSet)
     End Function
 
     Public Shared Function GetListNum(ByVal pIntitule As String, Optional ByVal pLike As Boolean = False) As Integer
@@ -440,7 +440,7 @@ Partial Public Class SBOTools
             ' matched.
             GetListNum = oRecordSet.Fields.Item(0).Value - 1
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+        ObsaTix.Objets.ReleaseComObject(oRecordSet)
     End Function
     ''' <summary>
     ''' No return type is declared, so the first field of the price result comes back as Object. The
@@ -458,8 +458,8 @@ Partial Public Class SBOTools
 
         oRecordSet = oSBObob.GetItemPrice(pCardCode, pItemCode, pQte, pDateTransaction)
         retour = oRecordSet.Fields.Item(0).Value
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oSBObob)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+        ObsaTix.Objets.ReleaseComObject(oSBObob)
+        ObsaTix.Objets.ReleaseComObject(oRecordSet)
         Return retour
     End Function
 End Class

@@ -17,8 +17,8 @@ Partial Public Class SBOTools
 
         ItemDevisePrix = rs.Fields.Item(1).Value
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(comObj)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        ObsaTix.Objets.ReleaseComObject(comObj)
+        ObsaTix.Objets.ReleaseComObject(rs)
 
         Return ItemDevisePrix
     End Function
@@ -37,7 +37,7 @@ Partial Public Class SBOTools
         Else
             GetInstallLocationContrat = rs.Fields(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        ObsaTix.Objets.ReleaseComObject(rs)
     End Function
 
     ''' <summary>
@@ -54,7 +54,7 @@ Partial Public Class SBOTools
         Else
             GetCardName = rs.Fields(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        ObsaTix.Objets.ReleaseComObject(rs)
     End Function
 
     ''' <summary>
@@ -91,9 +91,9 @@ Partial Public Class SBOTools
             Else
                 GetSelect = rs.Fields(0).Value.ToString
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            ObsaTix.Objets.ReleaseComObject(rs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            ObsaTix.Objets.ReleaseComObject(rs)
             Throw
         End Try
     End Function
@@ -105,7 +105,7 @@ Partial Public Class SBOTools
     Public Shared Sub SQLExec(ByVal pReqSql As String)
         Dim rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         rs.DoQuery(pReqSql)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        ObsaTix.Objets.ReleaseComObject(rs)
     End Sub
 
     ''' <summary>
@@ -231,7 +231,7 @@ Partial Public Class SBOTools
         Else
             ret = 0
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oUPT)
+        ObsaTix.Objets.ReleaseComObject(oUPT)
         Return ret
     End Function
 
@@ -245,7 +245,7 @@ Partial Public Class SBOTools
         If oUPT.GetByKey(PermKey) Then
             RemoveAuth = oUPT.Remove
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oUPT)
+        ObsaTix.Objets.ReleaseComObject(oUPT)
     End Function
 
     ''' <summary>
@@ -273,17 +273,17 @@ Partial Public Class SBOTools
             oCat = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQueryCategories)
             oCat.Name = CatName
             If oCat.Add() Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oCat)
+                ObsaTix.Objets.ReleaseComObject(Rec)
+                ObsaTix.Objets.ReleaseComObject(oCat)
                 Return -1
             End If
             Rec.DoQuery("SELECT ""CategoryId"" FROM ""OQCN"" WHERE ""CatName""='" & StrClean(CatName, False) & "'")
             If Rec.EoF Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oCat)
+                ObsaTix.Objets.ReleaseComObject(Rec)
+                ObsaTix.Objets.ReleaseComObject(oCat)
                 Return -1
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oCat)
+            ObsaTix.Objets.ReleaseComObject(oCat)
         End If
 
         CatID = Rec.Fields.Item("CategoryId").Value
@@ -311,15 +311,15 @@ Partial Public Class SBOTools
         End If
 
         If ret Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ozRsc)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(ozRsc)
+            ObsaTix.Objets.ReleaseComObject(Rec)
             Return -1
         End If
 
         Rec.DoQuery("SELECT ""IntrnalKey"" FROM ""OUQR"" WHERE ""QCategory""=" & CatID.ToString & " AND ""QName""='" & StrClean(QueryName, False) & "'")
         If Rec.EoF Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ozRsc)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(ozRsc)
+            ObsaTix.Objets.ReleaseComObject(Rec)
             Return -1
         End If
         Dim QueryID As Integer
@@ -373,16 +373,16 @@ Partial Public Class SBOTools
             End If
 
             If ret Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ozRsc)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oFS)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+                ObsaTix.Objets.ReleaseComObject(ozRsc)
+                ObsaTix.Objets.ReleaseComObject(oFS)
+                ObsaTix.Objets.ReleaseComObject(Rec)
                 Return -1
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oFS)
+                ObsaTix.Objets.ReleaseComObject(oFS)
             End If
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(ozRsc)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+        ObsaTix.Objets.ReleaseComObject(ozRsc)
+        ObsaTix.Objets.ReleaseComObject(Rec)
         Return 0
 
     End Function
@@ -442,16 +442,16 @@ Partial Public Class SBOTools
                 oUPT.ParentID = ParentPermKey
                 oUPT.UserPermissionForms.FormType = "11" & Rec.Fields.Item("TblNum").Value.ToString.PadLeft(3, "0")
                 oUPT.Options = SAPbobsCOM.BoUPTOptions.bou_FullReadNone
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+                ObsaTix.Objets.ReleaseComObject(Rec)
                 Return oUPT.Add
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(Rec)
             Return 0
 
         End If
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+        ObsaTix.Objets.ReleaseComObject(Rec)
         Return -1
 
     End Function
@@ -465,7 +465,7 @@ Partial Public Class SBOTools
         Dim om As SAPbobsCOM.SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
         Dim ret = om.GetSystemPermission(SBOcomp.UserName, PermKey)
         HasAuth = om.ConvertEnumValueToValidValue("BoPermission", ret.Fields.Item(0).Value)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(ret)
+        ObsaTix.Objets.ReleaseComObject(ret)
     End Function
 
     ''' <summary>
@@ -477,7 +477,7 @@ Partial Public Class SBOTools
         Dim om As SAPbobsCOM.SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
         Dim ret = om.GetSystemPermission(SBOcomp.UserName, PermKey)
         GetAuth = ret.Fields.Item(0).Value
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(ret)
+        ObsaTix.Objets.ReleaseComObject(ret)
     End Function
 
     ''' <summary>
@@ -493,11 +493,11 @@ Partial Public Class SBOTools
             Dim om As SAPbobsCOM.SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
             Rec = om.GetSystemPermission(SBOcomp.UserName, "IXVINOR_UDT" & Rec.Fields.Item("TblNum").Value.ToString)
             Dim Ret As String = om.ConvertEnumValueToValidValue("BoPermission", Rec.Fields.Item(0).Value)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(Rec)
             Return Ret
         End If
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+        ObsaTix.Objets.ReleaseComObject(Rec)
         Return "N"
 
     End Function
@@ -520,12 +520,12 @@ Partial Public Class SBOTools
         Dim rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         rs.DoQuery("SELECT CAST(11000+""TblNum"" AS VARCHAR(5)) AS ""FormID"" FROM ""OUTB"" WHERE ""TableName""='" & StrClean(UserTable, False) & "'")
         If rs.EoF Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            ObsaTix.Objets.ReleaseComObject(rs)
             Throw New Exception("Table utilisateur '" & pUserTable & "' inexistante")
         Else
             GetUserTableFormID = rs.Fields.Item(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        ObsaTix.Objets.ReleaseComObject(rs)
     End Function
 
     Public Sub ReLoadForm(ByVal pformUID As String, Optional ByVal ItemKey As String = "8")

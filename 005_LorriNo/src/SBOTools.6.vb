@@ -323,10 +323,10 @@ Partial Public Class SBOTools
                         ' Both field references are released on every pass, so one COM reference
                         ' is not held per field across the loop.
                         If Not FieldSrc Is Nothing Then
-                            Runtime.InteropServices.Marshal.ReleaseComObject(CType(FieldSrc, Object))
+                            ObsaTix.Objets.ReleaseComObject(CType(FieldSrc, Object))
                         End If
                         If Not FieldDest Is Nothing Then
-                            Runtime.InteropServices.Marshal.ReleaseComObject(CType(FieldDest, Object))
+                            ObsaTix.Objets.ReleaseComObject(CType(FieldDest, Object))
                         End If
 
                     End If

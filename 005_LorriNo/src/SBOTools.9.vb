@@ -274,8 +274,8 @@ Partial Public Class SBOTools
             LastErrorNum = -1
             LastErrorString = "Contrat N°" & pContractID.ToString & " introuvable ou inaccessible"
             LastErrorSource = "UnLinkServiceContract"
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return False
         End If
 
@@ -283,8 +283,8 @@ Partial Public Class SBOTools
         ' later finds nothing and returns True.
         If oServiceContracts.ContractType = SAPbobsCOM.BoContractTypes.ct_ItemGroup Or oServiceContracts.ContractType = SAPbobsCOM.BoContractTypes.ct_Customer Then
             AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") : Contrat déjà de type groupe d'article ou client ; délinkage inutile", 5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return True
         End If
 
@@ -330,15 +330,15 @@ Partial Public Class SBOTools
             oRecordSet.DoQuery("Update ""CTR1"" set ""ManufSN""=null, ""InternalSN""=null, ""ItemCode""=Null,""ItemName""=null,""InsID""=null WHERE ""ContractID""=" & CInt(pContractID).ToString)
             oRecordSet.DoQuery("DELETE FROM ""CTR1"" WHERE ""ContractID""=" & CInt(pContractID).ToString & " and Line>1")
             AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") Ok", 5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return True
         Else
             SBOcomp.GetLastError(LastErrorNum, LastErrorString)
             LastErrorSource = "UnLinkServiceContract"
             AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") FAILED : " & LastErrorString, 0)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return False
         End If
     End Function
@@ -370,8 +370,8 @@ Partial Public Class SBOTools
                 LastErrorNum = -1
                 LastErrorString = "Contrat N°" & pContractID.ToString & " introuvable ou inaccessible"
                 LastErrorSource = "ReLinkServiceContract"
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+                ObsaTix.Objets.ReleaseComObject(oRecordSet)
+                ObsaTix.Objets.ReleaseComObject(oServiceContracts)
                 Return False
             End If
 
@@ -427,14 +427,14 @@ Partial Public Class SBOTools
             If SBOcomp.GetLastErrorCode = 0 Then
                 colBackupLinkServiceContract.Remove(pContractID)
                 AddLog("SBOTools:ReLinkServiceContract(" & pContractID.ToString & ") Ok", 4)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+                ObsaTix.Objets.ReleaseComObject(oRecordSet)
+                ObsaTix.Objets.ReleaseComObject(oServiceContracts)
                 Return True
             Else
                 SBOcomp.GetLastError(LastErrorNum, LastErrorString)
                 LastErrorSource = "ReLinkServiceContract"
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+                ObsaTix.Objets.ReleaseComObject(oRecordSet)
+                ObsaTix.Objets.ReleaseComObject(oServiceContracts)
                 Return False
             End If
 
@@ -443,8 +443,8 @@ Partial Public Class SBOTools
             LastErrorString = ex.Message
             LastErrorSource = "ReLinkServiceContract"
             AddLog("SBOTools:ReLinkServiceContract(" & pContractID.ToString & ") FAILED : " & ex.Message, 0)
-            If oRecordSet IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            If oServiceContracts IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            If oRecordSet IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            If oServiceContracts IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return False
         End Try
     End Function
@@ -489,16 +489,16 @@ Partial Public Class SBOTools
             ' A second backup for the same InsID throws on the duplicate key.
             colBackupLinkCustomerEquipmentCard.Add(backup, pInsID.ToString)
             AddLog("SBOTools:UnLinkCustomerEquipmentCard(" & pInsID.ToString & ") Ok", 5)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return True
         Catch ex As Exception
             LastErrorNum = Err.Number
             LastErrorString = ex.Message
             LastErrorSource = "UnLinkServiceContract"
             AddLog("SBOTools:UnLinkCustomerEquipmentCard(" & pInsID.ToString & ") FAILED : " & ex.Message, 0)
-            If oRecordSet IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            If oServiceContracts IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oServiceContracts)
+            If oRecordSet IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oRecordSet)
+            If oServiceContracts IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oServiceContracts)
             Return False
         End Try
 

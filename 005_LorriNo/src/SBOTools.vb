@@ -57,7 +57,7 @@ Partial Public Class SBOTools
                 i = oUserTablesMD.Add()
                 ' Each metadata object is released before the next one is created, and before the
                 ' result is checked, so an early return does not leave it alive.
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserTablesMD)
+                ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
                 If i <> 0 Then
                     Return False
                 End If
@@ -71,7 +71,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oUserFieldsMD.EditSize = 50
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 If i <> 0 Then Return False
 
                 oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -81,7 +81,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oUserFieldsMD.EditSize = 30
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 If i <> 0 Then Return False
 
                 oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -91,7 +91,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oUserFieldsMD.EditSize = 100
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 If i <> 0 Then Return False
 
 
@@ -102,7 +102,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oUserFieldsMD.EditSize = 100
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 If i <> 0 Then Return False
 
 
@@ -112,7 +112,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Description = "Details"
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                 If i <> 0 Then Return False
 
@@ -121,7 +121,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Description = "Level"
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 If i <> 0 Then Return False
 
                 oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -131,7 +131,7 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oUserFieldsMD.Size = 30
                 i = oUserFieldsMD.Add()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+                ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
                 If i <> 0 Then Return False
 
 
@@ -144,7 +144,7 @@ Partial Public Class SBOTools
             oUserTablesMD.TableDescription = "Paramètres Logs IXVINOR_SBOTools"
             oUserTablesMD.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             i = oUserTablesMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserTablesMD)
+            ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
             If i <> 0 Then
                 Return False
             End If
@@ -157,7 +157,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Size = 30
             oUserFieldsMD.DefaultValue = "*"
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -170,7 +170,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Size = 30
             oUserFieldsMD.DefaultValue = "*"
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -192,7 +192,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.ValidValues.Description = "UserReg Pref."
             oUserFieldsMD.DefaultValue = "-"
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -214,7 +214,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Size = 1
             oUserFieldsMD.DefaultValue = "-"
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -226,7 +226,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserFieldsMD.DefaultValue = -1
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -238,7 +238,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserFieldsMD.DefaultValue = -1
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -251,7 +251,7 @@ Partial Public Class SBOTools
             oUserFieldsMD.Size = 250
             oUserFieldsMD.DefaultValue = ""
             i = oUserFieldsMD.Add()
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
             If i <> 0 Then
                 Return False
             End If
@@ -307,10 +307,10 @@ Partial Public Class SBOTools
                     Rec.DoQuery(sql)
                 End If
             End If
-            runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(Rec)
         Catch ex As Exception
             ' The recordset is released on both paths before the error is rethrown.
-            runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(Rec)
             Throw ex
         End Try
 
@@ -440,10 +440,10 @@ Partial Public Class SBOTools
             If IsB1HVersion Then
                 Rec.DoQuery("COMMIT")
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(Rec)
 
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(Rec)
             Throw
         End Try
 

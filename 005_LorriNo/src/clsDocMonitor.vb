@@ -91,7 +91,7 @@ Public Class clsDocMonitor
       oTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
       lErr = oTable.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer la table IXVINOR_DocOuverts : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oTable)
+      ObsaTix.Objets.ReleaseComObject(oTable)
       ReturnValue = True
     End If
 
@@ -105,7 +105,7 @@ Public Class clsDocMonitor
       oUField.EditSize = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'AppName' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -119,7 +119,7 @@ Public Class clsDocMonitor
       oUField.EditSize = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'HostName' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -133,7 +133,7 @@ Public Class clsDocMonitor
       oUField.EditSize = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'ProcessID' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -147,7 +147,7 @@ Public Class clsDocMonitor
       oUField.EditSize = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'LoginWin' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -161,7 +161,7 @@ Public Class clsDocMonitor
       oUField.EditSize = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'LoginSBO' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -175,7 +175,7 @@ Public Class clsDocMonitor
       oUField.Size = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'Series' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -189,7 +189,7 @@ Public Class clsDocMonitor
       oUField.Size = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'Series' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -206,7 +206,7 @@ Public Class clsDocMonitor
       oUField.Size = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'FirstSeen' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -220,7 +220,7 @@ Public Class clsDocMonitor
       oUField.Size = 250
       lErr = oUField.Add
       If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'LastSeen' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+      ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If
 
@@ -272,7 +272,7 @@ Public Class clsDocMonitor
     Else
       Dim oRecTmp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
       oRecTmp.DoQuery(execQuery)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecTmp)
+      ObsaTix.Objets.ReleaseComObject(oRecTmp)
     End If
   End Sub
 
@@ -295,7 +295,7 @@ Public Class clsDocMonitor
     Else
       Dim oRecTmp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
       oRecTmp.DoQuery(execQuery)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecTmp)
+      ObsaTix.Objets.ReleaseComObject(oRecTmp)
     End If
 
   End Sub
@@ -319,7 +319,7 @@ Public Class clsDocMonitor
     Else
       Dim oRecTmp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
       oRecTmp.DoQuery(execQuery)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecTmp)
+      ObsaTix.Objets.ReleaseComObject(oRecTmp)
     End If
 
   End Sub
@@ -339,7 +339,7 @@ Public Class clsDocMonitor
     Else
       Dim oRecTmp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
       oRecTmp.DoQuery(execQuery)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecTmp)
+      ObsaTix.Objets.ReleaseComObject(oRecTmp)
     End If
   End Sub
 
@@ -397,7 +397,7 @@ Public Class clsDocMonitor
 
         oRecTmp.MoveNext()
       End While
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecTmp)
+      ObsaTix.Objets.ReleaseComObject(oRecTmp)
     End If
   End Sub
 
@@ -422,7 +422,7 @@ Public Class clsDocMonitor
     Else
       Dim oRecTmp As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
       oRecTmp.DoQuery(execQuery)
-      System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecTmp)
+      ObsaTix.Objets.ReleaseComObject(oRecTmp)
     End If
   End Sub
 

@@ -102,7 +102,7 @@ Partial Public Class XMLHelper
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
             If Not oDoc Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
+                ObsaTix.Objets.ReleaseComObject(oDoc)
                 oDoc = Nothing
             End If
         End Sub
@@ -323,7 +323,7 @@ Partial Public Class XMLHelper
             End If
 
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
+            ObsaTix.Objets.ReleaseComObject(oDoc)
         End Sub
         ''' <summary>
         ''' Corrects pDoc in memory and returns True when something must be saved; the caller runs

@@ -90,7 +90,7 @@ Partial Public Class clsEcotaxe
 
             End If
             ' The metadata object is released on both paths before the search setup.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOUserObjectsMD)
+            ObsaTix.Objets.ReleaseComObject(SBOUserObjectsMD)
             SBOUserObjectsMD = Nothing
 
             oStr = "UDO \ Fret SAP associé"
@@ -273,9 +273,9 @@ Partial Public Class clsEcotaxe
 
                     oSplitData = oNewData.Split(vbTab)
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oGDC_Child)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oGDC)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oGD)
+                    ObsaTix.Objets.ReleaseComObject(oGDC_Child)
+                    ObsaTix.Objets.ReleaseComObject(oGDC)
+                    ObsaTix.Objets.ReleaseComObject(oGD)
                 End While
             End If
         Catch ex As Exception
@@ -342,9 +342,9 @@ Partial Public Class clsEcotaxe
 
                     oSplitData = oNewData.Split(vbTab)
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oGDC_Child)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oGDC)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oGD)
+                    ObsaTix.Objets.ReleaseComObject(oGDC_Child)
+                    ObsaTix.Objets.ReleaseComObject(oGDC)
+                    ObsaTix.Objets.ReleaseComObject(oGD)
                 End While
             End If
         Catch ex As Exception
@@ -440,7 +440,7 @@ Partial Public Class clsEcotaxe
         If Not SBOUserObjectsMD.GetByKey(eridUDO_Ecotaxe) Then
             AddLog("L'UDO """ & eridUDO_Ecotaxe & """ n'existe pas => vérification par présence de l'UDT ""OPT1_DEEE""", 6)
             ' The metadata object is released on each branch before returning.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOUserObjectsMD)
+            ObsaTix.Objets.ReleaseComObject(SBOUserObjectsMD)
             If UDTExists("OPT1_DEEE") Then
                 AddLog("L'UDT ""OPT1_DEEE"" existe => mode de gestion = " & en_EcotaxeManagement.DEEE_SORECOP_UDT.ToString, 6)
                 Return en_EcotaxeManagement.DEEE_SORECOP_UDT
@@ -450,7 +450,7 @@ Partial Public Class clsEcotaxe
             End If
         Else
             AddLog("L'UDO """ & eridUDO_Ecotaxe & """ existe => mode de gestion = " & en_EcotaxeManagement.Ecotaxe_UDO.ToString, 6)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOUserObjectsMD)
+            ObsaTix.Objets.ReleaseComObject(SBOUserObjectsMD)
             Return en_EcotaxeManagement.Ecotaxe_UDO
         End If
 

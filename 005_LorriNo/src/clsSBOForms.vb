@@ -345,10 +345,10 @@ Public MustInherit Class clsSBOForms
                 Else
                     Load(oRecordset.Fields.Item("U_" & KeyField).Value)
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
+                ObsaTix.Objets.ReleaseComObject(oRecordset)
 
             ElseIf oRecordset.RecordCount > 1 Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
+                ObsaTix.Objets.ReleaseComObject(oRecordset)
                 Dim sForm As String = SBOTools.UI.Forms.LoadFromXML("frmSelect.srf", "")
 
                 Dim oFo As SAPbouiCOM.Form
