@@ -424,12 +424,12 @@ Public Class clsDossier
         If pWithInfoUpdate Then
 
             MAJ += (", " & """U_UpdateDate"" = " & IIf(IsB1HVersion, "NOW()", "Convert(Datetime, Convert(nvarchar(20) , getdate(), 103),103)")) &
-                   ", ""U_UpdateUser"" = " & StrClean(clsSDOne.sbocomp.UserName)
+                   ", ""U_UpdateUser"" = '" & StrClean(clsSDOne.sbocomp.UserName) & "'"
 
         End If
 
         MAJ &= $" WHERE ""Code"" = '{StrClean(pDossierCode)}'"
-        clsSDOne.ADOcnSBO.Execute($"UPDATE ""@IXVINOR_DOSSIER"" SET ""U_Status"" = '{StrClean(pStatus)}' WHERE ""Code"" = '{StrClean(pDossierCode)}'")
+        clsSDOne.ADOcnSBO.Execute(MAJ)
 
     End Sub
 

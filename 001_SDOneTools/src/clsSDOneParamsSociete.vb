@@ -119,6 +119,7 @@ Imports LorriNo
 
         End Sub
         Public Function Execute(pManuelMode As Boolean) As Boolean
+            initErrors()
             Try
                 Dim Success As Boolean = True
                 Using oCompanySBO As New SBOTools.DI.BusinessObjectManager(Nothing)

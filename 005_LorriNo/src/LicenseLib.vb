@@ -613,8 +613,8 @@ Partial Public Class LicenseLib
             End If
             HttpGetLicense(sLicence)
 
-            FrmLicense_Refresh(pFormUID)
             VerifieImport()
+            FrmLicense_Refresh(pFormUID)
 
         Catch ex As Exception
             SBOapp.MessageBox(ex.Message, , "Ok")
@@ -660,8 +660,8 @@ Partial Public Class LicenseLib
     Private Shared Sub bImporter_Click(ByVal pFormUID As String)
         Try
             ImporteLicence(FileRead(CType(SBOforms.Item(pFormUID).Items.Item("tLicFile").Specific, SAPbouiCOM.EditText).Value, False, True, Nothing, True))
-            FrmLicense_Refresh(pFormUID)
             VerifieImport()
+            FrmLicense_Refresh(pFormUID)
 
         Catch ex As Exception
             SBOapp.MessageBox(ex.Message, , "Ok")

@@ -481,62 +481,43 @@ Partial Public Class SBOTools
         Dim lReturnNOK As String
         Dim lStep As Integer
         If lStart >= 0 Then
-
+            Dim lInValue As Boolean = False
             lStep = 1
-            lEnd = lStart + 4
-            lReturnOK = "" : lReturnNOK = ""
+            lEnd = lStart + 3
+            lCondition = "" : lReturnOK = "" : lReturnNOK = ""
             Do Until lStep = 0 OrElse lEnd >= pSQL.Length
                 lString = pSQL.Substring(lEnd, 1)
 
-                If lStep = 2 AndAlso lString = "'" Then
-                    lReturnNOK &= lString
+                If lInValue AndAlso lString = "'" AndAlso lEnd + 1 < pSQL.Length AndAlso pSQL.Substring(lEnd + 1, 1) = "'" Then
+                    'a doubled quote stays in the value
+                    lString = "''"
                     lEnd = lEnd + 1
-
-                Else
-
+                ElseIf lString = "'" Then
+                    lInValue = Not lInValue
+                    lString = ""
+                ElseIf Not lInValue Then
                     Select Case lString
                         Case """"
                             'passing the condition start char
-                            lEnd = lEnd + 1
                         Case ","
-                            If lStep = 1 Then
-                                'Condition separation
-                                lStep = 2
-                            Else
-                                lReturnNOK &= lString
-                            End If
-                        Case "\'"
-
-                        Case "'"
-                            If lString = "'" Then
-                                If lStep = 2 Then
-                                    lCondition = lReturnNOK
-                                    lReturnNOK = ""
-                                ElseIf lStep = 3 Then
-                                    'End of second value is reached
-                                    lStep = 0
-                                    Exit Do
-                                Else
-                                    lStep = 3
-                                End If
-                            End If
-
+                            'Condition, then first value separation
+                            lStep = lStep + 1
+                        Case ")"
+                            'End of second value is reached
+                            If lStep = 3 Then lStep = 0 : Exit Do
+                            lCondition &= lString
                         Case Else
-
-                            If lStep = 3 Then
-                                lReturnOK &= lString
-                            Else
-                                lReturnNOK &= lString
-                            End If
-
+                            If lStep = 1 Then lCondition &= lString
                     End Select
-
+                    lString = ""
                 End If
+                If lStep = 2 Then lReturnOK &= lString
+                If lStep = 3 Then lReturnNOK &= lString
                 lEnd = lEnd + 1
             Loop
 
             If lStep = 0 Then
-                pSQL = pSQL.Remove(lStart, lEnd - lStart).Insert(lStart, "(CASE WHEN " & lCondition & " THEN '" & lReturnOK & "' ELSE '" & lReturnNOK & "' END)")
+                pSQL = pSQL.Remove(lStart, lEnd - lStart + 1).Insert(lStart, "(CASE WHEN " & lCondition.Trim & " THEN '" & lReturnOK & "' ELSE '" & lReturnNOK & "' END)")
             End If
 
         End If

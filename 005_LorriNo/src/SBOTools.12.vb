@@ -251,7 +251,7 @@ Partial Public Class SBOTools
         Dim ret As Integer
         Dim oUserTablesMD As SAPbobsCOM.UserTablesMD
         Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD
-        Dim Tablename As String = "IXVINOR_B1A_PARAMS"
+        Dim Tablename As String = "IXVINOR_SBO_READPARAMS"
 
         ' Fields are created only together with the table. If the table already exists, nothing is
         ' checked and True is returned.

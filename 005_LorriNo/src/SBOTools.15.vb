@@ -16,9 +16,6 @@ Partial Public Class SBOTools
     Partial Public Class UI
 
         Partial Public Class DataTable
-            ''' <summary>
-            ''' Target of CopyFrom; its UniqueID names the XML that is loaded back.
-            ''' </summary>
             Private datatable As SAPbouiCOM.DataTable
 
             ' Assume que pSrc a les Columns déjà créée avec les BoFieldsType qui vont bien
@@ -27,7 +24,7 @@ Partial Public Class SBOTools
                 'ds datatable XML !
                 Dim xmlstr As New System.Text.StringBuilder
                 xmlstr.Append("<?xml version=""1.0"" encoding=""UTF-16"" ?>")
-                xmlstr.Append("<DataTable Uid=""" & datatable.UniqueID & """>")
+                xmlstr.Append("<DataTable Uid=""" & oDataTable.UniqueID & """>")
 
                 'récupère la source en XML
                 Dim xmlDoc As New System.Xml.XmlDocument
@@ -63,7 +60,7 @@ Partial Public Class SBOTools
 
                 ' dxs_All loads both the column definitions and the rows. Inside double-quoted
                 ' attributes a plain apostrophe is valid XML.
-                datatable.LoadSerializedXML(BoDataTableXmlSelect.dxs_All, xmlstr.ToString.Replace("&apos;", "'"))
+                oDataTable.LoadSerializedXML(BoDataTableXmlSelect.dxs_All, xmlstr.ToString.Replace("&apos;", "'"))
             End Sub
 
         End Class
@@ -282,7 +279,7 @@ Partial Public Class SBOTools
                         Try
                             For i As Integer = 0 To [Enum].GetNames(propType).Length - 1
                                 If [Enum].GetNames(propType)(i).ToUpper = pFieldValue.ToUpper Then
-                                    Dim enumValue As Integer = CInt([Enum].Parse(objType, CStr(pFieldValue), True))
+                                    Dim enumValue As Integer = CInt([Enum].Parse(propType, CStr(pFieldValue), True))
                                     pFieldValue = bridge.ConvertEnumValueToValidValue(propType.ToString, enumValue)
                                     Exit For
                                 End If

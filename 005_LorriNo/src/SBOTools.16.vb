@@ -293,6 +293,7 @@ Partial Public Class SBOTools
 
                 For LoopInc As Integer = 0 To nbLines - 1
                     tdLigneSpeDocSpecLines.SetCurrentLine(LoopInc)
+                    tsLigneSpeDocSpecLines.SetCurrentLine(LoopInc)
 
                     If tdLigneSpeDocSpecLines.AfterLineNumber <> tsLigneSpeDocSpecLines.AfterLineNumber Then
                         tdLigneSpeDocSpecLines.AfterLineNumber = tsLigneSpeDocSpecLines.AfterLineNumber

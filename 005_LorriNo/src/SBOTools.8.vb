@@ -104,7 +104,7 @@ Partial Public Class SBOTools
                                 oDstObj = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty(PropInfo.Name).GetValue(pObjectDest, Nothing)
                                 ' Sub-objects are compared recursively with the same exclusions
                                 ' and log. A False result counts as a difference here.
-                                If Not CompareSboObjectFromAnother(oSrcObj, oDstObj, PropInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst) Then
+                                If Not CompareSboObjectFromAnother(oSrcObj, oDstObj, PropInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst, pConcordanceDstReverse) Then
                                     If ofileLog Is Nothing Then Return False
                                     NoError = False
                                 End If
@@ -283,7 +283,7 @@ Lb:
                                         Dim oSrcObj, oDstObj As Object
                                         oSrcObj = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty(PropInfo.Name).GetValue(pObjectSource, Nothing)
                                         oDstObj = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty(PropInfo.Name).GetValue(pObjectDest, Nothing)
-                                        If Not CompareSboObjectFromAnother(oSrcObj, oDstObj, PropInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst) Then
+                                        If Not CompareSboObjectFromAnother(oSrcObj, oDstObj, PropInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst, pConcordanceDstReverse) Then
                                             If ofileLog Is Nothing Then Return False
                                             NoError = False
                                         End If

@@ -495,7 +495,7 @@ Partial Public Class SBOTools
         Catch ex As Exception
             LastErrorNum = Err.Number
             LastErrorString = ex.Message
-            LastErrorSource = "UnLinkServiceContract"
+            LastErrorSource = "UnLinkCustomerEquipmentCard"
             AddLog("SBOTools:UnLinkCustomerEquipmentCard(" & pInsID.ToString & ") FAILED : " & ex.Message, 0)
             If oRecordSet IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oRecordSet)
             If oServiceContracts IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(oServiceContracts)

@@ -217,7 +217,7 @@ Partial Public Class SBOTools
                         ' This counts the consecutive non-leaf rows starting at the row and
                         ' subtracts that count from CollapseLevel. With CollapseLevel 3 and two
                         ' group rows before the first leaf, the result is 1.
-                        For row2 = row To pGrid.Rows.Count
+                        For row2 = row To pGrid.Rows.Count - 1
                             If Not pGrid.Rows.IsLeaf(row2) Then
                                 nbCollapse = nbCollapse + 1
                             Else
@@ -227,7 +227,7 @@ Partial Public Class SBOTools
 
                         Return pGrid.CollapseLevel - nbCollapse
                     Else
-                        For row2 = pRow To pGrid.Rows.Count
+                        For row2 = pRow To pGrid.Rows.Count - 1
                             If Not pGrid.Rows.IsLeaf(row2) Then
                                 nbCollapse = nbCollapse + 1
                             Else

@@ -494,11 +494,11 @@ Partial Public Class SBOTools
                 If SBOcomp.InTransaction = True Then
                     SBOcomp.EndTransaction(pType)
                     If pType = SAPbobsCOM.BoWfTransOpt.wf_RollBack Then
-                        If pLogIfRollback Then AddLog("Rollback DI effectué", 3)
+                        If pLogIfRollback Then AddLog("Rollback DI effectué", pLogLevel)
                     End If
                 Else
                     If pType = SAPbobsCOM.BoWfTransOpt.wf_RollBack Then
-                        If pLogIfRollback Then AddLog("Rollback DI déja effectué", 3)
+                        If pLogIfRollback Then AddLog("Rollback DI déja effectué", pLogLevel)
                     End If
                 End If
 

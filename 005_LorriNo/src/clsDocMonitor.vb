@@ -188,7 +188,7 @@ Public Class clsDocMonitor
       oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
       oUField.Size = 250
       lErr = oUField.Add
-      If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'Series' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
+      If lErr <> 0& Then Throw New Exception("Impossible de créer le champ 'DocNum' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
       ObsaTix.Objets.ReleaseComObject(oUField)
       ReturnValue = True
     End If

@@ -84,6 +84,10 @@ Partial Public Class XMLHelper
             If XMLDoc.SelectSingleNode("/BOM/BO/Document_LinesAdditionalExpenses") Is Nothing Then
                 XMLDoc.SelectSingleNode("/BOM/BO").AppendChild(XMLDoc.CreateNode(XmlNodeType.Element, "Document_LinesAdditionalExpenses", ""))
             End If
+            If XMLDoc.SelectSingleNode("/BOM/BO/BatchNumbers") Is Nothing Then
+                XMLDoc.SelectSingleNode("/BOM/BO").AppendChild(XMLDoc.CreateNode(XmlNodeType.Element, "BatchNumbers", ""))
+            End If
+            Lines_BatchNumbers = New clsGlobalBatchNumbers(Me)
             Lines = New clsDocumentLines(Me)
             If XMLDoc.SelectSingleNode("/BOM/BO/TaxExtension") Is Nothing Then
                 XMLDoc.SelectSingleNode("/BOM/BO").AppendChild(XMLDoc.CreateNode(XmlNodeType.Element, "TaxExtension", ""))
@@ -92,10 +96,6 @@ Partial Public Class XMLHelper
                 XMLDoc.SelectSingleNode("/BOM/BO").AppendChild(XMLDoc.CreateNode(XmlNodeType.Element, "AddressExtension", ""))
             End If
             TaxExtension = New clsTaxExtension(Me)
-            If XMLDoc.SelectSingleNode("/BOM/BO/BatchNumbers") Is Nothing Then
-                XMLDoc.SelectSingleNode("/BOM/BO").AppendChild(XMLDoc.CreateNode(XmlNodeType.Element, "BatchNumbers", ""))
-            End If
-            Lines_BatchNumbers = New clsGlobalBatchNumbers(Me)
         End Sub
         ''' <summary>
         ''' Releases only the document kept by GetByKey for Cancel.
@@ -122,7 +122,7 @@ Partial Public Class XMLHelper
             Dim DftValue As String = pVal
 
             If Not DftValue.Trim = "" Then
-                If pReformatDate AndAlso pProperty.StartsWith("U_") Then
+                If pProperty.StartsWith("U_") Then
                     'Date en tant que type "Date" -> on supprime le format XsdDateTime
                     If htDocFieldType Is Nothing Then htDocFieldType = New Hashtable
                     If Not htDocFieldType.ContainsKey(pProperty) Then
@@ -812,7 +812,7 @@ TryNext:
                 End If
             End If
             ' VerifUpdate can still throw after the document is saved.
-            If res = 0 Then VerifUpdate()
+            If res = 0 AndAlso pAutoVerif Then VerifUpdate()
             Return res
         End Function
 

@@ -52,7 +52,7 @@ Partial Public Class XMLHelper
             Dim DftValue As String = pVal
 
             If Not DftValue.Trim = "" Then
-                If pReformatDate AndAlso pProperty.StartsWith("U_") Then
+                If pProperty.StartsWith("U_") Then
                     'Date en tant que type "Date" -> on supprime le format XsdDateTime
                     If htDocFieldType Is Nothing Then htDocFieldType = New Hashtable
                     If Not htDocFieldType.ContainsKey(pProperty) Then
@@ -157,6 +157,7 @@ Partial Public Class XMLHelper
         Public Overridable Sub Delete()
             _Rows.RemoveChild(_Row)
             CurrentLine = Min(_CurrentLine, Count() - 1)
+            _Row = _Rows.SelectNodes("row").Item(_CurrentLine)
         End Sub
         Public Overridable Function Count() As Integer
             Return _Rows.SelectNodes("row").Count
@@ -225,7 +226,8 @@ Partial Public Class XMLHelper
         Public Overridable Sub MoveCurrentLineToIndex(ByVal pIndex As Integer)
             ' Indices count every child node of the section, not only row elements. An index past
             ' the end moves the row to the end.
-            _Rows.InsertBefore(_Rows.ChildNodes.Item(_CurrentLine), _Rows.ChildNodes.Item(pIndex))
+            Dim Node As XmlNode = _Rows.RemoveChild(_Rows.ChildNodes.Item(_CurrentLine))
+            _Rows.InsertBefore(Node, _Rows.ChildNodes.Item(pIndex))
             CurrentLine = pIndex
         End Sub
         Public Overridable Sub InsertToIndex(ByVal pIndex As Integer)

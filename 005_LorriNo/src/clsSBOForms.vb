@@ -211,7 +211,7 @@ Public MustInherit Class clsSBOForms
             If KeyField <> "Code" Then sKeyVal = SBOTools.GetSelect("SELECT Code FROM [@" & UserTable & "] WHERE [U_" & KeyField & "]='" & StrClean(sKeyVal, False) & "'")
 
             If oUserTable.GetByKey(sKeyVal) = False Then
-                Throw New Exception("Impossible d'accéder à l'enregistrement " & pKeyVal & " : " & SBOTools.SBOcomp.GetLastErrorDescription())
+                Throw New Exception("Impossible d'accéder à l'enregistrement " & sKeyVal & " : " & SBOTools.SBOcomp.GetLastErrorDescription())
             End If
 
             CheckhtChampsTable()
@@ -386,7 +386,7 @@ Public MustInherit Class clsSBOForms
                 Dim sQuery As String, sChamps As String
                 Dim sPreQuery As String, sPostQuery As String
                 Dim aliasVal As String = ""
-                sPreQuery = "SELECT " & KeyField
+                sPreQuery = "SELECT " & If(KeyField = "Code", KeyField, "[U_" & KeyField & "]")
                 sPostQuery = " FROM [@" & UserTable & "] WHERE 1=1"
 
                 Dim i As Integer
