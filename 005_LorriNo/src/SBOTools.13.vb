@@ -344,7 +344,7 @@ Partial Public Class SBOTools
 #End Region
 
 #Region "Form Launch"
-    Private Shared Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Shared Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.ItemEvent
         Try
             ' Only events from the licence form are forwarded. Exceptions are shown in a message
             ' box and not rethrown.

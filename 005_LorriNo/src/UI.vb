@@ -9,7 +9,7 @@ Partial Public Class SBOTools
 
 #Region "EVENTS"
 
-        Private Shared Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+        Private Shared Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles SBOApp.ItemEvent
             Try
 
                 Dim _Form As clsSBOForms
@@ -166,7 +166,7 @@ Partial Public Class SBOTools
             End Try
         End Sub
 
-        Private Shared Sub SBOApp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+        Private Shared Sub SBOApp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean) Handles SBOApp.MenuEvent
             Try
 
                 Dim _Form As clsSBOForms
@@ -223,7 +223,7 @@ Partial Public Class SBOTools
             End Try
         End Sub
 
-        Private Shared Sub SBOApp_RightClickEvent(ByRef eventInfo As SAPbouiCOM.ContextMenuInfo, ByRef BubbleEvent As Boolean)
+        Private Shared Sub SBOApp_RightClickEvent(ByRef eventInfo As SAPbouiCOM.ContextMenuInfo, ByRef BubbleEvent As Boolean) Handles SBOApp.RightClickEvent
             Try
 
                 Dim _Form As clsSBOForms
