@@ -16,7 +16,7 @@ Public MustInherit Class BO
     Friend Link As String = ""
     Friend Map As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Friend Udf As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-    Friend UdfNames As New List(Of String), UdfTypes As New List(Of BoFieldTypes)
+    Friend UdfNames As New List(Of String), UdfTypes As New List(Of BoFieldTypes), UdfDefaults As New List(Of String)
 
     ''' <summary>Property to column names, as "Prop=Column,Prop2=Column2".</summary>
     Protected Sub Cols(spec As String)
@@ -28,15 +28,12 @@ Public MustInherit Class BO
     Friend Overridable Sub Init(c As Company, type As Integer)
         Comp = c
         ObjType = type
-        UdfNames.Clear()
-        UdfTypes.Clear()
         If Tbl <> "" Then
-            Using cm = c.Cmd("SELECT AliasID, TypeID FROM CUFD WHERE TableID=@p0 ORDER BY FieldID", Tbl), r = cm.ExecuteReader
-                While r.Read
-                    UdfNames.Add("U_" & r.GetString(0))
-                    UdfTypes.Add(Math.Max(0, "AMNDB".IndexOf(r.GetString(1))))
-                End While
-            End Using
+            For Each r In c.Rows("SELECT AliasID, TypeID, Dflt FROM CUFD WHERE TableID=@p0 ORDER BY FieldID", Tbl)
+                UdfNames.Add("U_" & r("AliasID"))
+                UdfTypes.Add(Math.Max(0, "AMNDB".IndexOf(CStr(r("TypeID")))))
+                UdfDefaults.Add(If(r("Dflt"), ""))
+            Next
         End If
         For Each s In Subs()
             s.Init(c, type)
@@ -67,7 +64,8 @@ Public MustInherit Class BO
         If v Is Nothing OrElse TypeOf v Is DBNull OrElse (TypeOf v Is String AndAlso v = "" AndAlso t IsNot GetType(String)) Then
             Return If(t Is GetType(String), "", Activator.CreateInstance(t))
         End If
-        If t.IsEnum Then Return If(TypeOf v Is String AndAlso Not IsNumeric(v), [Enum].Parse(t, v, True), [Enum].ToObject(t, CInt(v)))
+        If t.IsEnum AndAlso TypeOf v Is String AndAlso Not IsNumeric(v) Then Return If([Enum].IsDefined(t, v), [Enum].Parse(t, v), FromLetter(t, v))
+        If t.IsEnum Then Return [Enum].ToObject(t, CInt(v))
         If t Is GetType(Date) AndAlso TypeOf v Is String Then
             Dim d As Date
             Return If(Date.TryParseExact(v, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d), d, CDate(v))
@@ -140,7 +138,7 @@ Public MustInherit Class BO
 
     Friend Shared Function Db(v As Object) As Object
         If v Is Nothing OrElse (TypeOf v Is Date AndAlso CDate(v) = Nothing) Then Return DBNull.Value
-        If v.GetType.IsEnum Then Return CInt(v)
+        If v.GetType.IsEnum Then Return Letter(v)
         Return v
     End Function
 
@@ -189,8 +187,8 @@ Public MustInherit Class BO
 
     Public Overridable Function Add() As Integer
         Return Run(Sub()
-                       If AutoKey AndAlso Val(CStr(KeyValue())) = 0 Then
-                           Dim p = Iface.GetProperty(Keys(0))
+                       Dim p = Iface.GetProperty(Keys(0))
+                       If AutoKey AndAlso (Not p.CanWrite OrElse Val(CStr(KeyValue())) = 0) Then
                            SetP(p, CInt(If(Comp.Scalar("SELECT MAX(""" & Col(p) & """) FROM """ & Tbl & """", False), 0)) + 1)
                        End If
                        Insert(ToCols)

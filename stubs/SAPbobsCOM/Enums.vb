@@ -155,3 +155,43 @@ End Enum
 Public Enum GeneralServiceDataInterfaces
     gsGeneralData = 0
 End Enum
+
+Public Enum BoStatus
+    bost_Open = 0
+    bost_Close = 1
+End Enum
+
+Public Enum BoCardTypes
+    cCustomer = 0
+    cSupplier = 1
+    cLid = 2
+End Enum
+
+Public Enum DiscountGroupBaseObjectEnum
+    dgboItemGroups = 0
+    dgboItemProperties = 1
+    dgboManufacturer = 2
+End Enum
+
+Public Enum BoMessageTypes
+    mt_Error = 0
+    mt_Warning = 1
+    mt_Debug = 5
+End Enum
+
+''' <summary>
+''' An enum value's stored value (its "valid value") is the first letter of the member name
+''' without its lower-case prefix: tYES is "Y", scs_Draft is "D", cCustomer is "C".
+''' </summary>
+Friend Module EnumValues
+    Friend Function Letter(v As Object) As String
+        Return Text.RegularExpressions.Regex.Replace(v.ToString, "^[a-z]+_?", "").Substring(0, 1).ToUpper
+    End Function
+
+    Friend Function FromLetter(t As Type, s As String) As Object
+        For Each v In [Enum].GetValues(t)
+            If Letter(v) = s.ToUpper Then Return v
+        Next
+        Throw New ArgumentException("'" & s & "' is not a value of " & t.Name)
+    End Function
+End Module

@@ -176,6 +176,7 @@ Public Interface IField
     ReadOnly Property Name As String
     ReadOnly Property Type As BoFieldTypes
     ReadOnly Property LinkedTable As String
+    ReadOnly Property DefaultValue As Object
     Property Value As Object
     Function IsNull() As BoYesNoEnum
 End Interface
@@ -202,6 +203,12 @@ Public Class Field
     Public ReadOnly Property LinkedTable As String Implements IField.LinkedTable
         Get
             Return If(Owner.Rs IsNot Nothing, Owner.Rs.Tables(Index), "")
+        End Get
+    End Property
+
+    Public ReadOnly Property DefaultValue As Object Implements IField.DefaultValue
+        Get
+            Return If(Owner.Rs IsNot Nothing, "", Owner.Owner.UdfDefaults(Index))
         End Get
     End Property
 

@@ -5,14 +5,12 @@ Public Interface ISBObob
     Function Format_MoneyToString(Money As Double, Precision As BoMoneyPrecisionTypes) As Recordset
     Function GetItemPrice(CardCode As String, ItemCode As String, Amount As Double, [Date] As Date) As Recordset
     Function GetSystemPermission(UserCode As String, PermissionID As String) As Recordset
+    Function GetFieldValidValues(TableName As String, FieldName As String) As Recordset
     Function ConvertEnumValueToValidValue(EnumName As String, EnumValue As Integer) As String
     Function ConvertValidValueToEnumValue(EnumName As String, ValidValue As String) As Integer
 End Interface
 
-''' <summary>
-''' Valid values are the first letter of the enum member's name without its prefix (tYES gives
-''' "Y", scs_Draft gives "D").
-''' </summary>
+''' <summary>Valid values of enums: see EnumValues.</summary>
 Public Class SBObob
     Inherits Obj
     Implements ISBObob
@@ -38,18 +36,17 @@ Public Class SBObob
         Return Query("SELECT ISNULL((SELECT Permission FROM USR3 WHERE UserCode=@p0 AND PermId=@p1),@p2)", UserCode, PermissionID, CInt(BoPermission.boper_None))
     End Function
 
-    Private Shared Function Letters(EnumName As String) As Dictionary(Of String, Integer)
-        Dim t = Type.GetType("SAPbobsCOM." & EnumName, True, True)
-        Return [Enum].GetNames(t).ToDictionary(Function(n) Text.RegularExpressions.Regex.Replace(n, "^([a-z]+_?|[a-z]+_)", "").Substring(0, 1).ToUpper,
-                                               Function(n) CInt([Enum].Parse(t, n)))
+    Public Function GetFieldValidValues(TableName As String, FieldName As String) As Recordset Implements ISBObob.GetFieldValidValues
+        Return Query("SELECT T1.FldValue, T1.Descr FROM CUFD T0 JOIN UFD1 T1 ON T1.TableID=T0.TableID AND T1.FieldID=T0.FieldID WHERE T0.TableID=@p0 AND 'U_'||T0.AliasID=@p1 ORDER BY T1.IndexID",
+                     TableName, If(FieldName.StartsWith("U_"), FieldName, "U_" & FieldName))
     End Function
 
     Public Function ConvertEnumValueToValidValue(EnumName As String, EnumValue As Integer) As String Implements ISBObob.ConvertEnumValueToValidValue
-        Return Letters(EnumName).First(Function(kv) kv.Value = EnumValue).Key
+        Return Letter([Enum].ToObject(Type.GetType("SAPbobsCOM." & EnumName.Replace("SAPbobsCOM.", ""), True, True), EnumValue))
     End Function
 
     Public Function ConvertValidValueToEnumValue(EnumName As String, ValidValue As String) As Integer Implements ISBObob.ConvertValidValueToEnumValue
-        Return Letters(EnumName)(ValidValue.ToUpper)
+        Return FromLetter(Type.GetType("SAPbobsCOM." & EnumName.Replace("SAPbobsCOM.", ""), True, True), ValidValue)
     End Function
 End Class
 
