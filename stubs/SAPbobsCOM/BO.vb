@@ -138,7 +138,7 @@ Public MustInherit Class BO
 
     Friend Shared Function Db(v As Object) As Object
         If v Is Nothing OrElse (TypeOf v Is Date AndAlso CDate(v) = Nothing) Then Return DBNull.Value
-        If v.GetType.IsEnum Then Return Letter(v)
+        If v.GetType.IsEnum Then Return Stored(v)
         Return v
     End Function
 
@@ -151,8 +151,9 @@ Public MustInherit Class BO
                   String.Join(",", d.Keys.Select(Function(k, i) "@p" & i)) & ")", d.Values.ToArray)
     End Sub
 
+    ''' <summary>The line collections kept in a table (those whose table the company file has).</summary>
     Friend Function LineSets() As IEnumerable(Of Lines)
-        Return Subs.OfType(Of Lines).Where(Function(l) l.Tbl <> "")
+        Return Subs.OfType(Of Lines).Where(Function(l) l.Tbl <> "" AndAlso Comp.Columns(l.Tbl).Count > 0)
     End Function
 
     ''' <summary>Runs a change inside a savepoint; errors become the company's last error.</summary>

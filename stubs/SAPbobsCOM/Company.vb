@@ -13,7 +13,7 @@ Partial Public Class Company
     Inherits Obj
 
     Private Const SysTables As String =
-        "CREATE TABLE IF NOT EXISTS OUTB (TableName NVARCHAR(20), Descr NVARCHAR(30), TblNum INTEGER, ObjectType INTEGER, Archivable NVARCHAR(1));" &
+        "CREATE TABLE IF NOT EXISTS OUTB (TableName NVARCHAR(20), Descr NVARCHAR(30), TblNum INTEGER, ObjectType NVARCHAR(1), Archivable NVARCHAR(1));" &
         "CREATE TABLE IF NOT EXISTS CUFD (TableID NVARCHAR(20), FieldID INTEGER, AliasID NVARCHAR(18), Descr NVARCHAR(30), TypeID NVARCHAR(1), EditType NVARCHAR(1), SizeID INTEGER, EditSize INTEGER, Dflt NVARCHAR(254), [NotNull] NVARCHAR(1), RTable NVARCHAR(20));" &
         "CREATE TABLE IF NOT EXISTS UFD1 (TableID NVARCHAR(20), FieldID INTEGER, IndexID INTEGER, FldValue NVARCHAR(254), Descr NVARCHAR(254));" &
         "CREATE TABLE IF NOT EXISTS OUKD (TableName NVARCHAR(20), KeyId INTEGER, KeyName NVARCHAR(20), UniqueKey NVARCHAR(1));" &
@@ -22,8 +22,8 @@ Partial Public Class Company
         "CREATE TABLE IF NOT EXISTS UDO1 (Code NVARCHAR(20), TableName NVARCHAR(20));" &
         "CREATE TABLE IF NOT EXISTS OQCN (CategoryId INTEGER, CatName NVARCHAR(30));" &
         "CREATE TABLE IF NOT EXISTS OUQR (IntrnalKey INTEGER, QCategory INTEGER, QName NVARCHAR(100), QString NTEXT);" &
-        "CREATE TABLE IF NOT EXISTS CSHS (IndexID INTEGER, FormID NVARCHAR(20), ItemID NVARCHAR(50), ColID NVARCHAR(50), ActionT INTEGER, QueryId INTEGER, Refresh INTEGER, FieldID NVARCHAR(50), ByField INTEGER);" &
-        "CREATE TABLE IF NOT EXISTS OUPT (PermId NVARCHAR(20), Name NVARCHAR(100), ParentID NVARCHAR(20), Options INTEGER);" &
+        "CREATE TABLE IF NOT EXISTS CSHS (IndexID INTEGER, FormID NVARCHAR(20), ItemID NVARCHAR(50), ColID NVARCHAR(50), ActionT NVARCHAR(1), QueryId INTEGER, Refresh NVARCHAR(1), FieldID NVARCHAR(50), ByField NVARCHAR(1));" &
+        "CREATE TABLE IF NOT EXISTS OUPT (PermId NVARCHAR(20), Name NVARCHAR(100), ParentID NVARCHAR(20), Options NVARCHAR(1));" &
         "CREATE TABLE IF NOT EXISTS USR3 (UserCode NVARCHAR(25), PermId NVARCHAR(20), Permission INTEGER)"
 
     Friend Cn As SqliteConnection
@@ -84,13 +84,12 @@ Partial Public Class Company
         Return Guid.NewGuid.ToString
     End Function
 
-    ''' <summary>The context is "Server;CompanyDB;UserName" as the UI stand-in gives it.</summary>
+    ''' <summary>The context is "cookie;Server;CompanyDB", as the UI stand-in gives it.</summary>
     Public Function SetSboLoginContext(ctx As String) As Integer
         Dim p = ctx.Split(";"c)
-        If p.Length < 2 Then Return SetErr(-1, "Invalid login context")
-        Server = p(0)
-        CompanyDB = p(1)
-        If p.Length > 2 Then UserName = p(2)
+        If p.Length < 3 Then Return SetErr(-1, "Invalid login context")
+        Server = p(1)
+        CompanyDB = p(2)
         Return 0
     End Function
 

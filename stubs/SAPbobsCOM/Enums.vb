@@ -181,11 +181,17 @@ End Enum
 
 ''' <summary>
 ''' An enum value's stored value (its "valid value") is the first letter of the member name
-''' without its lower-case prefix: tYES is "Y", scs_Draft is "D", cCustomer is "C".
+''' without its lower-case prefix: tYES is "Y", scs_Draft is "D", cCustomer is "C"; when two
+''' members share a letter, the number.
 ''' </summary>
 Friend Module EnumValues
     Friend Function Letter(v As Object) As String
         Return Text.RegularExpressions.Regex.Replace(v.ToString, "^[a-z]+_?", "").Substring(0, 1).ToUpper
+    End Function
+
+    Friend Function Stored(v As Object) As Object
+        Dim l = [Enum].GetValues(v.GetType).Cast(Of Object).Select(AddressOf Letter).ToList
+        Return If(l.Distinct.Count = l.Count, CObj(Letter(v)), CInt(v))
     End Function
 
     Friend Function FromLetter(t As Type, s As String) As Object
