@@ -5,7 +5,6 @@
 Public Interface IDocuments
     ReadOnly Property DocEntry As Integer
     Property DocNum As Integer
-    Property DocObjectCode As BoObjectTypes
     Property Series As Integer
     Property HandWritten As BoYesNoEnum
     Property DocumentSubType As String
@@ -24,7 +23,6 @@ Public Interface IDocuments
     Property SalesPersonCode As Integer
     Property PaymentMethod As String
     Property DiscountPercent As Double
-    Property Comments As String
     ReadOnly Property UserFields As UserFields
     ReadOnly Property Lines As Document_Lines
     ReadOnly Property SpecialLines As Document_SpecialLines
@@ -47,12 +45,10 @@ Public Class Documents
         AutoKey = True
         Lines.Tbl = x & "1"
         Lines.Link = "DocEntry"
-        DocObjectCode = type
     End Sub
 
     Public ReadOnly Property DocEntry As Integer Implements IDocuments.DocEntry
     Public Property DocNum As Integer Implements IDocuments.DocNum
-    Public Property DocObjectCode As BoObjectTypes Implements IDocuments.DocObjectCode
     Public Property Series As Integer Implements IDocuments.Series
     Public Property HandWritten As BoYesNoEnum Implements IDocuments.HandWritten
     Public Property DocumentSubType As String = "" Implements IDocuments.DocumentSubType
@@ -71,7 +67,6 @@ Public Class Documents
     Public Property SalesPersonCode As Integer Implements IDocuments.SalesPersonCode
     Public Property PaymentMethod As String = "" Implements IDocuments.PaymentMethod
     Public Property DiscountPercent As Double Implements IDocuments.DiscountPercent
-    Public Property Comments As String = "" Implements IDocuments.Comments
     Public ReadOnly Property UserFields As New UserFields(Me) Implements IDocuments.UserFields
     Public ReadOnly Property Lines As New Document_Lines Implements IDocuments.Lines
     Public ReadOnly Property SpecialLines As New Document_SpecialLines Implements IDocuments.SpecialLines
@@ -100,9 +95,6 @@ Public Interface IDocument_Lines
     Property TreeType As BoItemTreeTypes
     Property LineStatus As BoStatus
     Property ShipToCode As String
-    Property BaseType As Integer
-    Property BaseEntry As Integer
-    Property BaseLine As Integer
     ReadOnly Property UserFields As UserFields
 End Interface
 
@@ -136,9 +128,6 @@ Public Class Document_Lines
     Public Property TreeType As BoItemTreeTypes Implements IDocument_Lines.TreeType
     Public Property LineStatus As BoStatus Implements IDocument_Lines.LineStatus
     Public Property ShipToCode As String = "" Implements IDocument_Lines.ShipToCode
-    Public Property BaseType As Integer Implements IDocument_Lines.BaseType
-    Public Property BaseEntry As Integer Implements IDocument_Lines.BaseEntry
-    Public Property BaseLine As Integer Implements IDocument_Lines.BaseLine
     Public ReadOnly Property UserFields As New UserFields(Me) Implements IDocument_Lines.UserFields
 End Class
 
@@ -147,7 +136,6 @@ Public Interface IDocument_SpecialLines
     Sub SetCurrentLine(LineNum As Integer)
     Sub Add()
     Property AfterLineNumber As Integer
-    Property LineText As String
 End Interface
 
 Public Class Document_SpecialLines
@@ -169,7 +157,6 @@ Public Class Document_SpecialLines
     End Sub
 
     Public Property AfterLineNumber As Integer Implements IDocument_SpecialLines.AfterLineNumber
-    Public Property LineText As String = "" Implements IDocument_SpecialLines.LineText
 End Class
 
 Public Interface IDocumentsAdditionalExpenses
@@ -426,9 +413,6 @@ Public Interface IContactEmployees
     Sub SetCurrentLine(LineNum As Integer)
     Sub Add()
     Property Name As String
-    Property Position As String
-    Property Phone1 As String
-    Property E_Mail As String
 End Interface
 
 Public Class ContactEmployees
@@ -450,9 +434,6 @@ Public Class ContactEmployees
     End Sub
 
     Public Property Name As String = "" Implements IContactEmployees.Name
-    Public Property Position As String = "" Implements IContactEmployees.Position
-    Public Property Phone1 As String = "" Implements IContactEmployees.Phone1
-    Public Property E_Mail As String = "" Implements IContactEmployees.E_Mail
 End Class
 
 Public Interface IBPAddresses
@@ -460,12 +441,10 @@ Public Interface IBPAddresses
     Sub SetCurrentLine(LineNum As Integer)
     Sub Add()
     Property AddressName As String
-    Property AddressType As BoAddressType
     Property Street As String
     Property Block As String
     Property ZipCode As String
     Property City As String
-    Property Country As String
 End Interface
 
 Public Class BPAddresses
@@ -487,12 +466,10 @@ Public Class BPAddresses
     End Sub
 
     Public Property AddressName As String = "" Implements IBPAddresses.AddressName
-    Public Property AddressType As BoAddressType Implements IBPAddresses.AddressType
     Public Property Street As String = "" Implements IBPAddresses.Street
     Public Property Block As String = "" Implements IBPAddresses.Block
     Public Property ZipCode As String = "" Implements IBPAddresses.ZipCode
     Public Property City As String = "" Implements IBPAddresses.City
-    Public Property Country As String = "" Implements IBPAddresses.Country
 End Class
 
 Public Interface IBPBankAccounts
@@ -537,7 +514,6 @@ Public Interface IBPDiscountGroups
     Sub Add()
     Property BaseObjectType As DiscountGroupBaseObjectEnum
     Property ObjectEntry As String
-    Property DiscountPercentage As Double
 End Interface
 
 Public Class BPDiscountGroups
@@ -560,7 +536,6 @@ Public Class BPDiscountGroups
 
     Public Property BaseObjectType As DiscountGroupBaseObjectEnum Implements IBPDiscountGroups.BaseObjectType
     Public Property ObjectEntry As String = "" Implements IBPDiscountGroups.ObjectEntry
-    Public Property DiscountPercentage As Double Implements IBPDiscountGroups.DiscountPercentage
 End Class
 
 Public Interface IBPPaymentMethods
