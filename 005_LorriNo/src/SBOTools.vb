@@ -32,7 +32,7 @@ Partial Public Class SBOTools
     ''' <summary>
     ''' Pending log insert statements, written by FlushLog.
     ''' </summary>
-    Public Shared logs As Collection
+    Public Shared logs As New Collection
 
     ''' <summary>
     ''' Creates the live log table, the archive table, the parameter table and the archive
