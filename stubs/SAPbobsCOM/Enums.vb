@@ -173,11 +173,6 @@ Public Enum DiscountGroupBaseObjectEnum
     dgboManufacturer = 2
 End Enum
 
-Public Enum BoMessageTypes
-    mt_Error = 0
-    mt_Warning = 1
-    mt_Debug = 5
-End Enum
 
 ''' <summary>
 ''' An enum value's stored value (its "valid value") is the first letter of the member name
