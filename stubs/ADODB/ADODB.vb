@@ -11,10 +11,6 @@ Public Class Connection
     Public CursorLocation As CursorLocationEnum
     Friend Db As SqliteConnection
 
-    Shared Sub New()
-        SqliteFunction.RegisterFunction(GetType(IsNullFunction))
-    End Sub
-
     Public Sub Open()
         Dim b As New Data.Common.DbConnectionStringBuilder With {.ConnectionString = ConnectionString}
         Db = New SqliteConnection("Data Source=" & IO.Path.Combine(b("Data Source"), b("Initial Catalog") & ".db"))
@@ -27,25 +23,17 @@ Public Class Connection
     End Function
 End Class
 
-<SqliteFunction(Name:="ISNULL", Arguments:=2, FuncType:=FunctionType.Scalar)>
-Friend Class IsNullFunction
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(args() As Object) As Object
-        Return If(IsDBNull(args(0)), args(1), args(0))
-    End Function
-End Class
-
 Public Class Recordset
     Public Source As String
     Public RecordCount As Integer
     Public ReadOnly Fields As New Fields(Me)
     Friend Names As New List(Of String), Rows As New List(Of Object()), Pos As Integer
 
-    ' SQLite lacks TOP and reads ISNULL as an operator: TOP n becomes LIMIT n, the ISNULL call gets its name quoted.
+    ' SQLite lacks TOP and reads ISNULL as an operator: TOP n becomes LIMIT n, ISNULL(a, b) runs as IFNULL(a, b).
     Public Sub Open(sql As String, cn As Connection)
         Source = sql
         sql = Regex.Replace(sql, "^\s*SELECT\s+TOP\s+(\d+)\s+(.*?);?\s*$", "SELECT $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        sql = Regex.Replace(sql, "\bISNULL\s*\(", """ISNULL""(", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
         Close()
         Using c As New SqliteCommand(sql, cn.Db), r = c.ExecuteReader()
             For i = 0 To r.FieldCount - 1
