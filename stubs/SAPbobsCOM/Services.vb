@@ -57,6 +57,10 @@ Public Class CompanyService
     Public Function GetBusinessService(type As ServiceTypes) As Object
         Return New SeriesService With {.Comp = Comp}
     End Function
+
+    Public Function GetGeneralService(code As String) As GeneralService
+        Return New GeneralService With {.Comp = Comp, .Code = code}
+    End Function
 End Class
 
 Public Interface ISeriesService
