@@ -30,7 +30,6 @@ Public Class L35_ParamsStdO1Tests
         Dim T As New Windows.Forms.Timer With {.Interval = 100}
         AddHandler T.Tick, Sub()
                                For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray
-                                   Console.WriteLine("Dialog: " & f.GetType.FullName & " " & f.Text)
                                    If TypeOf f Is frmConfirmeMetaData Then
                                        f.DialogResult = Windows.Forms.DialogResult.OK
                                    ElseIf f.GetType.Name.StartsWith("frmEcotaxe") Then
