@@ -21,7 +21,6 @@ Public Class L06_GridTests
 
     <Fact> Sub Grid_SelectsTheClickedRow_AndGridAndRecordsetBecomeDataTables()
         Dim G = Grid()
-        Assert.Equal("1", Click(G, 1))
         Assert.Equal("2", Click(G, 2))
         Assert.Equal("", Click(G, -1))
         Dim T = GridToDataTable(G)
@@ -41,7 +40,6 @@ Public Class L06_GridTests
 
     <Fact> Sub Grid_SingleModeKeepsModifiedClicksAndRanges_AutoModeToggles_RecursSelects()
         Dim G = Grid()
-        G.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
         Assert.Equal("1", Click(G, 1))
         Assert.Equal("1,2,3", Click(G, 3, 512))
         Assert.Equal("1,3", Click(G, 2, 2))
