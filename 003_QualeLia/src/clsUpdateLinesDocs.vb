@@ -19,7 +19,7 @@ Public Class clsUpdateLinesDocs
 
     Dim tempPath As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\SYMETIX_UPDDOCLINES"
 
-    Dim logoPath As String = tempPath & "\LogoRightClick.jpg"
+    Dim logoPath As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "SYMETIX_UPDDOCLINES", "LogoRightClick.jpg")
 
 
 #End Region
