@@ -688,6 +688,11 @@ Public Class ServiceContract_Lines
     Inherits Lines
     Implements IServiceContract_Lines
 
+    ''' <summary>The serial numbers are kept in CTR1's InternalSN and ManufSN, which the code updates by SQL.</summary>
+    Public Sub New()
+        Cols("InternalSerialNum=InternalSN,ManufacturerSerialNum=ManufSN")
+    End Sub
+
     Private ReadOnly Property ICount As Integer Implements IServiceContract_Lines.Count
         Get
             Return Count

@@ -1,0 +1,33 @@
+' L13: quotations moved to another partner or duplicated.
+Public Class L13_QuotationTests
+    Private Shared Sub Quotation()
+        TestCompany.Exec("CREATE TABLE OQUT (DocEntry INT, DocNum INT, Series INT, HandWritten TEXT, CardCode TEXT, CardName TEXT, ShipToCode TEXT, SalesPersonCode INT, PaymentMethod TEXT, U_Ref TEXT)",
+                         "CREATE TABLE QUT1 (DocEntry INT, LineNum INT, ItemCode TEXT, Quantity REAL, ShipToCode TEXT, LineStatus TEXT)",
+                         "INSERT INTO CUFD (TableID, FieldID, AliasID, TypeID) VALUES ('OQUT', 0, 'Ref', 'A')",
+                         "INSERT INTO OQUT VALUES (1, 10, 5, 'N', 'C1', 'Alpha', 'S1', 7, 'VIR', 'R0')",
+                         "INSERT INTO QUT1 VALUES (1, 0, 'PUMP', 2, 'S1', 'C')")
+    End Sub
+
+    <Fact> Sub QuotationSuperUpdate_MovesAQuotationToAnotherPartner()
+        TestCompany.Connect("L13")
+        Quotation()
+        Assert.Equal("2", SBOTools.QuotationSuperUpdate("1", "C2", False, True, , "U_Ref", "R2"))
+        Assert.Equal("C2||0|VIR|R2|5|PUMP|2.0|", SBOTools.GetSelect("SELECT CardCode||'|'||CardName||'|'||SalesPersonCode||'|'||PaymentMethod||'|'||U_Ref||'|'||Series||'|'||ItemCode||'|'||Quantity||'|'||QUT1.ShipToCode FROM OQUT JOIN QUT1 USING (DocEntry) WHERE DocEntry=2"))
+        Assert.Equal("C1|S1", SBOTools.GetSelect("SELECT CardCode||'|'||ShipToCode FROM OQUT WHERE DocEntry=1"))
+        ' Same partner: the quotation itself is updated.
+        Assert.Equal("1", SBOTools.QuotationSuperUpdate("1", "C1", False, False, "S9"))
+        Assert.Equal("S9|2", SBOTools.GetSelect("SELECT ShipToCode||'|'||(SELECT COUNT(*) FROM OQUT) FROM OQUT WHERE DocEntry=1"))
+    End Sub
+
+    <Fact> Sub DuplicateClosedQuotations_CopiesWithoutSalesPersonAndFindsByNumber()
+        TestCompany.Connect("L13B")
+        Quotation()
+        Assert.Equal("2", SBOTools.DuplicateClosedQuotations("1", 8))
+        Assert.Equal("C1|Alpha|0|8|PUMP", SBOTools.GetSelect("SELECT CardCode||'|'||CardName||'|'||SalesPersonCode||'|'||Series||'|'||ItemCode FROM OQUT JOIN QUT1 USING (DocEntry) WHERE DocEntry=2"))
+        Assert.Equal("0", SBOTools.DuplicateClosedQuotations(10))
+        Assert.Equal("", SBOTools.DuplicateClosedQuotations("99"))
+        Assert.Equal("Devis 99 inaccessible.", SBOTools.LastErrorString)
+        Assert.Equal("", SBOTools.QuotationSuperUpdate(99, "C2", False, False))
+        Assert.Equal("Devis N°99 introuvable.", SBOTools.LastErrorString)
+    End Sub
+End Class
