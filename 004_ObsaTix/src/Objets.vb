@@ -188,7 +188,7 @@ Public Module Objets
         Catch ex As Exception
             pErr = ex
         End Try
-        Return GetStr(pDefault, False)
+        Return If(pDefault Is Nothing, "", CStr(pDefault))
     End Function
 
     Private Sub SaveReg(ByVal pRoot As RegistryKey, ByVal pAppName As String, ByVal pSection As String, ByVal pKey As String, ByVal pValue As Object, ByRef pErr As Exception)

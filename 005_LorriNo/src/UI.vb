@@ -353,11 +353,11 @@ Partial Public Class SBOTools
 
                 For Each _xmlNode As XmlNode In _xmlDoc.SelectSingleNode("/Application/forms/action/form/items/action").ChildNodes
                     'Ajustement form Size
-                    If CInt(_xmlNode.Attributes.Item("type").Value) <> SAPbouiCOM.BoFormItemTypes.it_PICTURE Then
+                    If CInt(_xmlNode.Attributes("type").Value) <> SAPbouiCOM.BoFormItemTypes.it_PICTURE Then
                         ' The bottom edge is top + height, e.g. top 300 and height 20 give 320.
                         ' The right edge is left + width in the same way.
-                        _NodeHeight = CInt(_xmlNode.Attributes.Item("top").Value) + CInt(_xmlNode.Attributes.Item("height").Value)
-                        _NodeWidth = CInt(_xmlNode.Attributes.Item("left").Value) + CInt(_xmlNode.Attributes.Item("width").Value)
+                        _NodeHeight = CInt(_xmlNode.Attributes("top").Value) + CInt(_xmlNode.Attributes("height").Value)
+                        _NodeWidth = CInt(_xmlNode.Attributes("left").Value) + CInt(_xmlNode.Attributes("width").Value)
                         If _MaxHeight < _NodeHeight Then _MaxHeight = _NodeHeight
                         If _MaxWidth < _NodeWidth Then _MaxWidth = _NodeWidth
                     End If

@@ -32,7 +32,8 @@ Public Class L10_ReflectionCopyTests
         Assert.True(r.GetByKey("C2"))
         Assert.Equal({"Alpha", "cSupplier", "Lyon", "Z9"}, {r.CardName, r.CardType.ToString, r.Addresses.City, r.UserFields.Fields.Item("U_Zone").Value})
         Assert.Equal("Ann,Bob", SBOTools.GetSelect("SELECT group_concat(Name) FROM OCPR WHERE CardCode='C2'"))
-        Assert.True(SBOTools.CompareSboObjectFromAnother(b1, b2, "BusinessPartners", New ArrayList From {"CardCode"}), SBOTools.LastErrorString)
+        ' The bank account line takes the destination's code.
+        Assert.True(SBOTools.CompareSboObjectFromAnother(b1, b2, "BusinessPartners", New ArrayList From {"CardCode", "BPCode"}))
     End Sub
 
     <Fact> Sub CompareSboObjectFromAnother_MapsLineValuesThroughTheThreeTables()

@@ -2,6 +2,8 @@
 Public Class L11_XmlCopyTests
     <Fact> Sub CopyBusinessPartnerAndCards_GiveUnsavedCopiesOfTheRecords()
         TestCompany.Connect("L11")
+        ' The copy leaves its XML in c:\ (a folder "c:" here).
+        IO.Directory.CreateDirectory("c:")
         TestCompany.Exec("CREATE TABLE OCRD (CardCode TEXT, CardName TEXT, Series INT)", "CREATE TABLE OCPR (CardCode TEXT, Name TEXT)",
                          "INSERT INTO OCRD VALUES ('C1', 'Alpha', 7)", "INSERT INTO OCPR VALUES ('C1', 'Ann'), ('C1', 'Bob')",
                          "CREATE TABLE OINS (insID INT, CustomerCode TEXT, ItemCode TEXT, InternalSerialNum TEXT)", "INSERT INTO OINS VALUES (5, 'C1', 'PUMP', 'SN1')",
@@ -11,6 +13,7 @@ Public Class L11_XmlCopyTests
         Dim b As SAPbobsCOM.BusinessPartners = c.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
         Assert.True(b.GetByKey("C1"))
         Dim nb = SBOTools.CopyBusinessPartner(b)
+        Assert.True(nb IsNot Nothing, SBOTools.LastErrorString)
         Assert.Equal({"C1", "Alpha", "Bob", "0"}, {nb.CardCode, nb.CardName, GetLine(nb.ContactEmployees, 1).Name, nb.Series.ToString})
         nb.CardCode = "C2"
         Assert.Equal(0, nb.Add())

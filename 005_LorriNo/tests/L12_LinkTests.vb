@@ -1,6 +1,8 @@
 ' L12: unlinking and relinking service contracts and equipment cards; the contract counter.
 Public Class L12_LinkTests
     Private Shared Sub Contract()
+        ' The add-on creates the backup collections (UnLinkServiceContract's contract).
+        SBOTools.colBackupLinkServiceContract = New Collection : SBOTools.colBackupLinkCustomerEquipmentCard = New Collection
         TestCompany.Exec("CREATE TABLE OCTR (ContractID INT, CustomerCode TEXT, ContractType TEXT, EndDate TEXT, TerminationDate TEXT)",
                          "CREATE TABLE CTR1 (ContractID INT, Line INT, ItemCode TEXT, ItemName TEXT, ItemGroup INT, InternalSN TEXT, ManufSN TEXT, InsID INT, StartDate TEXT, EndDate TEXT, TerminationDate TEXT)",
                          "INSERT INTO OCTR VALUES (3, 'C1', 'S', '2030-12-31', '2030-12-31')",
@@ -22,6 +24,7 @@ Public Class L12_LinkTests
 
     <Fact> Sub LinkErrors_NameTheirSourceAndMissingContracts()
         TestCompany.Connect("L12B")
+        SBOTools.colBackupLinkServiceContract = New Collection
         ' No CTR1 table: the failure is reported as UnLinkCustomerEquipmentCard's (slip: named UnLinkServiceContract).
         Assert.False(SBOTools.UnLinkCustomerEquipmentCard(5))
         Assert.Equal("UnLinkCustomerEquipmentCard", SBOTools.LastErrorSource)
