@@ -13,8 +13,8 @@ Public Class L17_ExtensionTests
         Assert.True(Runtime.Remoting.RemotingServices.IsTransparentProxy(ext))
         Assert.Equal("LorriNo.Tests|L17|" & dir, ext.ToString)
         Dim hub = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "ZalteRen")
-        Assert.Equal("1.0.3", IO.File.ReadAllText(IO.Path.Combine(hub, "Shared", "LorriNo.Tests", "LorriNo.Tests.ver.xml")))
-        Assert.True(IO.File.Exists(IO.Path.Combine(hub, app, "LorriNo.Tests", "LorriNo.dll")))
+        Assert.Equal("1.0.3", IO.File.ReadAllText(IO.Path.Combine(hub, "Shared", "LorriNo_Tests", "LorriNo.Tests.ver.xml")))
+        Assert.True(IO.File.Exists(IO.Path.Combine(hub, app, "LorriNo_Tests", "LorriNo.dll")))
         IO.Directory.Delete(IO.Path.Combine(hub, app), True)
     End Sub
 End Class
