@@ -20,8 +20,3 @@ Partial Public Class clsEcotaxe
     End Function
 End Class
 
-Partial Public Class LicenseLib
-    Public Shared Sub FrmLicense_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
-        Throw New NotImplementedException("LicenseLib exclu de la compilation")
-    End Sub
-End Class
