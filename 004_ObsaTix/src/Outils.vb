@@ -20,9 +20,19 @@ Public Class ADOTools
 End Class
 
 ''' <summary>Planification d'une tâche : exécutable quand l'intervalle (en minutes) est écoulé depuis la dernière exécution.</summary>
+''' <remarks>La date est sérialisée en ticks : le SoapFormatter de Mono ne relit pas un champ Date.</remarks>
 <Serializable()> Public Class ExecutionProperties
-    Public LastExecution As Date = Date.MinValue
+    Private LastTicks As Long
     Public IntervalMinutes As Integer = 0
+
+    Public Property LastExecution As Date
+        Get
+            Return New Date(LastTicks)
+        End Get
+        Set(ByVal value As Date)
+            LastTicks = value.Ticks
+        End Set
+    End Property
 
     Public ReadOnly Property isExecutable() As Boolean
         Get
