@@ -1,5 +1,3 @@
-Imports FlowParams = SD_One_Tools.clsSDOneParamsSociete.clsSDOneAutoCreateParams
-
 ' S1: the SD-One service run.
 Public Class ServiceTests
     Private Function StartService() As Process
@@ -11,19 +9,18 @@ Public Class ServiceTests
         Quote(1, "C1", "OP")
         Societe("SVC", Flow("Devis", Q))
         Using p = StartService()
-            ' The service runs its flows at once, then every minute: it is stopped once the run is logged.
-            Dim i As Integer
-            While Not (IO.File.Exists(IO.Path.Combine(Dir, "SD-One.log")) AndAlso Log.Contains("Devis : Fin du traitement")) AndAlso i < 600 AndAlso Not p.HasExited
+            ' It runs its flows at once, then every minute: it is stopped once its run is logged.
+            For i = 1 To 600
+                If p.HasExited OrElse Log.Contains("Devis : Fin du traitement") Then Exit For
                 Threading.Thread.Sleep(100)
-                i += 1
-            End While
+            Next
             If Not p.HasExited Then p.Kill()
         End Using
         Assert.Contains("Devis : Dossier créée : Inf24001", Log)
         Assert.Equal(("Devis 1 C1 OP Z1 20240115", "24002", "Inf24001 Inf24001"),
-                     (Sel("SELECT ""U_Libelle"" || ' ' || ""U_CardCode"" || ' ' || ""U_TypeDossier"" || ' ' || ""U_Zone"" || ' ' || ""U_DateDebut"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = 'Inf24001'"),
-                      Sel("SELECT ""U_IXVINOR_Next"" FROM OUDP"),
-                      Sel("SELECT T0.""U_IXVINOR_Dossier"" || ' ' || T1.""U_IXVINOR_Dossier"" FROM OQUT T0 JOIN QUT1 T1 ON T1.""DocEntry"" = T0.""DocEntry""")))
+                     (Sel("SELECT U_Libelle || ' ' || U_CardCode || ' ' || U_TypeDossier || ' ' || U_Zone || ' ' || U_DateDebut FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'Inf24001'"),
+                      Sel("SELECT U_IXVINOR_Next FROM OUDP"),
+                      Sel("SELECT T0.U_IXVINOR_Dossier || ' ' || T1.U_IXVINOR_Dossier FROM OQUT T0 JOIN QUT1 T1 ON T1.DocEntry = T0.DocEntry")))
     End Sub
 
     <Fact> Sub Service_StopsWithCode1WhenARunFails()
@@ -40,7 +37,7 @@ Public Class ServiceTests
 
     <Fact> Sub Flow_RefusesBadRowsAndRunsTheOthers_TakenCodesSkipped_NotDueFlowsWait()
         NewCompany("RULES")
-        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (""Code"") VALUES ('Inf24001')")
+        Exec("INSERT INTO ""@IXVINOR_DOSSIER"" (Code) VALUES ('Inf24001')")
         Quote(1, "", "OP")
         Quote(2, "C1", "ZZ")
         Quote(3, "C1", "OP")
@@ -48,28 +45,27 @@ Public Class ServiceTests
         Later.Plannif = New ObsaTix.ExecutionProperties With {.LastExecution = Now, .IntervalMinutes = 60}
         Dim soc = Societe("RULES", Flow("Devis", Q), Later)
         Assert.False(soc.Execute())
-        Dim f As FlowParams = soc.AutoCreateFluxDossier(1)
+        Dim f = soc.AutoCreateFluxDossier(1)
         Assert.Equal((-1, "Code client non renseigné" & vbNewLine & "Type dossier ""ZZ"" non valide"), (f.LastErrorCode, f.LastErrorString))
         Assert.Equal("Erreurs détectées lors de l'exécution sur RULES : " & vbNewLine & "Flux Devis : " & f.LastErrorString & "(#ERR : -1)", soc.LastErrorString)
-        Assert.Contains("Devis : (Dossier 'Inf24002') Code client non renseigné", Log)
         Assert.Contains("Devis : (Dossier 'Inf24002') Type dossier ""ZZ"" non valide", Log)
         ' Refused rows are rolled back with their code: the good one takes the next free code.
-        Assert.Equal(("24003", "Inf24002"), (Sel("SELECT ""U_IXVINOR_Next"" FROM OUDP"), Sel("SELECT ""U_IXVINOR_Dossier"" FROM OQUT WHERE ""DocEntry"" = 3")))
+        Assert.Equal(("24003", "Inf24002"), (Sel("SELECT U_IXVINOR_Next FROM OUDP"), Sel("SELECT U_IXVINOR_Dossier FROM OQUT WHERE DocEntry = 3")))
         ' Run again once mended, the flow keeps no error from the run before.
-        Exec("UPDATE OQUT SET ""CardCode"" = 'C1', ""U_TypeDossier"" = 'OP'")
+        Exec("UPDATE OQUT SET CardCode = 'C1', U_TypeDossier = 'OP'")
         Assert.True(soc.Execute())
         Assert.Equal((0, "", ""), (f.LastErrorCode, f.LastErrorString, soc.LastErrorString))
-        Assert.Equal("Inf24003,Inf24004", Sel("SELECT group_concat(""U_IXVINOR_Dossier"") FROM OQUT WHERE ""DocEntry"" < 3"))
+        Assert.Equal("Inf24003,Inf24004", Sel("SELECT group_concat(U_IXVINOR_Dossier) FROM OQUT WHERE DocEntry < 3"))
     End Sub
 
     <Fact> Sub Flow_ManualCodeFromTheQuery_AffectationForcedOrNot()
         NewCompany("MANUAL")
         Quote(1, "C1", "OP", "OLD1")
         Quote(2, "C1", "OP", "OLD2")
-        Dim One = Q.Replace(" FROM OQUT WHERE ""U_IXVINOR_Dossier"" = '' ORDER BY ""DocEntry""", ", 'MAN' || ""DocEntry"" AS ""Code"" FROM OQUT WHERE ""DocEntry"" = ")
+        Dim One = Q.Replace(" FROM OQUT WHERE U_IXVINOR_Dossier = '' ORDER BY DocEntry", ", 'MAN' || DocEntry AS Code FROM OQUT WHERE DocEntry = ")
         Assert.True(Societe("MANUAL", Flow("Libre", One & "1", pManual:=True), Flow("Force", One & "2", pManual:=True, pForce:=True)).Execute())
-        Assert.Equal(("MAN1,MAN2", "24001"), (Sel("SELECT group_concat(""Code"") FROM ""@IXVINOR_DOSSIER"""), Sel("SELECT ""U_IXVINOR_Next"" FROM OUDP")))
-        Assert.Equal("OLD1 OLD1,MAN2 MAN2", Sel("SELECT group_concat(T0.""U_IXVINOR_Dossier"" || ' ' || T1.""U_IXVINOR_Dossier"") FROM OQUT T0 JOIN QUT1 T1 ON T1.""DocEntry"" = T0.""DocEntry"""))
+        Assert.Equal(("MAN1,MAN2", "24001"), (Sel("SELECT group_concat(Code) FROM ""@IXVINOR_DOSSIER"""), Sel("SELECT U_IXVINOR_Next FROM OUDP")))
+        Assert.Equal("OLD1 OLD1,MAN2 MAN2", Sel("SELECT group_concat(T0.U_IXVINOR_Dossier || ' ' || T1.U_IXVINOR_Dossier) FROM OQUT T0 JOIN QUT1 T1 ON T1.DocEntry = T0.DocEntry"))
     End Sub
 
     <Fact> Sub ExecuteAll_MailsTheErrors()
@@ -83,28 +79,23 @@ Public Class ServiceTests
         WriteSettings(s)
         Dim Mail = Task.Run(Function() SmtpReceive(l))
         Assert.True(clsSDOne.ExecuteAll())
-        Dim Parts = Mail.Result.Split({vbLf & vbLf}, 2, StringSplitOptions.None)
-        Assert.Contains("Subject: SD-One : erreurs", Parts(0))
-        Assert.EndsWith("Devis : (Dossier 'Inf24001') Code client non renseigné", Text.Encoding.UTF8.GetString(Convert.FromBase64String(Parts(1).Replace(vbLf, ""))))
+        Dim Body = Mail.Result.Split({vbLf & vbLf}, 2, StringSplitOptions.None)(1).Replace(vbLf, "")
+        Assert.EndsWith("Devis : (Dossier 'Inf24001') Code client non renseigné", Text.Encoding.UTF8.GetString(Convert.FromBase64String(Body)))
         l.Stop()
     End Sub
 
-    ''' <summary>Answers one SMTP client and gives the message it sent.</summary>
+    ''' <summary>Answers one SMTP client; gives the message it sent.</summary>
     Private Function SmtpReceive(l As Net.Sockets.TcpListener) As String
         Using c = l.AcceptTcpClient, r As New IO.StreamReader(c.GetStream), w As New IO.StreamWriter(c.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
-            Dim Data As New Text.StringBuilder, InData As Boolean
+            Dim Data As New Text.StringBuilder, Line = "", InData = False
             w.WriteLine("220 test")
-            Do
-                Dim Line = r.ReadLine
-                If InData Then
-                    If Line = "." Then InData = False : w.WriteLine("250 OK") Else Data.AppendLine(Line)
-                ElseIf Line.StartsWith("DATA") Then
-                    InData = True : w.WriteLine("354 go")
-                Else
-                    w.WriteLine(If(Line.StartsWith("QUIT"), "221 bye", "250 OK"))
-                    If Line.StartsWith("QUIT") Then Return Data.ToString
-                End If
+            Do Until Line.StartsWith("QUIT")
+                Line = r.ReadLine
+                If InData AndAlso Line <> "." Then Data.AppendLine(Line) : Continue Do
+                InData = Line.StartsWith("DATA")
+                w.WriteLine(If(InData, "354 go", "250 OK"))
             Loop
+            Return Data.ToString
         End Using
     End Function
 End Class

@@ -11,9 +11,9 @@ Imports FlowParams = SD_One_Tools.clsSDOneParamsSociete.clsSDOneAutoCreateParams
 ''' </summary>
 Public Module SDOneCompany
     Public Dir As String
-    ''' <summary>A flow's query: one job file a quotation still without one.</summary>
-    Public Const Q As String = "SELECT ""DocEntry"", ""ObjType"", ""CardCode"", ""Comments"" AS ""Libelle"", ""U_TypeDossier"" AS ""TypeDossier"", " &
-        "1 AS ""Service"", 'O' AS ""Status"", ""DocDate"" AS ""DateDebut"", 2 AS ""Responsable"", 3 AS ""Commercial"", ""U_Zone"" FROM OQUT WHERE ""U_IXVINOR_Dossier"" = '' ORDER BY ""DocEntry"""
+    ''' <summary>A flow's query: a job file for each quotation still without one.</summary>
+    Public Const Q As String = "SELECT DocEntry, ObjType, CardCode, Comments AS Libelle, U_TypeDossier AS TypeDossier, " &
+        "1 AS Service, 'O' AS Status, DocDate AS DateDebut, 2 AS Responsable, 3 AS Commercial, U_Zone FROM OQUT WHERE U_IXVINOR_Dossier = '' ORDER BY DocEntry"
 
     Sub New()
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", NewDir)
@@ -30,22 +30,22 @@ Public Module SDOneCompany
         WriteSettings(s)
         clsSDOne.InitCnx(pName)
         Dim DossierCols = "Libelle CardCode Contact ContactCode Descriptif Status DateDebut DateFin CodeProjet CodeAdresse Adresse Commercial Responsable Service Retenue DateRetenue TypeDossier FraisInt ActEnCour ActClot AchSto CreateDate CreateUser UpdateDate UpdateUser Zone"
-        Exec("CREATE TABLE OUDP (""Code"" INTEGER, ""Name"" NVARCHAR(20), ""U_IXVINOR_Cpt"" INTEGER, ""U_IXVINOR_Next"" NVARCHAR(5))",
+        Exec("CREATE TABLE OUDP (Code INTEGER, Name, U_IXVINOR_Cpt INTEGER, U_IXVINOR_Next)",
              "INSERT INTO OUDP VALUES (1, 'Informatique', 3, '24001')",
-             "CREATE TABLE OCRD (""CardCode"" NVARCHAR(15), ""CardName"" NVARCHAR(100))",
+             "CREATE TABLE OCRD (CardCode, CardName)",
              "INSERT INTO OCRD VALUES ('C1', 'Client Un')",
-             "CREATE TABLE OCPR (""CntctCode"" INTEGER, ""CardCode"" NVARCHAR(15), ""Name"" NVARCHAR(50))",
+             "CREATE TABLE OCPR (CntctCode INTEGER, CardCode, Name)",
              "INSERT INTO OCPR VALUES (5, 'C1', 'Jean')",
-             "CREATE TABLE ""@IXVINOR_DOSSIERSTATUS"" (""Code"" NVARCHAR(8))",
-             "CREATE TABLE ""@IXVINOR_DOSSIERSTYPE"" (""Code"" NVARCHAR(8))",
+             "CREATE TABLE ""@IXVINOR_DOSSIERSTATUS"" (Code)",
+             "CREATE TABLE ""@IXVINOR_DOSSIERSTYPE"" (Code)",
              "INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" VALUES ('OP')",
-             "CREATE TABLE ""@IXVINOR_DOSSIERZU"" (""U_FieldID"" NVARCHAR(18), ""U_PosX"" INTEGER, ""U_DisplayType"" NVARCHAR(10), ""U_IsReadOnly"" NVARCHAR(1), ""U_IsDisplayed"" NVARCHAR(1))",
+             "CREATE TABLE ""@IXVINOR_DOSSIERZU"" (U_FieldID, U_PosX INTEGER, U_DisplayType, U_IsReadOnly, U_IsDisplayed)",
              "INSERT INTO ""@IXVINOR_DOSSIERZU"" VALUES ('Zone', 1, 'ZU', 'N', 'Y')",
-             "INSERT INTO CUFD (TableID, AliasID, Descr, TypeID, SizeID, ""NotNull"") VALUES ('@IXVINOR_DOSSIER', 'Zone', 'Zone', 'A', 10, 'N')",
-             "CREATE TABLE ""@IXVINOR_DOSSIER"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), " &
+             "INSERT INTO CUFD (TableID, AliasID, TypeID, ""NotNull"") VALUES ('@IXVINOR_DOSSIER', 'Zone', 'A', 'N')",
+             "CREATE TABLE ""@IXVINOR_DOSSIER"" (Code, Name, " &
                 String.Join(", ", DossierCols.Split.Select(Function(c) """U_" & c & """" & If(c.Contains("Date"), " DATETIME", ""))) & ")",
-             "CREATE TABLE OQUT (""DocEntry"" INTEGER, ""ObjType"" NVARCHAR(20), ""CardCode"" NVARCHAR(15), ""DocDate"" DATETIME, ""CntctCode"" INTEGER, ""Comments"", ""U_TypeDossier"", ""U_Zone"", ""U_IXVINOR_Dossier"")",
-             "CREATE TABLE QUT1 (""DocEntry"" INTEGER, ""LineNum"" INTEGER, ""U_IXVINOR_Dossier"")")
+             "CREATE TABLE OQUT (DocEntry INTEGER, ObjType, CardCode, DocDate DATETIME, CntctCode INTEGER, Comments, U_TypeDossier, U_Zone, U_IXVINOR_Dossier)",
+             "CREATE TABLE QUT1 (DocEntry INTEGER, LineNum INTEGER, U_IXVINOR_Dossier)")
         Return s
     End Function
 
@@ -88,6 +88,7 @@ Public Module SDOneCompany
     End Function
 
     Public Function Log() As String
-        Return IO.File.ReadAllText(IO.Path.Combine(Dir, "SD-One.log"))
+        Dim f = IO.Path.Combine(Dir, "SD-One.log")
+        Return If(IO.File.Exists(f), IO.File.ReadAllText(f), "")
     End Function
 End Module
