@@ -136,12 +136,14 @@ Public Module Objets
 #End Region
 
 #Region "Hachage et cryptage"
-    ''' <summary>Empreinte MD5 en hexadécimal, en majuscules si pUpperCase.</summary>
-    Public Function MD5(ByVal pStr As String, Optional ByVal pUpperCase As Boolean = True) As String
+    ''' <summary>Empreinte MD5 en hexadécimal, ou sans pHexa ses 16 octets en caractères ISO-8859-1 (une clé TripleDES).</summary>
+    Public Function MD5(ByVal pStr As String, Optional ByVal pHexa As Boolean = True) As String
         Dim sb As New StringBuilder
         Using h As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create
-            For Each b As Byte In h.ComputeHash(Encoding.UTF8.GetBytes(GetStr(pStr, False)))
-                sb.Append(b.ToString(If(pUpperCase, "X2", "x2")))
+            Dim Hash As Byte() = h.ComputeHash(Encoding.UTF8.GetBytes(GetStr(pStr, False)))
+            If Not pHexa Then Return Encoding.GetEncoding("ISO-8859-1").GetString(Hash)
+            For Each b As Byte In Hash
+                sb.Append(b.ToString("X2"))
             Next
         End Using
         Return sb.ToString

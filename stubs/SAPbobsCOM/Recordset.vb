@@ -97,7 +97,7 @@ Public Class Recordset
             rs.Add(New Xml.Linq.XElement("Row", Names.Select(Function(n, i) New Xml.Linq.XElement(n, Str(r(i))))))
         Next
         x.Add(rs)
-        Return x.ToString
+        Return x.ToString.Replace(" />", "/>")
     End Function
 
     ''' <summary>Integers as Integer when they fit, decimals as Double, NULL as Nothing.</summary>
