@@ -358,7 +358,8 @@ Public Class Cell
     Public Property Specific As Object
 End Class
 
-' A grid shows its data table; rows are not grouped, so every row is a leaf.
+' A grid shows its data table. With CollapseLevel k its rows are grouped on the first k columns:
+' each group has a header row (not a leaf) whose rows show once it is expanded.
 Public Class Grid
     Inherits ItemControl
     Public Property DataTable As DataTable
@@ -399,24 +400,42 @@ Public Class GridRows
     Inherits UIObject
     Friend G As Grid
     Public ReadOnly Property SelectedRows As New SelectedRows
+    Private ReadOnly Exp As New HashSet(Of String)
+    ' The shown rows as paths: a header is its group's keys, a row ends with ChrW(2) and its index.
+    Private Function Shown() As List(Of String)
+        Dim l As New List(Of String)
+        If G.DataTable Is Nothing Then Return l
+        For r = 0 To G.DataTable.R.Count - 1
+            Dim p = "", vis = True
+            For j = 0 To G.CollapseLevel - 1
+                p &= ChrW(1) & CStr(G.DataTable.R(r)(j))
+                If vis AndAlso Not l.Contains(p) Then l.Add(p)
+                vis = vis AndAlso Exp.Contains(p)
+            Next
+            If vis Then l.Add(p & ChrW(1) & ChrW(2) & r)
+        Next
+        Return l
+    End Function
     Public ReadOnly Property Count As Integer
         Get
-            Return If(G.DataTable Is Nothing, 0, G.DataTable.R.Count)
+            Return Shown.Count
         End Get
     End Property
     Public Function IsSelected(RowIndex As Integer) As Boolean
         Return SelectedRows.L.Contains(RowIndex)
     End Function
     Public Function IsLeaf(RowIndex As Integer) As Boolean
-        Return True
+        Return Shown()(RowIndex).Contains(ChrW(2))
     End Function
     Public Function IsExpanded(RowIndex As Integer) As Boolean
-        Return True
+        Return Exp.Contains(Shown()(RowIndex))
     End Function
     Public Sub Expand(RowIndex As Integer)
+        Exp.Add(Shown()(RowIndex))
     End Sub
     Public Function GetParent(RowIndex As Integer) As Integer
-        Return -1
+        Dim l = Shown(), p = l(RowIndex)
+        Return l.IndexOf(p.Substring(0, p.LastIndexOf(ChrW(1))))
     End Function
 End Class
 
