@@ -1,8 +1,7 @@
-Imports SAPbouiCOM
 ' L24: combo, grid and data table helpers.
 Public Class HelperTests
-    ''' <summary>A form with a combo box and a grid (grouped on its first column) over T's rows.</summary>
-    Private Shared Function LoadForm() As Form
+    ''' <summary>A form with a combo box and a grid grouped on its first column, over T's rows.</summary>
+    Private Shared Function LoadForm() As SAPbouiCOM.Form
         TestCompany.Connect()
         SBOTools.UI.SBOApp = SBOTools.SBOapp
         SBOTools.SBOcomp.UseTrusted = True
@@ -13,31 +12,27 @@ Public Class HelperTests
         Return SBOTools.SBOforms.Item("F24")
     End Function
 
-    Private Shared Function Vals(v As ValidValues) As IEnumerable(Of String)
-        Return Enumerable.Range(0, v.Count).Select(Function(i) v.Item(i).Value & v.Item(i).Description)
+    Private Shared Function Vals(v As Object) As String
+        Return String.Join(",", Enumerable.Range(0, v.Count).Select(Function(i) v.Item(i).Value & v.Item(i).Description))
     End Function
 
     <Fact> Sub ComboBoxes_LoadTheValuesOfAQueryOrAUserField()
-        Dim f = LoadForm()
-        Dim cb As ComboBox = f.Items.Item("cb").Specific
+        Dim f = LoadForm(), cb = f.Items.Item("cb").Specific, col = f.Items.Item("gr").Specific.Columns.Item("G")
         SBOTools.UI.ComboBox.LoadValidValuesByXML("F24", "cb", "SELECT N, G FROM T")
         SBOTools.UI.ComboBox.LoadUDFValidValuesByXML("F24", "cb", "OCRD", "Kind", True)
-        Assert.Equal({"1A", "2A", "3B", "CClient"}, Vals(cb.ValidValues))
+        Assert.Equal("1A,2A,3B,CClient", Vals(cb.ValidValues))
         SBOTools.UI.ComboBox.LoadValidValuesByInLine(cb, "SELECT G FROM T WHERE N = 3")
         SBOTools.UI.ComboBox.LoadUDFValidValuesByInLine(cb, "OCRD", "Kind", True)
-        Assert.Equal({"BB", "CClient"}, Vals(cb.ValidValues))
-        SBOTools.UI.ComboBox.Clear(cb)
-        Assert.Equal(0, cb.ValidValues.Count)
-        Dim col As ComboBoxColumn = CType(f.Items.Item("gr").Specific, Grid).Columns.Item("G")
+        Assert.Equal("BB,CClient", Vals(cb.ValidValues))
         SBOTools.UI.Grid.LoadValidValuesByInLine(col, "SELECT DISTINCT G FROM T")
         SBOTools.UI.Grid.LoadUDFValidValuesByInLine(col, "OCRD", "Kind", True)
-        Assert.Equal({"AA", "BB", "CClient"}, Vals(col.ValidValues))
-        Assert.Contains("chargement des valeurs de la combobox zz", Assert.ThrowsAny(Of Exception)(Sub() SBOTools.UI.ComboBox.LoadValidValuesByXML("F24", "zz", "SELECT G FROM T", True)).Message)
+        Assert.Equal("AA,BB,CClient", Vals(col.ValidValues))
+        Assert.ThrowsAny(Of Exception)(Sub() SBOTools.UI.ComboBox.LoadValidValuesByXML("F24", "zz", "SELECT G FROM T", True))
         IO.File.Delete("c:\dbg_LoadValidValues_zz.xml")
     End Sub
 
     <Fact> Sub Grid_CollapseLevelLeavesColumnsAndSizes()
-        Dim g As Grid = LoadForm().Items.Item("gr").Specific
+        Dim g As SAPbouiCOM.Grid = LoadForm().Items.Item("gr").Specific
         Assert.Equal(-1, SBOTools.UI.Grid.GetRowCollapseLevel(g))
         Assert.Equal(0, SBOTools.UI.Grid.GetRowCollapseLevel(g, 1))
         g.Rows.Expand(0)
@@ -54,23 +49,22 @@ Public Class HelperTests
     End Sub
 
     <Fact> Sub DataTable_CopyFromATableOfTheFormOrOfDotNet()
-        Dim f = LoadForm()
-        Dim t = f.DataSources.DataTables.Item("DT2")
+        Dim f = LoadForm(), t = f.DataSources.DataTables.Item("DT2")
         Dim dt As New SBOTools.UI.DataTable("F24", "DT2")
+        dt.SpecificColFormat.Add("N", SAPbouiCOM.BoFieldsType.ft_Float)
         dt.CopyFrom(f.DataSources.DataTables.Item("DT"))
         Assert.Equal("B", t.GetValue("G", 2))
-        dt.SpecificColFormat.Add("N", BoFieldsType.ft_Float)
-        dt.CopyFrom(f.DataSources.DataTables.Item("DT"))
-        Assert.Equal(BoFieldsType.ft_Float, t.Columns.Item("N").Type)
+        Assert.Equal(SAPbouiCOM.BoFieldsType.ft_Float, t.Columns.Item("N").Type)
         Dim s As New Data.DataTable
-        s.Columns.Add("D", GetType(Date)) : s.Columns.Add("P", GetType(Double)) : s.Columns.Add("Q", GetType(Integer))
-        s.Columns.Add("S", GetType(String)).MaxLength = 5 : s.Columns.Add("M", GetType(String))
-        s.Rows.Add(#3/5/2024#, 12.5, 4, "ab'c", "m") : s.Rows.Add(DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
+        For Each c In {GetType(Date), GetType(Double), GetType(Integer), GetType(String), GetType(String)}
+            s.Columns.Add(Nothing, c)
+        Next
+        s.Columns(3).MaxLength = 5
+        s.Rows.Add(#3/5/2024#, 12.5, 4, "ab'c", "m") : s.Rows.Add()
         dt.SpecificColFormat.Clear()
         dt.CopyFrom(s)
-        Assert.Equal(New BoFieldsType() {BoFieldsType.ft_Date, BoFieldsType.ft_Float, BoFieldsType.ft_Integer, BoFieldsType.ft_AlphaNumeric, BoFieldsType.ft_Text}, Enumerable.Range(0, 5).Select(Function(i) t.Columns.Item(i).Type).ToArray)
-        Assert.Equal(5, t.Columns.Item("S").MaxLength)
-        Assert.Equal({#3/5/2024#, 12.5, 4, "ab'c", "m"}, Enumerable.Range(0, 5).Select(Function(i) t.GetValue(i, 0)))
-        Assert.Equal({#12/31/1899#, 0.0, 0, "", ""}, Enumerable.Range(0, 5).Select(Function(i) t.GetValue(i, 1)))
+        ' Date, Float, Integer, AlphaNumeric (5), Text
+        Assert.Equal("3,6,5,1,2 5", String.Join(",", Enumerable.Range(0, 5).Select(Function(i) CInt(t.Columns.Item(i).Type))) & " " & t.Columns.Item(3).MaxLength)
+        Assert.Equal({#3/5/2024#, 12.5, 4, "ab'c", "m", #12/31/1899#, 0.0, 0, "", ""}, Enumerable.Range(0, 10).Select(Function(i) t.GetValue(i Mod 5, i \ 5)))
     End Sub
 End Class

@@ -1,10 +1,8 @@
-Imports SAPbobsCOM
 ' L28: documents saved with corrections.
 Public Class DocumentsTests
-    ''' <summary>A quotation of one line per item, quantity 1 at 10.</summary>
-    Private Shared Function Quote(ParamArray items() As String) As Documents
-        Dim d As Documents = SBOTools.SBOcomp.GetBusinessObject(BoObjectTypes.oQuotations)
-        d.CardCode = "C1"
+    ''' <summary>A quotation with one line per item, quantity 1 at 10.</summary>
+    Private Shared Function Quote(ParamArray items() As String) As SAPbobsCOM.Documents
+        Dim d As SAPbobsCOM.Documents = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
         For i = 0 To items.Length - 1
             If i > 0 Then d.Lines.Add()
             d.Lines.ItemCode = items(i) : d.Lines.Quantity = 1 : d.Lines.UnitPrice = 10
@@ -12,26 +10,32 @@ Public Class DocumentsTests
         Return d
     End Function
 
-    Private Shared Sub CreateTables()
+    Private Shared Function Rows(l As Object, f As Func(Of Object, Object)) As String
+        Return String.Join(",", Enumerable.Range(0, l.Count).Select(Function(i)
+                                                                       l.SetCurrentLine(i)
+                                                                       Return f(l)
+                                                                   End Function))
+    End Function
+
+    Private Shared Sub Connect()
         TestCompany.Connect()
-        TestCompany.Exec("CREATE TABLE OQUT (DocEntry INTEGER, CardCode TEXT, Address TEXT, Address2 TEXT)", "CREATE TABLE QUT1 (DocEntry INTEGER, ItemCode TEXT, Quantity FLOAT, UnitPrice FLOAT)")
+        TestCompany.Exec("CREATE TABLE OQUT (DocEntry INTEGER, Address TEXT)", "CREATE TABLE QUT1 (DocEntry INTEGER, ItemCode TEXT, Quantity FLOAT, UnitPrice FLOAT)")
     End Sub
 
     ' The trigger plays the server putting its own price on the first line it stores.
-    <Fact> Sub Add_PutsBackThePricesTheServerChanged()
-        CreateTables()
-        TestCompany.Exec("CREATE TABLE F (N INTEGER)", "CREATE TRIGGER PriceList AFTER INSERT ON QUT1 WHEN NOT EXISTS (SELECT 1 FROM F) BEGIN UPDATE QUT1 SET UnitPrice = 1 WHERE rowid = NEW.rowid; INSERT INTO F VALUES (1); END")
+    <Fact> Sub AddAndUpdate_PutBackThePricesTheServerChanged()
+        Connect()
+        TestCompany.Exec("CREATE TABLE F (N INTEGER)", "CREATE TRIGGER P AFTER INSERT ON QUT1 WHEN NOT EXISTS (SELECT 1 FROM F) BEGIN UPDATE QUT1 SET UnitPrice = 1 WHERE rowid = NEW.rowid; INSERT INTO F VALUES (1); END")
         Dim d = Quote("A", "B")
         Assert.Equal(0, SBOTools.DI.Documents.Add(d))
-        Assert.False(SBOTools.SBOcomp.InTransaction)
-        Assert.Equal("10", SBOTools.GetSelect("SELECT UnitPrice FROM QUT1 WHERE ItemCode = 'A'"))
-        d.GetByKey(1) : d.Lines.SetCurrentLine(1) : d.Lines.UnitPrice = 12
-        SBOTools.SBOcomp.StartTransaction()
+        Assert.Equal("10", SBOTools.GetSelect("SELECT MIN(UnitPrice) FROM QUT1"))
+        TestCompany.Exec("DELETE FROM F")
+        d.GetByKey(1) : d.Lines.UnitPrice = 12
         Assert.Equal(0, SBOTools.DI.Documents.Update(d))
-        SBOTools.SBOcomp.EndTransaction(BoWfTransOpt.wf_Commit)
-        Assert.Equal("12", SBOTools.GetSelect("SELECT UnitPrice FROM QUT1 WHERE ItemCode = 'B'"))
+        Assert.Equal("12", SBOTools.GetSelect("SELECT UnitPrice FROM QUT1 WHERE ItemCode = 'A'"))
+        Assert.False(SBOTools.SBOcomp.InTransaction)
         Assert.Equal(-1, SBOTools.DI.Documents.Update(Quote("X")))
-        SBOTools.SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
+        SBOTools.SBOcomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
     End Sub
 
     <Fact> Sub CorrigeDocFromSource_KeepsTheSourceLinesAndSpecialLines()
@@ -41,39 +45,29 @@ Public Class DocumentsTests
         s.SpecialLines.AfterLineNumber = 0 : s.SpecialLines.Add() : s.SpecialLines.AfterLineNumber = 1
         d.SpecialLines.AfterLineNumber = 5 : d.SpecialLines.Add() : d.SpecialLines.AfterLineNumber = 5
         Assert.True(SBOTools.DI.Documents.CorrigeDocFromSource(s, d))
-        Assert.Equal({"A1", "B3"}, Enumerable.Range(0, d.Lines.Count).Select(Function(i)
-                                                                                 d.Lines.SetCurrentLine(i)
-                                                                                 Return d.Lines.ItemCode & d.Lines.Quantity
-                                                                             End Function))
-        Assert.Equal({0, 1}, Enumerable.Range(0, 2).Select(Function(i)
-                                                               d.SpecialLines.SetCurrentLine(i)
-                                                               Return d.SpecialLines.AfterLineNumber
-                                                           End Function))
+        Assert.Equal("A1,B3", Rows(d.Lines, Function(x) x.ItemCode & x.Quantity))
+        Assert.Equal("0,1", Rows(d.SpecialLines, Function(x) x.AfterLineNumber))
         Assert.False(SBOTools.DI.Documents.CorrigeDocFromSource(s, d))
     End Sub
 
     <Fact> Sub Documents_LinesAddressesAndTableNames()
-        CreateTables()
+        Connect()
         Dim d = Quote("A", "B", "C")
         SBOTools.DI.Documents.RemoveFisrtLines(d, 2)
-        Assert.Equal("C", d.Lines.ItemCode)
+        Assert.Equal("C", Rows(d.Lines, Function(x) x.ItemCode))
         SBOTools.DI.Documents.ClearLines(d)
-        Assert.Equal(1, d.Lines.Count)
-        Assert.Equal("", d.Lines.ItemCode)
+        Assert.Equal("", Rows(d.Lines, Function(x) x.ItemCode))
         Dim b = Quote("A"), t = Quote("A")
         b.Address = "1 rue A" : b.Address2 = "2 rue B" : b.AddressExtension.ShipToCity = "Paris"
         t.Add() : t.GetByKey(1)
         Assert.Equal(0, SBOTools.DI.Documents.UpdateAdressesfromBaseDocument(b, t))
-        Assert.Equal("1 rue A", SBOTools.GetSelect("SELECT Address FROM OQUT"))
-        Assert.Equal("", t.Address2)
-        Assert.Equal("Paris", t.AddressExtension.ShipToCity)
-        Dim n = Quote("A")
-        n.Address = "1 rue A"
-        Assert.Equal(0, SBOTools.DI.Documents.UpdateAdressesfromBaseDocument(b, n, True, False))
-        Assert.Equal(-1, SBOTools.DI.Documents.UpdateAdressesfromBaseDocument(b, n))
-        Assert.Equal("RDR", SBOTools.DI.Documents.ObjectTypeToTableName(BoObjectTypes.oOrders))
-        Assert.Equal(BoObjectTypes.oInvoices, SBOTools.DI.Documents.TableNameToObjType("INV"))
+        Assert.Equal("1 rue A Paris", SBOTools.GetSelect("SELECT Address FROM OQUT") & t.Address2 & " " & t.AddressExtension.ShipToCity)
+        t = Quote("A") : t.Address = "1 rue A"
+        Assert.Equal(0, SBOTools.DI.Documents.UpdateAdressesfromBaseDocument(b, t, True, False))
+        Assert.Equal(-1, SBOTools.DI.Documents.UpdateAdressesfromBaseDocument(b, t))
+        Assert.Equal("RDR", SBOTools.DI.Documents.ObjectTypeToTableName(SAPbobsCOM.BoObjectTypes.oOrders))
+        Assert.Equal(SAPbobsCOM.BoObjectTypes.oInvoices, SBOTools.DI.Documents.TableNameToObjType("INV"))
         Assert.Equal(-1, CInt(SBOTools.DI.Documents.TableNameToObjType("XYZ")))
-        Assert.Throws(Of KeyNotFoundException)(Sub() SBOTools.DI.Documents.ObjectTypeToTableName(BoObjectTypes.oBusinessPartners))
+        Assert.Throws(Of KeyNotFoundException)(Sub() SBOTools.DI.Documents.ObjectTypeToTableName(SAPbobsCOM.BoObjectTypes.oBusinessPartners))
     End Sub
 End Class

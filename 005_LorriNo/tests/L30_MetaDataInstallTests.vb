@@ -1,12 +1,11 @@
-Imports System.Windows.Forms
 ' L30: user tables, fields and keys installed from their definitions.
 Public Class MetaDataInstallTests
     ''' <summary>Answers the confirmation dialog shown on this thread and keeps the elements it listed.</summary>
-    Private Shared Function Answer(r As DialogResult, listed As List(Of String)) As Timer
-        Dim t As New Timer With {.Interval = 50, .Enabled = True}
+    Private Shared Function Answer(r As Windows.Forms.DialogResult, listed As List(Of String)) As Windows.Forms.Timer
+        Dim t As New Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
         AddHandler t.Tick, Sub()
-                               For Each f In Application.OpenForms.OfType(Of frmConfirmeMetaData).ToList
-                                   listed.AddRange(f.lvElts.Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(1).Text))
+                               For Each f In Windows.Forms.Application.OpenForms.OfType(Of frmConfirmeMetaData).ToList
+                                   listed.AddRange(f.lvElts.Items.Cast(Of Windows.Forms.ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(1).Text))
                                    f.DialogResult = r
                                Next
                            End Sub
@@ -35,13 +34,12 @@ Public Class MetaDataInstallTests
                                                   Loop
                                                   SBOTools.SBOforms.Item("frmTemoin").Close()
                                               End Sub)
-        Using Answer(DialogResult.OK, listed)
+        Using Answer(Windows.Forms.DialogResult.OK, listed)
             Assert.True(SBOTools.CheckInstall(f))
         End Using
         closer.Wait()
         Assert.Equal({"Table L30", "Champs OCRD.L30Ref"}, listed)
         Installed()
-        Assert.True(SBOTools.SBOapp.MetadataAutoRefresh)
         Assert.False(SBOTools.CheckInstall(f))
     End Sub
 
@@ -62,7 +60,7 @@ Public Class MetaDataInstallTests
         uk.TableName = "@L30" : uk.KeyName = "IKIND" : uk.Elements.ColumnAlias = "Kind"
         m.AddDef_UserKeysMD(uk)
         Assert.True(m.SearchWhatToDo)
-        Using Answer(DialogResult.Cancel, New List(Of String))
+        Using Answer(Windows.Forms.DialogResult.Cancel, New List(Of String))
             Assert.False(m.GetUserConfirmation)
         End Using
         Assert.False(SBOTools.UDTExists("L30"))

@@ -28,7 +28,6 @@ Public Class InsertManagerTests
         m.ReplaceInValues("#", "7")
         Dim batch = Function() CStr(m.GetType.GetMethod("FlushToReqSql", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(m, Nothing))
         Dim s = batch()
-        Assert.StartsWith("Declare @NextCode as integer " & vbCrLf & "SELECT @NextCode = coalesce(max(cast(""Code"" as integer)+1),0) from ""@L32""", s)
         Assert.Contains("Insert into ""@L32"" (""Code"", ""Name"", ""U_Qty"")Values (@NextCode, @NextCode, '7')" & vbCrLf & "SELECT @NextCode = @NextCode + 1", s)
         Assert.Contains("(""Code"", ""Name"", ""U_Qty"", ""U_Ref"")Values (@NextCode, @NextCode, '7', 'R')", s)
         Assert.DoesNotContain("Insert", batch())

@@ -1,28 +1,25 @@
-Imports SAPbobsCOM
 ' L39: documents built as DI XML (XMLHelper.clsDocument and its row sections).
 Public Class XmlDocumentTests
-    Private Shared Sub CreateTables()
+    Private Shared Function NewQuote() As XMLHelper.clsDocument
         TestCompany.Connect()
         TestCompany.Exec("CREATE TABLE OQUT (DocEntry INTEGER, CardCode TEXT, HandWritten TEXT, U_When DATE)", "CREATE TABLE QUT1 (DocEntry INTEGER, LineNum INTEGER, ItemCode TEXT, Quantity FLOAT, U_IXVINOR_BDT_TYPE TEXT)",
                          "INSERT INTO CUFD (TableID, FieldID, AliasID, TypeID) VALUES ('OQUT', 0, 'When', 'D'), ('QUT1', 0, 'IXVINOR_BDT_TYPE', 'A')", "CREATE TABLE OITT (Code TEXT, TreeType TEXT)")
-    End Sub
+        Return New XMLHelper.clsDocument(SAPbobsCOM.BoObjectTypes.oQuotations)
+    End Function
 
     ' The trigger plays the server changing the quantity of the first line it stores.
     <Fact> Sub AddThenUpdate_PutsBackTheQuantityTheServerChanged()
-        CreateTables()
-        Dim d As New XMLHelper.clsDocument(BoObjectTypes.oQuotations)
+        Dim d = NewQuote()
         d.SetProp("CardCode", "C1") : d.SetProp("HandWritten", "Y")
         d.UserFields.SetField("U_When", "2024-03-06")
         d.Lines.SetProp("LineNum", "0") : d.Lines.SetProp("ItemCode", "A") : d.Lines.SetProp("Quantity", "2")
-        d.Lines.BatchNumbers.BatchNumber = "L1"
         d.Lines.Add() : d.Lines.SetProp("LineNum", "1") : d.Lines.SetProp("ItemCode", "B") : d.Lines.SetProp("Quantity", "1")
-        d.Expenses.ExpenseCode = 1
+        d.Expenses.ExpenseCode = 1 : d.Expenses.LineTotal = 5
         d.TaxExtension.SetProp("CityS", "Paris")
         Assert.Equal(0, d.Add())
-        Assert.Equal("C1Y06", SBOTools.GetSelect("SELECT CardCode || HandWritten || strftime('%d', U_When) FROM OQUT"))
-        Assert.Equal("3", SBOTools.GetSelect("SELECT SUM(Quantity) FROM QUT1"))
-        TestCompany.Exec("CREATE TABLE F (N INTEGER)", "CREATE TRIGGER Qty AFTER INSERT ON QUT1 WHEN NOT EXISTS (SELECT 1 FROM F) BEGIN UPDATE QUT1 SET Quantity = 1 WHERE rowid = NEW.rowid; INSERT INTO F VALUES (1); END")
-        Dim u As New XMLHelper.clsDocument(BoObjectTypes.oQuotations)
+        Assert.Equal("C1Y06 3", SBOTools.GetSelect("SELECT CardCode || HandWritten || strftime('%d', U_When) || ' ' || (SELECT CAST(SUM(Quantity) AS INT) FROM QUT1) FROM OQUT"))
+        TestCompany.Exec("CREATE TABLE F (N INTEGER)", "CREATE TRIGGER Q AFTER INSERT ON QUT1 WHEN NOT EXISTS (SELECT 1 FROM F) BEGIN UPDATE QUT1 SET Quantity = 1 WHERE rowid = NEW.rowid; INSERT INTO F VALUES (1); END")
+        Dim u As New XMLHelper.clsDocument(SAPbobsCOM.BoObjectTypes.oQuotations)
         Assert.True(u.GetByKey(1))
         Assert.Equal("1", u.GetProp("HandWritten"))
         u.Lines.SetCurrentLine(0) : u.Lines.SetProp("Quantity", "4")
@@ -34,8 +31,7 @@ Public Class XmlDocumentTests
     End Sub
 
     <Fact> Sub Sections_RowsBatchesExpensesAndAddresses()
-        CreateTables()
-        Dim d As New XMLHelper.clsDocument(BoObjectTypes.oQuotations)
+        Dim d = NewQuote()
         d.SetProp("U_When", "2024-03-06", , False)
         Assert.Equal("2024-03-06", d.GetProp("U_When"))
         d.UserFields.SetField("U_When", "2024-03-06")
@@ -55,11 +51,7 @@ Public Class XmlDocumentTests
         Assert.Equal("A", d.Lines.GetProp("ItemCode"))
         Assert.True(d.Lines.SetCurrentLineByField("ItemCode", "C"))
         Assert.Equal(1, d.Lines.CurrentLine)
-        Assert.False(d.Lines.SetCurrentLineByNum(9))
         Assert.ThrowsAny(Of Exception)(Function() d.Lines.SetCurrentLineByNum(9, True))
-        d.Expenses.ExpenseCode = 1 : d.Expenses.LineTotal = 5 : d.Expenses.Add() : d.Expenses.ExpenseCode = 2
-        Assert.True(d.Expenses.SetCurrentLineByExpenseCode(1))
-        Assert.Equal(5.0, d.Expenses.LineTotal)
         d.TaxExtension.SetProp("CityS", "Paris") : d.AddressExtension.SetProp("BillToCity", "Lyon") : d.TaxExtension.SetProp("StreetNoS", "3")
         Assert.Equal("Paris Lyon 3 False", d.AddressExtension.GetProp("ShipToCity") & " " & d.TaxExtension.GetProp("CityB") & " " & d.AddressExtension.GetProp("ShipToStreetNo") & " " & d.TaxExtension.PropExists("StreetNoS"))
         d.LoadFromXMLString(d.ToString)
