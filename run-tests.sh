@@ -10,7 +10,7 @@ rm -rf TestResults && mkdir TestResults
 rc=0
 for dll in */tests/bin/Debug/net48/*.Tests.dll; do
   name=$(basename "$dll" .dll)
-  xvfb-run -a mono "$runner" "$dll" -noshadow -xml "TestResults/$name.xml" || rc=1
+  timeout 1800 xvfb-run -a mono "$runner" "$dll" -noshadow -xml "TestResults/$name.xml" || rc=1
 done
 passed=0; failed=0
 for x in TestResults/*.xml; do
