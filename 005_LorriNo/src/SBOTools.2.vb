@@ -7,6 +7,13 @@ Partial Public Class SBOTools
 
 #Region "Vars SBO Object"
     Private Shared _SBOcomp_Alt As SAPbobsCOM.Company
+
+    ''' <summary>La session DI de l'utilisateur alternatif ouverte par ConnectSboAlt</summary>
+    Public Shared ReadOnly Property SBOcomp_Alt As SAPbobsCOM.Company
+        Get
+            Return _SBOcomp_Alt
+        End Get
+    End Property
 #End Region
 
 #Region "Vars de gestion d'erreur"
@@ -30,6 +37,7 @@ Partial Public Class SBOTools
         ' code; changing pAppName or the product name makes existing rows unreadable.
         pMD5Key = MD5(pCode & "K¨.", False)
 
+        InitAlphaUserTable("IXVINOR_SBOTALTCNXPRM", "Connexion alternative SBOTools", "UserSAP", "PassSAP")
         oRset.DoQuery("Select * from ""@IXVINOR_SBOTALTCNXPRM"" where ""Code""='" & StrClean(pCode) & "'")
         If oRset.EoF Then
             Dim frmConBD As AskSqlCon

@@ -34,23 +34,30 @@ Partial Public Class SBOTools
     ''' Crée si besoin la table IXVINOR_SBOTSQL (login et mot de passe SQL crypté)
     ''' </summary>
     Public Shared Function InitIXVINOR_SBOTSQL() As Boolean
+        Return InitAlphaUserTable("IXVINOR_SBOTSQL", "Connexion SQL SBOTools", "SQLLogin", "SQLPass")
+    End Function
+
+    ''' <summary>
+    ''' Crée si besoin une table utilisateur sans objet et ses champs alphanumériques
+    ''' </summary>
+    Private Shared Function InitAlphaUserTable(pTableName As String, pDescription As String, ParamArray pFields() As String) As Boolean
         Dim ret As Integer
         Dim oUserTablesMD As SAPbobsCOM.UserTablesMD
         Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD
 
-        If UDTExists("IXVINOR_SBOTSQL") Then Return True
+        If UDTExists(pTableName) Then Return True
 
         oUserTablesMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-        oUserTablesMD.TableName = "IXVINOR_SBOTSQL"
-        oUserTablesMD.TableDescription = "Connexion SQL SBOTools"
+        oUserTablesMD.TableName = pTableName
+        oUserTablesMD.TableDescription = pDescription
         oUserTablesMD.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
         ret = oUserTablesMD.Add()
         ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
         If ret <> 0 Then Return False
 
-        For Each sName As String In {"SQLLogin", "SQLPass"}
+        For Each sName As String In pFields
             oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUserFieldsMD.TableName = "IXVINOR_SBOTSQL"
+            oUserFieldsMD.TableName = pTableName
             oUserFieldsMD.Name = sName
             oUserFieldsMD.Description = sName
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
