@@ -51,14 +51,14 @@ Partial Public Class SBOTools
         Dim Pos_X, Pos_Y As Integer
 
 
-        ' A missing saved state defaults to fs_Maximized, which leads to the branch that applies
-        ' position and size. Any other saved state only restores the form and leaves its position
-        ' and size unchanged. The local branch below follows the same rule.
+        ' A saved fs_Maximized maximizes the form. Any other saved state, or none, leads to the
+        ' branch that applies the saved position and size (the defaults when none is saved). The
+        ' local branch below follows the same rule.
         If pLoadFromGlobal Then
 
             'Pour accepter les valeurs fixes dans le registre, Of cours!
-            If Objets.GlobalGetSetting(pAppName, "FormsStates", KeyName, BoFormStateEnum.fs_Maximized) <> BoFormStateEnum.fs_Maximized Then
-                lForm.State = BoFormStateEnum.fs_Restore
+            If Objets.GlobalGetSetting(pAppName, "FormsStates", KeyName, BoFormStateEnum.fs_Restore) = BoFormStateEnum.fs_Maximized Then
+                lForm.State = BoFormStateEnum.fs_Maximized
             Else
 
                 If pCenterByDefault Then
@@ -78,8 +78,8 @@ Partial Public Class SBOTools
         Else
 
 
-            If Objets.LocalGetSetting(pAppName, "FormsStates", KeyName, BoFormStateEnum.fs_Maximized) <> BoFormStateEnum.fs_Maximized Then
-                lForm.State = BoFormStateEnum.fs_Restore
+            If Objets.LocalGetSetting(pAppName, "FormsStates", KeyName, BoFormStateEnum.fs_Restore) = BoFormStateEnum.fs_Maximized Then
+                lForm.State = BoFormStateEnum.fs_Maximized
             Else
 
 
@@ -98,7 +98,7 @@ Partial Public Class SBOTools
             End If
         End If
 
-        ' Runs on every path, including the one that only restores the state.
+        ' Runs on every path, including the one that only maximizes the form.
         SBOTools.UI.Forms.CorrigeFormSize(lForm)
     End Sub
 

@@ -25,6 +25,9 @@ Public Class L14_FormSettingsTests
         Assert.Equal("True,490,412,410,270", String.Join(",", f.Visible, f.Left, f.Top, f.MaxWidth, f.MaxHeight))
         f.Left = 10 : f.Top = 20
         SBOTools.FormSaveSettings(app, "L14F")
+        f.Close()
+        f = SBOTools.LoadFormWithSettings(app, Xml())
+        Assert.Equal("10,20", f.Left & "," & f.Top)
         Dim x = Xml()
         SBOTools.FormXMLLoadSettings(app, x)
         SBOTools.FormXMLSetVisible(x, False)
@@ -50,10 +53,12 @@ Public Class L14_FormSettingsTests
         Dim x = Xml()
         SBOTools.FormXMLLoadSettings(app, x, True, True, "K")
         Assert.Equal("7,412", Attr(x, "left", "top"))
-        ' A form saved in a non-maximized state is restored.
+        ' A form saved maximized opens maximized.
         f.State = SAPbouiCOM.BoFormStateEnum.fs_Maximized
+        SBOTools.FormSaveSettings(app, "L14F")
+        f.State = SAPbouiCOM.BoFormStateEnum.fs_Restore
         SBOTools.FormLoadSettings(app, "L14F")
-        Assert.Equal(SAPbouiCOM.BoFormStateEnum.fs_Restore, f.State)
+        Assert.Equal(SAPbouiCOM.BoFormStateEnum.fs_Maximized, f.State)
         ' Each load of a form file gets a new UID, and items past the client area raise its limits.
         Dim u1 = SBOTools.UI.Forms.LoadFromXML("frmSelect.srf"), u2 = SBOTools.UI.Forms.LoadFromXML("frmSelect.srf")
         Assert.NotEqual(u1, u2)
