@@ -12,12 +12,15 @@ Public Class L12_LinkTests
     <Fact> Sub UnLinkThenReLinkCustomerEquipmentCard_RestoresItsContracts()
         TestCompany.Connect("L12")
         Contract()
-        TestCompany.Exec("CREATE TABLE ONNM (ObjectCode TEXT, AutoKey INT)", "INSERT INTO ONNM VALUES ('190', 1)")
+        TestCompany.Exec("CREATE TABLE ONNM (ObjectCode TEXT, AutoKey INT)", "INSERT INTO ONNM VALUES ('190', 1)",
+                         "INSERT INTO CTR1 VALUES (3, 2, 'VALVE', 'Valve', 0, 'SN2', 'M2', 6, '2024-01-01', '2025-12-31', '2025-12-31')")
         SBOTools.oItemGroupsDeLink = 104
         Assert.True(SBOTools.UnLinkCustomerEquipmentCard(5), SBOTools.LastErrorString)
         Assert.Equal("I|104||", SBOTools.GetSelect("SELECT ContractType||'|'||ItemGroup||'|'||IFNULL(InternalSN,'')||'|'||IFNULL(ItemCode,'') FROM OCTR JOIN CTR1 USING (ContractID)"))
         Assert.True(SBOTools.ReLinkCustomerEquipmentCard(5), SBOTools.LastErrorString)
         Assert.Equal("S|0|SN1|M1|PUMP|2025-12-31", SBOTools.GetSelect("SELECT ContractType||'|'||ItemGroup||'|'||InternalSN||'|'||ManufSN||'|'||ItemCode||'|'||substr(CTR1.EndDate,1,10) FROM OCTR JOIN CTR1 USING (ContractID)"))
+        ' The two lines come back, no more.
+        Assert.Equal("1:SN1,2:SN2", SBOTools.GetSelect("SELECT group_concat(Line||':'||InternalSN) FROM (SELECT * FROM CTR1 ORDER BY Line)"))
         Assert.True(SBOTools.CorrectServiceContractNextKey())
         Assert.Equal("4", SBOTools.GetSelect("SELECT AutoKey FROM ONNM"))
     End Sub

@@ -24,7 +24,8 @@ Public Class L13_QuotationTests
         Quotation()
         Assert.Equal("2", SBOTools.DuplicateClosedQuotations("1", 8))
         Assert.Equal("C1|Alpha|0|8|PUMP", SBOTools.GetSelect("SELECT CardCode||'|'||CardName||'|'||SalesPersonCode||'|'||Series||'|'||ItemCode FROM OQUT JOIN QUT1 USING (DocEntry) WHERE DocEntry=2"))
-        Assert.Equal("0", SBOTools.DuplicateClosedQuotations(10))
+        ' Not handwritten: the copies are numbered next in the table.
+        Assert.Equal("12", SBOTools.DuplicateClosedQuotations(10))
         Assert.Equal("", SBOTools.DuplicateClosedQuotations("99"))
         Assert.Equal("Devis 99 inaccessible.", SBOTools.LastErrorString)
         Assert.Equal("", SBOTools.QuotationSuperUpdate(99, "C2", False, False))

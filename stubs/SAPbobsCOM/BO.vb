@@ -14,6 +14,8 @@ Public MustInherit Class BO
     Friend Keys As String() = {}
     Friend AutoKey As Boolean
     Friend Link As String = ""
+    ''' <summary>Lines: the table's line number column, kept as read; new lines get the next number.</summary>
+    Friend LineCol As String = ""
     Friend Map As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Friend Udf As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     Friend UdfNames As New List(Of String), UdfTypes As New List(Of BoFieldTypes), UdfDefaults As New List(Of String)
@@ -102,7 +104,7 @@ Public MustInherit Class BO
         For Each p In Props()
             If d.ContainsKey(p.Name) Then SetP(p, d(p.Name))
         Next
-        For Each k In d.Keys.Where(Function(n) n.StartsWith("U_", StringComparison.OrdinalIgnoreCase))
+        For Each k In d.Keys.Where(Function(n) n.StartsWith("U_", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(n, LineCol, StringComparison.OrdinalIgnoreCase))
             Udf(k) = UdfConv(k, d(k))
         Next
     End Sub
@@ -221,11 +223,13 @@ Public MustInherit Class BO
         For Each l In LineSets()
             Comp.Exec("DELETE FROM """ & l.Tbl & """ WHERE """ & l.Link & """=@p0", KeyValue)
             Dim cur = l.Cur
+            Dim lastLine = If(l.LineCol = "", 0, l.Rows.Max(Function(r) If(r.ContainsKey(l.LineCol), CInt(r(l.LineCol)), 0)))
             For i = 0 To l.Count - 1
                 l.SetCurrentLine(i)
                 If l.Filled Then
                     Dim d = l.ToCols
                     d(l.Link) = KeyValue()
+                    If l.LineCol <> "" AndAlso Not d.ContainsKey(l.LineCol) Then lastLine += 1 : d(l.LineCol) = lastLine
                     l.Insert(d)
                 End If
             Next

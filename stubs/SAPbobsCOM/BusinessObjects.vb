@@ -73,6 +73,12 @@ Public Class Documents
     Public ReadOnly Property TaxExtension As New TaxExtension Implements IDocuments.TaxExtension
     Public ReadOnly Property AddressExtension As New AddressExtension Implements IDocuments.AddressExtension
 
+    ''' <summary>A document added without a number (DocNum 0) gets the next one of its table.</summary>
+    Public Overrides Function Add() As Integer
+        If DocNum = 0 Then DocNum = CInt(If(Comp.Scalar("SELECT MAX(DocNum) FROM """ & Tbl & """", True), 0)) + 1
+        Return MyBase.Add()
+    End Function
+
     ''' <summary>Marks the stored document as canceled (column CANCELED = 'Y').</summary>
     Public Function Cancel() As Integer
         Return Run(Sub() Comp.Exec("UPDATE """ & Tbl & """ SET CANCELED='Y' WHERE DocEntry=@p0", DocEntry))
@@ -623,6 +629,7 @@ Public Class ServiceContracts
         AutoKey = True
         Lines.Tbl = "CTR1"
         Lines.Link = "ContractID"
+        Lines.LineCol = "Line"
     End Sub
 
     Public Property ContractID As Integer Implements IServiceContracts.ContractID
