@@ -64,6 +64,7 @@ Public Class L05_FormValuesTests
         Assert.True(DBSourceExists("F1", " ocrd") And Not DBSourceExists("F1", "OITM") And Not DBSourceExists("F2", "OCRD"))
         SBOforms.Item("F1").Mode = SAPbouiCOM.BoFormMode.fm_VIEW_MODE
         SetValEditText("F1", "8", "42")
+        TestCompany.Exec("CREATE TABLE OCRD (CardCode)") ' find mode reads the form's DB data source
         ReLoadForm("F1")
         Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, SBOforms.Item("F1").Mode)
         Assert.Equal("42", GetValEditText("F1", "8"))

@@ -23,6 +23,22 @@ Public Class Connection
     End Function
 End Class
 
+' A command: the values of Parameters take the places of the "?" marks of CommandText, in order.
+Public Class Command
+    Public ActiveConnection As Connection
+    Public CommandText As String
+
+    Public Function Execute(Optional ByRef RecordsAffected As Object = Nothing, Optional ByRef Parameters As Object = Nothing, Optional Options As Integer = -1) As Recordset
+        Using c As New SqliteCommand(CommandText, ActiveConnection.Db)
+            For Each v In If(Parameters, New Object() {})
+                c.Parameters.Add(New SqliteParameter With {.Value = v})
+            Next
+            RecordsAffected = c.ExecuteNonQuery()
+        End Using
+        Return New Recordset
+    End Function
+End Class
+
 Public Class Recordset
     Public Source As String
     Public RecordCount As Integer

@@ -106,15 +106,19 @@ Public Class Application
     Public Event FormDataEvent(ByRef BusinessObjectInfo As BusinessObjectInfo, ByRef BubbleEvent As Boolean)
     Public Event RightClickEvent(ByRef eventInfo As ContextMenuInfo, ByRef BubbleEvent As Boolean)
 
-    ' Raises one event; returns BubbleEvent. Item and form data events pass the event filters.
+    ' Raises one event; returns BubbleEvent. Item, right-click and form data events pass the event filters.
     Friend Function Fire(e As EvInfo) As Boolean
         Dim b = True
         If TypeOf e Is MenuEvent Then
             RaiseEvent MenuEvent(e, b)
-        ElseIf TypeOf e Is ContextMenuInfo Then
-            RaiseEvent RightClickEvent(e, b)
         ElseIf Filters Is Nothing OrElse Filters.Count = 0 OrElse Filters.L.Any(Function(f) (f.EventType = e.EventType OrElse f.EventType = BoEventTypes.et_ALL_EVENTS) AndAlso (f.Count = 0 OrElse f.L.Any(Function(x) x.StringValue = e.FormTypeEx))) Then
-            If TypeOf e Is ItemEvent Then RaiseEvent ItemEvent(e.FormUID, e, b) Else RaiseEvent FormDataEvent(e, b)
+            If TypeOf e Is ItemEvent Then
+                RaiseEvent ItemEvent(e.FormUID, e, b)
+            ElseIf TypeOf e Is ContextMenuInfo Then
+                RaiseEvent RightClickEvent(e, b)
+            Else
+                RaiseEvent FormDataEvent(e, b)
+            End If
         End If
         Return b
     End Function

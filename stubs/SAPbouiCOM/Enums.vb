@@ -21,6 +21,7 @@ Public Enum BoEventTypes
     et_PICKER_CLICKED
     et_CHOOSE_FROM_LIST
     et_FORM_DATA_LOAD
+    et_RIGHT_CLICK
 End Enum
 Public Enum BoMessageTime
     bmt_Short

@@ -168,24 +168,37 @@ Public Class Item
                 Specific.ValidValues.Add(v.@value, v.@description)
             Next
             For Each c In s.<columns>.<action>.<column>
-                CType(Specific, Matrix).Columns.L.Add(New Column With {.It = Me, .UniqueID = c.@uid})
+                Dim col As New Column With {.It = Me, .UniqueID = c.@uid}
+                For Each d In c.<databind>
+                    col.DataBind.SetBound(d.@databound = "1", If(d.@table, ""), If(d.@alias, ""))
+                Next
+                CType(Specific, Matrix).Columns.L.Add(col)
             Next
         Next
     End Sub
 
     ' Raises click (and item pressed for a button); item "1" pressed in find mode loads the form's
-    ' data (form data load event) and puts the form in OK mode. RightClick raises the right-click event.
-    Public Sub Click(Optional RightClick As Boolean = False)
+    ' data (form data load event, DBDataSources.Search) and puts the form in OK mode. RightClick raises
+    ' the right-click event (on the cell ColUID, Row of a matrix); the entry Choose of the context
+    ' menu (1280) is chosen before its after-event.
+    Public Sub Click(Optional RightClick As Boolean = False, Optional ColUID As String = "", Optional Row As Integer = -1, Optional Choose As String = "")
         If Not Enabled Then Return
         Dim f = Form, a = Form.App, m = Form.Mode
         If RightClick Then
-            a.Pair(f.Ev(Of ContextMenuInfo)(0, UniqueID))
+            Dim e = f.Ev(Of ContextMenuInfo)(BoEventTypes.et_RIGHT_CLICK, UniqueID)
+            e.ColUID = ColUID : e.Row = Row
+            a.Pair(e, Sub() If Choose <> "" Then a.Menus.Item("1280").SubMenus.Item(Choose).Activate())
             Return
         End If
         f.ActiveItem = UniqueID
         If Not a.Pair(f.Ev(Of ItemEvent)(BoEventTypes.et_CLICK, UniqueID)) Then Return
         If Type = BoFormItemTypes.it_BUTTON AndAlso Not a.Pair(f.Ev(Of ItemEvent)(BoEventTypes.et_ITEM_PRESSED, UniqueID)) Then Return
-        If UniqueID = "1" AndAlso m = BoFormMode.fm_FIND_MODE Then a.Pair(f.Ev(Of BusinessObjectInfo)(BoEventTypes.et_FORM_DATA_LOAD), Sub() f.Mode = BoFormMode.fm_OK_MODE)
+        If UniqueID = "1" AndAlso m = BoFormMode.fm_FIND_MODE Then
+            a.Pair(f.Ev(Of BusinessObjectInfo)(BoEventTypes.et_FORM_DATA_LOAD), Sub()
+                                                                                     f.DataSources.DBDataSources.Search(f)
+                                                                                     f.Mode = BoFormMode.fm_OK_MODE
+                                                                                 End Sub)
+        End If
     End Sub
 End Class
 
@@ -340,6 +353,7 @@ Public Class Column
     Inherits UIObject
     Friend It As Item
     Public Property UniqueID As String
+    Public ReadOnly Property DataBind As New DataBind
     Private ReadOnly C As New Dictionary(Of Integer, Cell)
     Public ReadOnly Property Cells As Column
         Get
@@ -497,11 +511,33 @@ Public Class DBDataSources
     Sub New()
         KeyName = "TableName"
     End Sub
+    ' Find mode: the first data source takes the first row of its table matching the values typed
+    ' in the items bound to it; the others (a document's lines) take the rows of its DocEntry.
+    Friend Sub Search(f As Form)
+        If L.Count = 0 Then Return
+        Dim c = f.App.Company.GetDICompany(), h = L(0), w = "", a As New List(Of Object)
+        For Each i In f.Items.L
+            Dim s As ItemControl = i.Specific
+            If s.DataBind.TableName = h.TableName AndAlso s.Value <> "" Then
+                w &= " AND """ & s.DataBind.Alias & """=@p" & a.Count
+                a.Add(s.Value)
+            End If
+        Next
+        h.R = c.Rows("SELECT * FROM """ & h.TableName & """ WHERE 1=1" & w & " LIMIT 1", a.ToArray)
+        For Each d In L.Skip(1)
+            d.R = c.Rows("SELECT * FROM """ & d.TableName & """ WHERE DocEntry=@p0", h.GetValue("DocEntry", 0))
+        Next
+    End Sub
 End Class
 
 Public Class DBDataSource
     Inherits UIObject
     Public Property TableName As String
+    Friend R As New List(Of Dictionary(Of String, Object))
+    ' The field's value in the row RecordNumber, as text.
+    Public Function GetValue(Index As Object, RecordNumber As Integer) As String
+        Return Convert.ToString(R(RecordNumber)(Index), Globalization.CultureInfo.InvariantCulture)
+    End Function
 End Class
 
 Public Class DataTables
