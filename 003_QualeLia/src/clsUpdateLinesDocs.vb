@@ -367,4 +367,142 @@ Public Class clsUpdateLinesDocs
         End If
     End Sub
 
+#Region "Démarrage et événements"
+    'Ligne du clic droit, puis ligne ouverte dans SYMETIX_frmupdl : table (ex. RDR), DocEntry, LineNum, ObjType, champ
+    Dim LigneClic() As String = Nothing
+    Dim LigneMaj() As String = Nothing
+
+    Public Overrides Sub init(ByVal pApp As SAPbouiCOM.Application, ByVal pComp As SAPbobsCOM.Company)
+        MyBase.init(pApp, pComp)
+
+        'Création de la table SYMETIX_DIMAJ_DOCL et de son champ FormType (types de formulaires des documents)
+        If Not UDTExists("SYMETIX_DIMAJ_DOCL") Then
+            Dim oUserTablesMD As SAPbobsCOM.UserTablesMD = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+            oUserTablesMD.TableName = "SYMETIX_DIMAJ_DOCL"
+            oUserTablesMD.TableDescription = "MAJ lignes de documents"
+            oUserTablesMD.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+            If oUserTablesMD.Add <> 0 Then Throw New Exception("Impossible de créer la table SYMETIX_DIMAJ_DOCL : " & sbocomp.GetLastErrorDescription)
+            ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
+        End If
+        If Not UDFExists("@SYMETIX_DIMAJ_DOCL", "FormType") Then
+            UpdateCollTypeDocument()
+            Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            oUserFieldsMD.TableName = "SYMETIX_DIMAJ_DOCL"
+            oUserFieldsMD.Name = "FormType"
+            oUserFieldsMD.Description = "Type de formulaire"
+            oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+            oUserFieldsMD.Size = 20
+            For i As Integer = 1 To collTypeDocument.Count
+                If i > 1 Then oUserFieldsMD.ValidValues.Add()
+                oUserFieldsMD.ValidValues.Value = collTypeDocument(i).Value
+                oUserFieldsMD.ValidValues.Description = collTypeDocument(i).Description
+            Next
+            If oUserFieldsMD.Add <> 0 Then Throw New Exception("Impossible de créer le champ 'FormType' pour la table 'SYMETIX_DIMAJ_DOCL' : " & sbocomp.GetLastErrorDescription)
+            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
+        End If
+
+        'Filtres d'événements, en gardant ceux déjà posés
+        Dim oFilters As SAPbouiCOM.EventFilters = sboapp.GetFilter
+        DefineRightClick_AndDataLoadFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_RIGHT_CLICK))
+        DefineRightClick_AndDataLoadFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD))
+        DefineItemPressedFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED))
+        DefineFormCloseFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_FORM_CLOSE))
+        sboapp.SetFilter(oFilters)
+
+        AddHandler sboapp.RightClickEvent, AddressOf sboapp_RightClickEvent
+        AddHandler sboapp.MenuEvent, AddressOf sboapp_MenuEvent
+        AddHandler sboapp.ItemEvent, AddressOf sboapp_ItemEvent
+    End Sub
+
+    Private Function EventFilter(ByVal pFilters As SAPbouiCOM.EventFilters, ByVal pType As SAPbouiCOM.BoEventTypes) As SAPbouiCOM.EventFilter
+        For i As Integer = 0 To pFilters.Count - 1
+            If pFilters.Item(i).EventType = pType Then Return pFilters.Item(i)
+        Next
+        Return pFilters.Add(pType)
+    End Function
+
+    'Clic droit sur une cellule des lignes d'un document : entrée de menu SYMETIX_UPDL, retirée après le clic
+    Private Sub sboapp_RightClickEvent(ByRef eventInfo As SAPbouiCOM.ContextMenuInfo, ByRef BubbleEvent As Boolean)
+        Try
+            If eventInfo.BeforeAction Then
+                LigneClic = Nothing
+                Dim oForm As SAPbouiCOM.Form = sboapp.Forms.Item(eventInfo.FormUID)
+                If eventInfo.Row > 0 AndAlso oForm.Items.Item(eventInfo.ItemUID).Type = SAPbouiCOM.BoFormItemTypes.it_MATRIX Then
+                    Dim oMatrix As SAPbouiCOM.Matrix = oForm.Items.Item(eventInfo.ItemUID).Specific
+                    Dim oBind As SAPbouiCOM.DataBind = oMatrix.Columns.Item(eventInfo.ColUID).DataBind
+                    If oBind.TableName <> "" Then
+                        Dim oDS As SAPbouiCOM.DBDataSource = oForm.DataSources.DBDataSources.Item(oBind.TableName)
+                        LigneClic = {oBind.TableName.Substring(0, oBind.TableName.Length - 1), oDS.GetValue("DocEntry", eventInfo.Row - 1).Trim, oDS.GetValue("LineNum", eventInfo.Row - 1).Trim, oDS.GetValue("ObjType", eventInfo.Row - 1).Trim, oBind.Alias}
+                        Dim oParams As SAPbouiCOM.MenuCreationParams = sboapp.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_MenuCreationParams)
+                        oParams.UniqueID = "SYMETIX_UPDL"
+                        oParams.String = "Mettre à jour la ligne et ses liens"
+                        oParams.Type = SAPbouiCOM.BoMenuType.mt_STRING
+                        oParams.Image = logoPath
+                        sboapp.Menus.Item("1280").SubMenus.AddEx(oParams)
+                    End If
+                End If
+            ElseIf sboapp.Menus.Exists("SYMETIX_UPDL") Then
+                sboapp.Menus.RemoveEx("SYMETIX_UPDL")
+            End If
+        Catch ex As Exception
+            sboapp.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
+    End Sub
+
+    'Entrée SYMETIX_UPDL : ouvre SYMETIX_frmupdl pour la ligne du clic droit
+    Private Sub sboapp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+        Try
+            If pVal.BeforeAction AndAlso pVal.MenuUID = "SYMETIX_UPDL" Then
+                LigneMaj = LigneClic
+                Using sr As New StreamReader(GetType(clsUpdateLinesDocs).Assembly.GetManifestResourceStream("SYMETIX_frmupdl.srf"))
+                    sboapp.LoadBatchActions(sr.ReadToEnd)
+                End Using
+                sboapp.Forms.Item("SYMETIX_frmupdl").Items.Item("lChamp").Specific.Caption = LigneMaj(4)
+            End If
+        Catch ex As Exception
+            sboapp.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
+    End Sub
+
+    'OK : mise à jour de la ligne et de ses liens ; OK, Annuler ou fermeture : la ligne est oubliée
+    Private Sub sboapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+        If pVal.FormTypeEx <> "SYMETIX_frmupdl" OrElse pVal.BeforeAction Then Exit Sub
+        If pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then
+            LigneMaj = Nothing
+        ElseIf pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso (pVal.ItemUID = "1" OrElse pVal.ItemUID = "2") Then
+            If pVal.ItemUID = "1" Then UpdateLine(sboapp.Forms.Item(FormUID).Items.Item("tValeur").Specific.Value)
+            sboapp.Forms.Item(FormUID).Close()
+        End If
+    End Sub
+
+    Private Sub UpdateLine(ByVal pValeur As String)
+        Try
+            'La ligne elle-même : valeur passée en paramètre
+            SBOTools.ADO.VerifCnx()
+            Dim cmd As New ADODB.Command
+            cmd.ActiveConnection = SBOTools.ADO.ADOcnSBO
+            cmd.CommandText = "Update """ & LigneMaj(0) & "1"" set """ & LigneMaj(4) & """=? where ""DocEntry""=? and ""LineNum""=?"
+            cmd.Execute(Nothing, New Object() {pValeur, LigneMaj(1), LigneMaj(2)})
+
+            'Les lignes de base et cibles : valeur en littéral SQL
+            Dim fieldValue As String = "'" & ObsaTix.Objets.StrClean(pValeur, False) & "'"
+            Dim Aborded As New Hashtable
+            InitDocUpdated()
+            AddUpdatedDoc(LigneMaj(3), LigneMaj(1))
+            UpdateBases(LigneMaj(0), LigneMaj(4), fieldValue, LigneMaj(1), LigneMaj(2), Aborded)
+            If Aborded.Count > 0 Then
+                Dim Msg As String = "Lignes non mises à jour (quantité différente) :"
+                For i As Integer = 0 To Aborded.Count - 1
+                    Msg &= vbCrLf & Aborded(i)
+                Next
+                sboapp.MessageBox(Msg)
+            End If
+            UpdateTargets(LigneMaj(0), LigneMaj(4), fieldValue, LigneMaj(1), LigneMaj(2))
+            If CommitUpdatedDoc() Then sboapp.StatusBar.SetText("Lignes mises à jour", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+        Catch ex As Exception
+            sboapp.StatusBar.SetText("Echec lors de la mise à jour des lignes : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
+    End Sub
+#End Region
+
 End Class
