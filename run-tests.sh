@@ -5,12 +5,15 @@ set -uo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build All.slnx -nologo -v q || exit 1
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+runner=$(dirname ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 rm -rf TestResults && mkdir TestResults
 rc=0
+# The runner runs from each test folder, in the process's own domain: unloading a test domain
+# under Mono now and then hangs in the aborted timer thread.
 for dll in */tests/bin/Debug/net48/*.Tests.dll; do
   name=$(basename "$dll" .dll)
-  timeout 1800 xvfb-run -a mono "$runner" "$dll" -noshadow -xml "TestResults/$name.xml" || rc=1
+  cp "$runner"/* "$(dirname "$dll")"/
+  timeout 1800 xvfb-run -a mono "$(dirname "$dll")/xunit.console.exe" "$dll" -noshadow -appdomains denied -xml "TestResults/$name.xml" || rc=1
 done
 passed=0; failed=0
 for x in TestResults/*.xml; do
