@@ -54,25 +54,29 @@ Public Class Q1_LoadExtensionTests
         Dim Said As New StringWriter, Out = Console.Out
         Console.SetOut(Said)
 
-        ' Right-click on line 2, the menu entry, a new value, OK.
-        Dln.Items.Item("38").Click(True, "163", 2, "SYMETIX_UPDL")
-        Dim Upd = SBOTools.SBOapp.Forms.Item("SYMETIX_frmupdl")
-        Assert.Equal("FreeTxt", Upd.Items.Item("lChamp").Specific.Caption)
-        Upd.Items.Item("tValeur").Specific.Value = "L'urgent"
-        Upd.Items.Item("1").Click()
-        Assert.Equal(",,,L'urgent,,L'urgent,,L'urgent", Values())
-        Assert.Contains("Devis client n° 101(Ligne 2)", Said.ToString) ' quantity 8, not 5: listed and left alone
+        ' Right-click on a line, the menu entry, a new value, then OK or Cancel.
+        Dim Change = Sub(Row As Integer, Value As String, Button As String)
+                         Dln.Items.Item("38").Click(True, "163", Row, "SYMETIX_UPDL")
+                         Dim Upd = SBOTools.SBOapp.Forms.Item("SYMETIX_frmupdl")
+                         Assert.Equal("FreeTxt", Upd.Items.Item("lChamp").Specific.Caption)
+                         Upd.Items.Item("tValeur").Specific.Value = Value
+                         Upd.Items.Item(Button).Click()
+                     End Sub
+        ' Line 1: the lines it comes from and the line made from it have its quantity and take the value.
+        Change(1, "Urgent", "1")
+        Assert.Equal("Urgent,,Urgent,,Urgent,,Urgent,", Values())
+        ' Line 2: the quotation's line has another quantity (8, not 5): listed and left alone.
+        Change(2, "L'urgent", "1")
+        Assert.Equal("Urgent,,Urgent,L'urgent,Urgent,L'urgent,Urgent,L'urgent", Values())
+        Assert.Contains("Devis client n° 101(Ligne 2)", Said.ToString)
         Assert.Contains("""EXEC""", Said.ToString) ' CommitUpdatedDoc's procedure: SQL Server only
         Assert.Equal(1, SBOTools.SBOapp.Forms.Count)
         Assert.False(SBOTools.SBOapp.Menus.Exists("SYMETIX_UPDL"))
 
         ' Cancel changes nothing.
-        Dln.Items.Item("38").Click(True, "163", 1, "SYMETIX_UPDL")
-        Upd = SBOTools.SBOapp.Forms.Item("SYMETIX_frmupdl")
-        Upd.Items.Item("tValeur").Specific.Value = "Autre"
-        Upd.Items.Item("2").Click()
+        Change(1, "Autre", "2")
         Console.SetOut(Out)
-        Assert.Equal(",,,L'urgent,,L'urgent,,L'urgent", Values())
+        Assert.Equal("Urgent,,Urgent,L'urgent,Urgent,L'urgent,Urgent,L'urgent", Values())
         Assert.Equal(1, SBOTools.SBOapp.Forms.Count)
     End Sub
 End Class
