@@ -403,23 +403,16 @@ Public Class clsUpdateLinesDocs
 
         'Filtres d'événements, en gardant ceux déjà posés
         Dim oFilters As SAPbouiCOM.EventFilters = sboapp.GetFilter
-        DefineRightClick_AndDataLoadFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_RIGHT_CLICK))
-        DefineRightClick_AndDataLoadFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD))
-        DefineItemPressedFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED))
-        DefineFormCloseFilter(EventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_FORM_CLOSE))
+        DefineRightClick_AndDataLoadFilter(GetEventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_RIGHT_CLICK))
+        DefineRightClick_AndDataLoadFilter(GetEventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD))
+        DefineItemPressedFilter(GetEventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED))
+        DefineFormCloseFilter(GetEventFilter(oFilters, SAPbouiCOM.BoEventTypes.et_FORM_CLOSE))
         sboapp.SetFilter(oFilters)
 
         AddHandler sboapp.RightClickEvent, AddressOf sboapp_RightClickEvent
         AddHandler sboapp.MenuEvent, AddressOf sboapp_MenuEvent
         AddHandler sboapp.ItemEvent, AddressOf sboapp_ItemEvent
     End Sub
-
-    Private Function EventFilter(ByVal pFilters As SAPbouiCOM.EventFilters, ByVal pType As SAPbouiCOM.BoEventTypes) As SAPbouiCOM.EventFilter
-        For i As Integer = 0 To pFilters.Count - 1
-            If pFilters.Item(i).EventType = pType Then Return pFilters.Item(i)
-        Next
-        Return pFilters.Add(pType)
-    End Function
 
     'Clic droit sur une cellule des lignes d'un document : entrée de menu SYMETIX_UPDL, retirée après le clic
     Private Sub sboapp_RightClickEvent(ByRef eventInfo As SAPbouiCOM.ContextMenuInfo, ByRef BubbleEvent As Boolean)

@@ -245,15 +245,7 @@ Partial Public Class SBOTools
                 ' Bugfix code : if there is no filter, decleare a new event filters variable.
                 vFilters = New EventFilters
             End If
-            Dim vEventFilter As EventFilter = Nothing
-            For cf As Integer = 0 To vFilters.Count - 1
-                If vFilters.Item(cf).EventType = pEventType Then
-                    vEventFilter = vFilters.Item(cf) : Exit For
-                End If
-            Next
-            If vEventFilter Is Nothing Then
-                vEventFilter = vFilters.Add(pEventType)
-            End If
+            Dim vEventFilter As EventFilter = GetEventFilter(vFilters, pEventType)
             If pFormType IsNot Nothing Then
                 For i As Integer = 0 To vEventFilter.Count - 1
                     ' The form type is already registered, so the filters are left unchanged.

@@ -70,6 +70,16 @@ Partial Public Class SBOTools
     End Function
 
     ''' <summary>
+    ''' Le filtre de pEventType dans pFilters, ajouté s'il n'y est pas
+    ''' </summary>
+    Public Shared Function GetEventFilter(ByVal pFilters As SAPbouiCOM.EventFilters, ByVal pEventType As SAPbouiCOM.BoEventTypes) As SAPbouiCOM.EventFilter
+        For i As Integer = 0 To pFilters.Count - 1
+            If pFilters.Item(i).EventType = pEventType Then Return pFilters.Item(i)
+        Next
+        Return pFilters.Add(pEventType)
+    End Function
+
+    ''' <summary>
     ''' Choix dans une liste (CFL) : la valeur de la colonne ChooseFromListAlias de la première ligne choisie
     ''' est reportée dans l'élément (sa source de données utilisateur s'il y en a une) ou dans la cellule
     ''' </summary>
