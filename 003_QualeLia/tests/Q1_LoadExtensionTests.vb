@@ -1,4 +1,4 @@
-' Q1: a program loads QualeLia as an extension, from its folder holding QualeLia.dll and QualeLia.ver.xml;
+' Q1: a program whose folder lacks QualeLia.dll loads it as an extension from another folder holding QualeLia.dll and QualeLia.ver.xml;
 ' a right-click on a document line opens SYMETIX_frmupdl, whose OK gives the new value to the line and to its linked lines.
 Public Class Q1_LoadExtensionTests
     <Fact> Sub LoadExtension_CopiesLoadsAndInitialisesClsUpdateLinesDocs_WhoseRightClickUpdatesALineAndItsLinks()
@@ -9,7 +9,7 @@ Public Class Q1_LoadExtensionTests
         Assert.True(SBOTools.Connect(), SBOTools.LastErrorString)
         SBOTools.SBOcomp.UseTrusted = True
         Dim Prog = Directory.CreateDirectory(Path.Combine(Tmp, "Prog")).FullName
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "QualeLia.dll"), Path.Combine(Prog, "QualeLia.dll"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/bin/Debug/net48/QualeLia.dll"), Path.Combine(Prog, "QualeLia.dll")) ' QualeLia's own build
         Dim Deps = {"LorriNo.dll", "ObsaTix.dll", "Interop.SAPbobsCOM.dll", "Interop.SAPbouiCOM.dll", "ADODB.dll", "System.Resources.Extensions.dll", "System.Memory.dll", "System.Buffers.dll", "System.Runtime.CompilerServices.Unsafe.dll", "System.Numerics.Vectors.dll"}
         Dim Ver = <Extension><Version>1.0</Version><FilesDependencies><%= From d In Deps Select <File><%= d %></File> %></FilesDependencies></Extension>
         Ver.Save(Path.Combine(Prog, "QualeLia.ver.xml"))

@@ -330,6 +330,9 @@ Partial Public Class SBOTools
         oClsExtension = profiledom.CreateInstanceFromAndUnwrap(LocalProcessPathDirectory & "\" & pExtName & ".dll", pExtName & "." & pInstanceName)
         oClsExtension.AppName = AppName
         oClsExtension.DefaultDirectory = DefaultDirectory
+        ' The handlers the extension attaches to SBOapp bind in this domain, which takes the DLL from
+        ' the per-application folder, loaded from its bytes so that its references stay this domain's.
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, Function(sender, args) If(New Reflection.AssemblyName(args.Name).Name = pExtName, Reflection.Assembly.Load(File.ReadAllBytes(LocalProcessPathDirectory & "\" & pExtName & ".dll")), Nothing)
         oClsExtension.init(SBOapp, SBOcomp)
 
         Return oClsExtension
