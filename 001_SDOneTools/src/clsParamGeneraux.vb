@@ -136,10 +136,10 @@ Public Class clsParamGeneraux
                 Dim _AssistantValidationCommandeParams As New clsAssistantValidationCommandeParams
                 If aRs.EoF = False Then
                     _AssistantValidationCommandeParams.Bloque_commande_prospect = (aRs.Fields.Item("U_ASSVC_BLKLID").Value.ToString() = "Y")
-                    ' U_ASSVC_AUTOTYPE sets Recode_prospect, and U_ASSVC_RECOD sets
-                    ' Retype_prospect.
-                    _AssistantValidationCommandeParams.Recode_prospect = (aRs.Fields.Item("U_ASSVC_AUTOTYPE").Value.ToString() = "Y")
-                    _AssistantValidationCommandeParams.Retype_prospect = (aRs.Fields.Item("U_ASSVC_RECOD").Value.ToString() = "Y")
+                    ' U_ASSVC_AUTOTYPE sets Retype_prospect, and U_ASSVC_RECOD sets
+                    ' Recode_prospect.
+                    _AssistantValidationCommandeParams.Recode_prospect = (aRs.Fields.Item("U_ASSVC_RECOD").Value.ToString() = "Y")
+                    _AssistantValidationCommandeParams.Retype_prospect = (aRs.Fields.Item("U_ASSVC_AUTOTYPE").Value.ToString() = "Y")
                     _AssistantValidationCommandeParams.Recode_prospect_SQL = aRs.Fields.Item("U_ASSVC_RECODSQL").Value.ToString()
                     _AssistantValidationCommandeParams.isDefined = True
                 End If
@@ -292,6 +292,7 @@ Public Class clsParamGeneraux
         aRs = sbocomp.GetBusinessObject(BoObjectTypes.BoRecordset)
         Try
             aRs.DoQuery("UPDATE " & TableNameForSQL & " SET ""U_SQLLogin"" = '" & StrClean(pLogin) & "' , ""U_SQLPass"" = '" & StrClean(StrCrypt(pPassword, PassKey)) & "'")
+            ObsaTix.Objets.ReleaseComObject(aRs)
         Catch ex As Exception
             ObsaTix.Objets.ReleaseComObject(aRs)
             Throw
@@ -310,6 +311,7 @@ Public Class clsParamGeneraux
                                                              """U_CtrVente"", ""U_AchSto"", ""U_Frais"", " & _
                                                              """U_ActClot"", ""U_ActCour"", ""U_RechercheAv"", ""U_NbNiveau"") " & _
                                                              "VALUES ('1', '1', 'Y', 'N', 'N', 'N', 'N', 'N', 'N', 1)")
+            ObsaTix.Objets.ReleaseComObject(aRs)
         Catch ex As Exception
             ObsaTix.Objets.ReleaseComObject(aRs)
             Throw

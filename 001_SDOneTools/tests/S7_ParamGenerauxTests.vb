@@ -36,7 +36,8 @@ Public Class ParamGenerauxTests
              "VALUES ('1', 4, 'Z', '', '', '10', 'Y', 'Y', 'N', 'SELECT 1')")
         Assert.Equal((-1, "", "", "", False), (P.NbNiveau, P.SpecRegrZU, P.RepScan, P.ASSVCSQL, P.MargeDossierParams.isDefined))
         Dim a = P.AssistantValidationCommandeParams
-        Assert.Equal((True, True, True, False, "SELECT 1"), (a.isDefined, a.Bloque_commande_prospect, a.Recode_prospect, a.Retype_prospect, a.Recode_prospect_SQL))
+        ' Only the automatic type update (U_ASSVC_AUTOTYPE) is on: the partner is retyped, not recoded.
+        Assert.Equal((True, True, False, True, "SELECT 1"), (a.isDefined, a.Bloque_commande_prospect, a.Recode_prospect, a.Retype_prospect, a.Recode_prospect_SQL))
         Exec("UPDATE ""@IXVINOR_PARAMGENERAUX"" SET U_RechercheAv = 'Y', U_SpecRegrActif = 'Y', U_RepScan = '\\srv', U_ASSVCSQL = 'SELECT 2', U_MargeISupA = 'Y'")
         Assert.Equal((4, "Z", "\\srv", "SELECT 2", "10"), (P.NbNiveau, P.SpecRegrZU, P.RepScan, P.ASSVCSQL, P.MargeDossierParams.MargeISupN))
     End Sub
