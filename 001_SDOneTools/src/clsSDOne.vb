@@ -102,15 +102,20 @@ Public Class clsSDOne
     End Property
 
     Private Shared Sub LoadSettings(Optional ByVal forceRefresh As Boolean = False)
-        ' The registry is read once; forceRefresh rereads it and also drops the cached DI
-        ' companies.
+        ' The registry is read once; forceRefresh rereads it and also disconnects and drops the
+        ' cached DI companies.
         If _Settings Is Nothing OrElse forceRefresh Then
             'Chargement depuis le registre
             Dim strXML As String = CStr(Objets.GlobalGetSetting(appName, clsSDOne.RegEntryService, "ConnectionSettings", (New clsGeneralSetting).ToXML, Nothing))
             ' Going through the setter sets clsGeneralSetting.Key along with _Settings.
             Settings(False) = clsGeneralSetting.FromXML(strXML)
 
-            If forceRefresh Then Companies.Clear()
+            If forceRefresh Then
+                For Each oCompany As SAPbobsCOM.Company In Companies.Values
+                    oCompany.Disconnect()
+                Next
+                Companies.Clear()
+            End If
         End If
     End Sub
 End Class

@@ -56,7 +56,7 @@ Imports LorriNo
         Dim MemStream As New IO.MemoryStream
         Dim sSerializer As New Runtime.Serialization.Formatters.Soap.SoapFormatter
         sSerializer.Serialize(MemStream, Me)
-        Return System.Text.Encoding.UTF8.GetString(MemStream.GetBuffer)
+        Return System.Text.Encoding.UTF8.GetString(MemStream.ToArray)
     End Function
     Public Shared Function FromXML(sXML As String) As clsSDOneParamsSociete
         Dim sSerializer As New Runtime.Serialization.Formatters.Soap.SoapFormatter
@@ -381,7 +381,7 @@ DossierSuivant:
             Dim MemStream As New IO.MemoryStream
             Dim sSerializer As New Runtime.Serialization.Formatters.Soap.SoapFormatter
             sSerializer.Serialize(MemStream, Me)
-            Return System.Text.Encoding.UTF8.GetString(MemStream.GetBuffer)
+            Return System.Text.Encoding.UTF8.GetString(MemStream.ToArray)
         End Function
         Public Shared Function FromXML(sXML As String) As clsSDOneParamsSociete.clsSDOneAutoCreateParams
             Dim sSerializer As New Runtime.Serialization.Formatters.Soap.SoapFormatter
