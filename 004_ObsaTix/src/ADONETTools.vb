@@ -70,9 +70,12 @@ Public Class ADONETTools
         If pIgnoreErreurs Then
             ' A failing batch is then skipped and the following batches still run.
             On Error Resume Next
+        Else
+            On Error GoTo Erreur
         End If
 
-        Dim Ligne As String = ""
+        ' A read that fails leaves Ligne at Nothing, which ends the script.
+        Dim Ligne As String = Nothing
         ' StreamReader reads UTF-8 by default and switches encoding if it detects a byte order
         ' mark.
         SR = New IO.StreamReader(pFichierScript)
@@ -86,6 +89,7 @@ Public Class ADONETTools
             'on construit une requete a  partir de toutes les lignes :
             While Not Ligne Is Nothing AndAlso Ligne <> "GO"
                 Req.Append(Chr(13) & Chr(10) & Ligne)
+                Ligne = Nothing
                 Ligne = SR.ReadLine
             End While
 
@@ -93,11 +97,20 @@ Public Class ADONETTools
             SqlExecute(pCnx, Req.ToString)
 
             'on passe a  la requete suivante : 
-            If Not Ligne Is Nothing Then Ligne = SR.ReadLine
+            If Not Ligne Is Nothing Then
+                Ligne = Nothing
+                Ligne = SR.ReadLine
+            End If
         End While
 
         'Fermeture du fichier :
         If Not SR Is Nothing Then SR.Close()
+        Exit Sub
+
+Erreur:
+        'Fermeture du fichier avant de rendre l'erreur :
+        If Not SR Is Nothing Then SR.Close()
+        Throw Err.GetException()
     End Sub
 
     ''' <summary>
@@ -195,8 +208,8 @@ Public Class ADONETTools
                     Res2 = "Initial Catalog=" & pDB
                 Else
                     'On utilise de l'authentification SQL Server
-                    Res = "Data Source=" & pServer & _
-                        ";User ID=" & pLogin & ";Password=" & pPassword
+                    Res = New SqlConnectionStringBuilder With {.DataSource = pServer, _
+                        .UserID = pLogin, .Password = pPassword}.ConnectionString
                     'On complete avec la base : 
                     Res2 = "Initial Catalog=" & pDB
                 End If

@@ -53,7 +53,7 @@ Public Class ADONET_OLERecordset
             Cm = New OleDbCommand(pReqSql, pCnx)
 
             Tb = Cm.ExecuteReader()
-            _EOF = Tb.Read
+            _EOF = Not Tb.Read
 
             Return True
 
@@ -67,7 +67,7 @@ Public Class ADONET_OLERecordset
 
     Public Function MoveNext() As Boolean
         Try
-            _EOF = Tb.Read
+            _EOF = Not Tb.Read
             Return True
         Catch ex As Exception
             LastError = ex.Message

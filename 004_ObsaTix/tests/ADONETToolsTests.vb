@@ -50,4 +50,14 @@ Public Class ADONETToolsTests
         Assert.Throws(Of InvalidOperationException)(Function() Sql.Open("SELECT 1", New SqlConnection))
     End Sub
 
+    <Fact> Sub SqlExecuteScript_IgnoringErrorsEndsOnAMissingScript()
+        Dim Run = Task.Run(Sub() ADONETTools.SqlExecuteScript(New SqlConnection, IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName), True))
+        Assert.True(Run.Wait(10000))
+    End Sub
+
+    <Fact> Sub GetConnectionStringFromParameters_KeepsASemicolonInLoginAndPassword()
+        Dim Cs As New SqlConnectionStringBuilder(ADONETTools.GetConnectionStringFromParameters(GetType(SqlConnection), "S", "dupont;jean", "mot;passe", False, "D"))
+        Assert.Equal({"dupont;jean", "mot;passe", "D"}, {Cs.UserID, Cs.Password, Cs.InitialCatalog})
+    End Sub
+
 End Class
