@@ -52,7 +52,7 @@ Public Class frmCRWViewer
                 iFirstPage = printDialog.PrinterSettings.FromPage
                 iNumCopies = printDialog.PrinterSettings.Copies
 
-                report.PrintOptions.PrinterName = Printer
+                report.PrintOptions.PrinterName = printDialog.PrinterSettings.PrinterName
 
                 ' When the user keeps "All", FromPage and ToPage stay 0, which Crystal treats as
                 ' the whole report.

@@ -74,13 +74,16 @@ Public Class frmCRWViewerTests
         Assert.True(IO.File.Exists(IO.Path.Combine(Dir, "VentesMois.pdf")))
     End Sub
 
+    ' The saved printer is absent: the dialog offers PDF, the user confirms it, and the report prints there.
     <Fact>
-    Sub AskForPrintShowsThePrintError()
+    Sub AskForPrintPrintsOnThePrinterChosenInTheDialog()
         ObsaTix.Objets.LocalSaveSetting(App, "Config", "Printer", "Absente")
+        Dim before = Jobs()
         Answers.Enqueue("OK")
         Form.AskForPrint()
-        Assert.Contains("Absente", Messages.Single())
-        Assert.Equal("Absente", ObsaTix.Objets.LocalGetSetting(App, "Config", "Printer", ""))
+        Assert.Empty(Messages)
+        Assert.Equal(before + 1, Jobs())
+        Assert.Equal(Printer, ObsaTix.Objets.LocalGetSetting(App, "Config", "Printer", ""))
     End Sub
 
     <Fact>
