@@ -8,12 +8,12 @@ Public Class ADOTools
                                                              ByVal pAuthWin As Boolean, Optional ByVal pDB As String = Nothing) As String
         Dim Res As String
         If pServerType.ToString.ToUpper.Contains("HANA") Then
-            Res = "Driver={HDBODBC};ServerNode=" & pServer & ";UID=" & pLogin & ";PWD=" & pPassword
+            Res = "Driver={HDBODBC};ServerNode=" & pServer & ";" & (New Common.DbConnectionStringBuilder(True) From {{"UID", pLogin}, {"PWD", pPassword}}).ConnectionString
             If pDB IsNot Nothing Then Res &= ";CS=" & pDB
             Return Res
         End If
         Res = "Provider=SQLOLEDB;Data Source=" & pServer
-        Res &= If(pAuthWin, ";Integrated Security=SSPI", ";User ID=" & pLogin & ";Password=" & pPassword)
+        Res &= If(pAuthWin, ";Integrated Security=SSPI", ";" & (New Common.DbConnectionStringBuilder From {{"User ID", pLogin}, {"Password", pPassword}}).ConnectionString)
         If pDB IsNot Nothing Then Res &= ";Initial Catalog=" & pDB
         Return Res
     End Function

@@ -58,6 +58,10 @@ Public Class ADONETToolsTests
     <Fact> Sub GetConnectionStringFromParameters_KeepsASemicolonInLoginAndPassword()
         Dim Cs As New SqlConnectionStringBuilder(ADONETTools.GetConnectionStringFromParameters(GetType(SqlConnection), "S", "dupont;jean", "mot;passe", False, "D"))
         Assert.Equal({"dupont;jean", "mot;passe", "D"}, {Cs.UserID, Cs.Password, Cs.InitialCatalog})
+        ' The ADO connection string (OLE DB, or ODBC on HANA) keeps them too.
+        Dim Ole As New Common.DbConnectionStringBuilder With {.ConnectionString = ADOTools.GetConnectionStringFromParameters("S", "dst_MSSQL2016", "dupont;jean", "mot;passe", False, "D")}
+        Assert.Equal({"dupont;jean", "mot;passe", "D"}, {Ole("User ID"), Ole("Password"), Ole("Initial Catalog")})
+        Assert.Equal("Driver={HDBODBC};ServerNode=S;UID={dupont;jean};PWD={mot;passe}", ADOTools.GetConnectionStringFromParameters("S", "dst_HANADB", "dupont;jean", "mot;passe", False))
     End Sub
 
 End Class
