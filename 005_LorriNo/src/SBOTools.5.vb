@@ -7,8 +7,9 @@ Partial Public Class SBOTools
 #Region " funcs de sélection dans grid "
 
     Public Shared Sub SelectGridRow(ByRef pGrid As SAPbouiCOM.Grid, ByVal pEvent As SAPbouiCOM.ItemEvent)
-        ' A row of -1 means no data row was hit, so the selection is emptied.
-        If pEvent.Row = -1 Then
+        ' A row of -1 means no data row was hit, so the selection is emptied, except on the row
+        ' header of a single-selection grid, where it selects every row.
+        If pEvent.Row = -1 AndAlso Not (pEvent.ColUID = "RowsHeader" AndAlso pGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single) Then
             If pGrid.Rows.SelectedRows.Count > 0 Then
                 pGrid.Rows.SelectedRows.Clear()
             End If
@@ -82,16 +83,18 @@ Partial Public Class SBOTools
         If pGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single Then
             ' The parent is expanded first so its child rows exist in the grid. Children follow
             ' their parent, so the scan starts at pRow, and each child's own subtree is handled
-            ' recursively.
+            ' recursively. Expanding a child adds rows, so the row count is read at each step.
             If Not pGrid.Rows.IsLeaf(pRow) Then
                 If Not pGrid.Rows.IsExpanded(pRow) Then
                     pGrid.Rows.Expand(pRow)
                 End If
-                For i As Integer = pRow To pGrid.Rows.Count - 1
+                Dim i As Integer = pRow
+                While i < pGrid.Rows.Count
                     If pGrid.Rows.GetParent(i) = pRow Then
                         SelectGridRow_Recurs(pGrid, i, pSelected)
                     End If
-                Next
+                    i += 1
+                End While
             End If
         End If
     End Sub
@@ -270,12 +273,10 @@ Partial Public Class SBOTools
                     ' Writable properties are kept unless their name is listed in exclusions.
                     If Not prop.CanWrite OrElse (Not exclusions Is Nothing AndAlso exclusions.Contains(prop.Name)) Then
                         Try
-                            ' "//" searches the whole document, so only the first element with
-                            ' that name anywhere is targeted. If it is not a direct child of the
-                            ' row, or the row is missing, the exception is ignored and nothing is
-                            ' removed.
-                            If pXMLDoc.SelectSingleNode(chemin).SelectSingleNode("//" & prop.Name) IsNot Nothing Then
-                                pXMLDoc.SelectSingleNode(chemin).RemoveChild(pXMLDoc.SelectSingleNode("//" & prop.Name))
+                            ' Only the row's own child of that name is removed. If the row is
+                            ' missing, the exception is ignored and nothing is removed.
+                            If pXMLDoc.SelectSingleNode(chemin).SelectSingleNode(prop.Name) IsNot Nothing Then
+                                pXMLDoc.SelectSingleNode(chemin).RemoveChild(pXMLDoc.SelectSingleNode(chemin).SelectSingleNode(prop.Name))
                             End If
                         Catch ex As Exception
 

@@ -114,8 +114,8 @@ Partial Public Class SBOTools
                                         If (infos.GetValue(pObjectSource, Nothing).ToString <> "") Then
                                             ' If the source value is absent from the source table,
                                             ' value is Nothing and the next line fails. That lands
-                                            ' in the member catch below, so the member is left as
-                                            ' it was.
+                                            ' in the member catch below, which reports it, and the
+                                            ' member is left as it was.
                                             value = CStr(xSrc.Item(infos.GetValue(pObjectSource, Nothing).ToString))
                                             valuedest = xDst.Item(value.ToString)
                                             If (valuedest Is Nothing) Then
@@ -147,11 +147,14 @@ Partial Public Class SBOTools
                                 Catch ex As Exception
                                     ' Only the "Index" marker escapes as a named error and ends
                                     ' the copy of this whole object through the outer handler. Any
-                                    ' other failure on a member is dropped without a log line, and
-                                    ' the loop moves on to the next member.
+                                    ' other failure on a member is reported in the LastError fields
+                                    ' and the log, and the loop moves on to the next member.
                                     If (ex.Message = "Index") Then
                                         Throw New Exception("La valeur n'existe pas (" & infos.Name & ")")
                                     End If
+                                    LastErrorNum = -1
+                                    LastErrorString = "Une exception s'est produite lors de la copie du membre " & infos.Name & " de l'objet " & pTypeObjSBO & " : " & ex.Message
+                                    If (Not ofileLog Is Nothing) Then ofileLog.WriteLine(LastErrorString)
                                 End Try
                             End If
                         End If
@@ -190,6 +193,9 @@ Partial Public Class SBOTools
 
 
                             value = CStr(xSrc.Item(pTypeOBjectSBOInterface.GetProperty("PriceList").GetValue(pObjectSource, Nothing).ToString))
+                            ' A price list absent from the source table has no destination line
+                            ' either: the source line is skipped.
+                            If value Is Nothing Then Continue For
                             ' CInt of a missing destination entry gives 0.
                             Dim valueTrouve As Integer = CInt(xDst.Item(value.ToString))
                             Dim args2 As Object = New Object
@@ -287,6 +293,9 @@ Partial Public Class SBOTools
                                             If (ex.Message = "Index") Then
                                                 Throw New Exception("La valeur n'existe pas (" & infos.Name & ")")
                                             End If
+                                            LastErrorNum = -1
+                                            LastErrorString = "Une exception s'est produite lors de la copie du membre " & infos.Name & " de l'objet " & pTypeObjSBO & " : " & ex.Message
+                                            If (Not ofileLog Is Nothing) Then ofileLog.WriteLine(LastErrorString)
                                         End Try
                                     End If
                                 End If
@@ -307,7 +316,8 @@ Partial Public Class SBOTools
                         If (Not ofileLog Is Nothing) Then
                             ofileLog.WriteLine("Copie du UserFields " & FieldSrc.Name)
                         End If
-                        ' A field missing in the destination is ignored without a log line.
+                        ' A field missing in the destination is ignored without a log line; a value
+                        ' that the destination field refuses is reported.
                         Try
                             FieldDest = CType(pTypeOBjectSBOInterface.GetMethod("Item").Invoke(pObjectDest, args), SAPbobsCOM.Field)
                             If FieldDest.Value <> FieldSrc.Value Then
@@ -319,6 +329,11 @@ Partial Public Class SBOTools
                             End If
 
                         Catch ex As Exception
+                            If Not FieldDest Is Nothing Then
+                                LastErrorNum = -1
+                                LastErrorString = "Une exception s'est produite lors de la copie du champ " & FieldSrc.Name & " de l'objet " & pTypeObjSBO & " : " & ex.Message
+                                If (Not ofileLog Is Nothing) Then ofileLog.WriteLine(LastErrorString)
+                            End If
                         End Try
                         ' Both field references are released on every pass, so one COM reference
                         ' is not held per field across the loop.

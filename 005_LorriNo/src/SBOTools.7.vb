@@ -76,8 +76,8 @@ Partial Public Class SBOTools
                 ' own loop below.
                 If props.PropertyType.ToString.StartsWith("SAPbobsCOM") AndAlso Not props.PropertyType.ToString.StartsWith("SAPbobsCOM.Bo") AndAlso Not props.PropertyType.ToString.EndsWith("Enum") AndAlso ((exclusions Is Nothing OrElse Not exclusions.Contains(props.Name)) _
                 And props.Name <> "Browser" And props.Name <> "BPBankAccounts" And props.Name <> "UserFields") Then
-                    ' This is reset for each sub-object. Exceptions inside the Try are swallowed,
-                    ' so only a nonzero value already set by the check below ends the copy.
+                    ' This is reset for each sub-object. A failed copy or an exception inside the
+                    ' Try sets it, and the copy then ends before this sub-object is saved.
                     LastErrorNum = 0
                     Try
 
@@ -178,6 +178,8 @@ Partial Public Class SBOTools
 
                     Catch e As Exception
 
+                        LastErrorNum = -1
+                        LastErrorString = "Une exception s'est produite lors de la copie du sous objet " & props.Name & " : " & e.Message
 
                     End Try
 

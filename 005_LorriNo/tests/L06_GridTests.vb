@@ -56,4 +56,14 @@ Public Class L06_GridTests
         Assert.Equal("3", Selection(G))
         Assert.Equal("", Click(G, 3))
     End Sub
+
+    <Fact> Sub Grid_RecursSelectsTheWholeTree_WhenChildrenHaveTheirOwnChildren()
+        Dim G = Grid()
+        G.DataTable.ExecuteQuery("SELECT 1 AS A, S FROM T WHERE A < 4")
+        G.CollapseLevel = 2
+        ' One group with three sub-groups of one row each: 7 rows once all are expanded.
+        SelectGridRow_Recurs(G, 0, True)
+        Assert.Equal(7, G.Rows.Count)
+        Assert.Equal("0,1,2,3,4,5,6", Selection(G))
+    End Sub
 End Class

@@ -97,4 +97,15 @@ Public Class L10_ReflectionCopyTests
         SBOTools.DI.UserFieldsCopy(a, b, False)
         Assert.Equal("n", b.UserFields.Fields.Item("U_Note").Value)
     End Sub
+
+    <Fact> Sub XMLRemoveReadOnly_CleansTheLineWhenTheHeaderHasAFieldOfTheSameName()
+        Tables()
+        Dim d As SAPbobsCOM.Documents = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+        d.Lines.ItemCode = "I1"
+        Dim x As New Xml.XmlDocument
+        x.LoadXml(d.GetAsXML)
+        SBOTools.XMLRemoveReadOnly(x, "Document_Lines", "/BOM/BO", New ArrayList From {"DiscountPercent"})
+        Assert.Null(x.SelectSingleNode("/BOM/BO/Document_Lines/row/DiscountPercent"))
+        Assert.NotNull(x.SelectSingleNode("/BOM/BO/Documents/row/DiscountPercent"))
+    End Sub
 End Class
