@@ -245,15 +245,14 @@ Partial Public Class SBOTools
 
         Try
             Select Case SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(pBindAlias).DataType
-                ' Text, date and long-number sources take the value as given. Every other type
-                ' goes through Format_MoneyToString with price precision, so pValue must convert
-                ' with CDbl.
-                Case SAPbouiCOM.BoDataType.dt_LONG_TEXT, SAPbouiCOM.BoDataType.dt_SHORT_TEXT, SAPbouiCOM.BoDataType.dt_DATE, SAPbouiCOM.BoDataType.dt_LONG_NUMBER
+                ' Text, date and number (short and long) sources take the value as given. Every
+                ' other type goes through Format_MoneyToString with price precision, so pValue must
+                ' convert with CDbl.
+                Case SAPbouiCOM.BoDataType.dt_LONG_TEXT, SAPbouiCOM.BoDataType.dt_SHORT_TEXT, SAPbouiCOM.BoDataType.dt_DATE, SAPbouiCOM.BoDataType.dt_LONG_NUMBER, SAPbouiCOM.BoDataType.dt_SHORT_NUMBER
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(pBindAlias).ValueEx = pValue
                 Case Else
 
                     oSBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
-                    oRecordSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
                     oRecordSet = oSBObob.Format_MoneyToString(CDbl(pValue), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Price)
 
@@ -263,6 +262,8 @@ Partial Public Class SBOTools
                     ObsaTix.Objets.ReleaseComObject(oRecordSet)
             End Select
         Catch ex As Exception
+            ObsaTix.Objets.ReleaseComObject(oSBObob)
+            ObsaTix.Objets.ReleaseComObject(oRecordSet)
             ' The LastError fields are written only on failure and are never cleared here, so they
             ' may describe an earlier call.
             LastErrorNum = -1
@@ -454,7 +455,6 @@ Partial Public Class SBOTools
         Dim retour As Object
 
         oSBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
-        oRecordSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         oRecordSet = oSBObob.GetItemPrice(pCardCode, pItemCode, pQte, pDateTransaction)
         retour = oRecordSet.Fields.Item(0).Value

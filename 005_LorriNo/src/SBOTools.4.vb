@@ -12,7 +12,6 @@ Partial Public Class SBOTools
 
         Dim ItemDevisePrix As Object
         comObj = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
-        rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         rs = comObj.GetItemPrice(pCardCode, pItemCode, pQte, pDateTransaction)
 
         ItemDevisePrix = rs.Fields.Item(1).Value
@@ -74,6 +73,7 @@ Partial Public Class SBOTools
         Else
             GetSelectFromWhere = rs.Fields(0).Value.ToString
         End If
+        ObsaTix.Objets.ReleaseComObject(rs)
     End Function
 
     ''' <summary>
@@ -443,9 +443,12 @@ Partial Public Class SBOTools
                 oUPT.UserPermissionForms.FormType = "11" & Rec.Fields.Item("TblNum").Value.ToString.PadLeft(3, "0")
                 oUPT.Options = SAPbobsCOM.BoUPTOptions.bou_FullReadNone
                 ObsaTix.Objets.ReleaseComObject(Rec)
-                Return oUPT.Add
+                CheckAuth = oUPT.Add
+                ObsaTix.Objets.ReleaseComObject(oUPT)
+                Exit Function
             End If
 
+            ObsaTix.Objets.ReleaseComObject(oUPT)
             ObsaTix.Objets.ReleaseComObject(Rec)
             Return 0
 
@@ -466,6 +469,7 @@ Partial Public Class SBOTools
         Dim ret = om.GetSystemPermission(SBOcomp.UserName, PermKey)
         HasAuth = om.ConvertEnumValueToValidValue("BoPermission", ret.Fields.Item(0).Value)
         ObsaTix.Objets.ReleaseComObject(ret)
+        ObsaTix.Objets.ReleaseComObject(om)
     End Function
 
     ''' <summary>
@@ -478,6 +482,7 @@ Partial Public Class SBOTools
         Dim ret = om.GetSystemPermission(SBOcomp.UserName, PermKey)
         GetAuth = ret.Fields.Item(0).Value
         ObsaTix.Objets.ReleaseComObject(ret)
+        ObsaTix.Objets.ReleaseComObject(om)
     End Function
 
     ''' <summary>
@@ -491,9 +496,12 @@ Partial Public Class SBOTools
 
         If Not Rec.EoF Then
             Dim om As SAPbobsCOM.SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
-            Rec = om.GetSystemPermission(SBOcomp.UserName, "IXVINOR_UDT" & Rec.Fields.Item("TblNum").Value.ToString)
+            Dim TblNum As String = Rec.Fields.Item("TblNum").Value.ToString
+            ObsaTix.Objets.ReleaseComObject(Rec)
+            Rec = om.GetSystemPermission(SBOcomp.UserName, "IXVINOR_UDT" & TblNum)
             Dim Ret As String = om.ConvertEnumValueToValidValue("BoPermission", Rec.Fields.Item(0).Value)
             ObsaTix.Objets.ReleaseComObject(Rec)
+            ObsaTix.Objets.ReleaseComObject(om)
             Return Ret
         End If
 

@@ -113,8 +113,8 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
                 i = oUserFieldsMD.Add()
                 ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
-                oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                 If i <> 0 Then Return False
+                oUserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
                 oUserFieldsMD.TableName = TableName
                 oUserFieldsMD.Name = "Level"
@@ -349,7 +349,7 @@ Partial Public Class SBOTools
                 ' numeric, or the cast fails.
                 sql = "begin tran" & vbNewLine & _
                     "declare @NextCode as varchar(8) ;" & vbNewLine & _
-                    "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_SBOTLog] updlock ; " & vbNewLine & _
+                    "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_SBOTLog] with (updlock) ; " & vbNewLine & _
                     "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbNewLine
             End If
 
@@ -617,6 +617,8 @@ Partial Public Class SBOTools
 
                 lRetCode = SBOcomp_Local.SetSboLoginContext(sConnectionContext)
                 If lRetCode <> 0 Then
+                    LastErrorNum = lRetCode
+                    LastErrorString = "Echec de l'application du contexte de connexion (code " & lRetCode & ")"
                     Connect = False
                     Exit Function
                 End If
