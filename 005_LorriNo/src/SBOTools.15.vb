@@ -470,8 +470,11 @@ Partial Public Class SBOTools
                     End If
 
                     ' A non-zero SBO error code is returned as is; the line restoration and the
-                    ' commit below are skipped.
-                    If ret <> 0 Then Return ret
+                    ' commit below are skipped, and a transaction opened here is rolled back.
+                    If ret <> 0 Then
+                        If InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
+                        Return ret
+                    End If
 
                     ' doc now holds the saved values, so the comparison is between what was
                     ' supplied and what was stored.
@@ -543,6 +546,7 @@ Partial Public Class SBOTools
                         ret = doc.Update()
                         If ret <> 0 Then
                             doc.SaveXML("c:\errdoc.xml")
+                            If InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
                             Return ret
                         End If
                     End If
@@ -550,17 +554,17 @@ Partial Public Class SBOTools
                     If InTransaction Then
                         SBOcomp.EndTransaction(BoWfTransOpt.wf_Commit)
                     End If
-
-                    ' The two working copies are released only on this normal path.
-                    If CreatedDoc IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(CreatedDoc)
-                    If doc IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(doc)
                     Return ret
 
                 Catch ex As Exception
-                    ' Any exception rolls back, including a transaction opened by the caller, and
-                    ' is then re-thrown.
-                    SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
+                    ' Any exception rolls back the open transaction, including one opened by the
+                    ' caller, and is then re-thrown.
+                    If SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
                     Throw
+                Finally
+                    ' The two working copies are released on every path.
+                    If CreatedDoc IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(CreatedDoc)
+                    If doc IsNot Nothing Then ObsaTix.Objets.ReleaseComObject(doc)
                 End Try
             End Function
 

@@ -289,7 +289,8 @@ Partial Public Class SBOTools
                 Dim tdLigneSpeDocSpecLines As SAPbobsCOM.IDocument_SpecialLines = pDocDest.SpecialLines
                 Dim tsLigneSpeDocSpecLines As SAPbobsCOM.IDocument_SpecialLines = pDocSource.SpecialLines
 
-                Dim nbLines As Integer = CInt(ObsaTix.Objets.Max(tdLigneSpeDocSpecLines.Count, tsLigneSpeDocSpecLines.Count))
+                ' Only the special lines present in both documents are compared, by position.
+                Dim nbLines As Integer = CInt(ObsaTix.Objets.Min(tdLigneSpeDocSpecLines.Count, tsLigneSpeDocSpecLines.Count))
 
                 For LoopInc As Integer = 0 To nbLines - 1
                     tdLigneSpeDocSpecLines.SetCurrentLine(LoopInc)

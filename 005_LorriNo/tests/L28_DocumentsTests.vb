@@ -35,7 +35,7 @@ Public Class DocumentsTests
         Assert.Equal("12", SBOTools.GetSelect("SELECT UnitPrice FROM QUT1 WHERE ItemCode = 'A'"))
         Assert.False(SBOTools.SBOcomp.InTransaction)
         Assert.Equal(-1, SBOTools.DI.Documents.Update(Quote("X")))
-        SBOTools.SBOcomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+        Assert.False(SBOTools.SBOcomp.InTransaction)
     End Sub
 
     <Fact> Sub CorrigeDocFromSource_KeepsTheSourceLinesAndSpecialLines()
@@ -69,5 +69,29 @@ Public Class DocumentsTests
         Assert.Equal(SAPbobsCOM.BoObjectTypes.oInvoices, SBOTools.DI.Documents.TableNameToObjType("INV"))
         Assert.Equal(-1, CInt(SBOTools.DI.Documents.TableNameToObjType("XYZ")))
         Assert.Throws(Of KeyNotFoundException)(Sub() SBOTools.DI.Documents.ObjectTypeToTableName(SAPbobsCOM.BoObjectTypes.oBusinessPartners))
+    End Sub
+
+    ' The second save, which puts back the price the server changed, is refused: nothing is kept.
+    <Fact> Sub Add_RollsBackWhenTheCorrectingUpdateFails()
+        Connect()
+        TestCompany.Exec("CREATE TRIGGER P AFTER INSERT ON QUT1 BEGIN UPDATE QUT1 SET UnitPrice = 1 WHERE rowid = NEW.rowid; END",
+                         "CREATE TRIGGER U BEFORE UPDATE ON OQUT BEGIN SELECT RAISE(ABORT, 'refusé'); END")
+        IO.Directory.CreateDirectory("c:") ' the C: drive, as Mono maps it, where the refused document is written
+        Assert.Equal(-1, SBOTools.DI.Documents.Add(Quote("A")))
+        IO.File.Delete("c:\errdoc.xml")
+        Assert.False(SBOTools.SBOcomp.InTransaction)
+        Assert.Equal("0", SBOTools.GetSelect("SELECT COUNT(*) FROM OQUT"))
+    End Sub
+
+    <Fact> Sub CorrigeDocFromSource_SpecialLinesOfBothDocumentsOnly()
+        TestCompany.Connect()
+        Dim s = Quote("A"), d = Quote("A")
+        s.SpecialLines.AfterLineNumber = 0 : s.SpecialLines.Add() : s.SpecialLines.AfterLineNumber = 0
+        d.SpecialLines.AfterLineNumber = 3
+        Assert.True(SBOTools.DI.Documents.CorrigeDocFromSource(s, d))
+        Assert.Equal("0", Rows(d.SpecialLines, Function(x) x.AfterLineNumber))
+        d.SpecialLines.AfterLineNumber = 3
+        SBOTools.DI.Documents.CorrigeDocFromSource(d, s)
+        Assert.Equal("3,0", Rows(s.SpecialLines, Function(x) x.AfterLineNumber))
     End Sub
 End Class
