@@ -23,88 +23,91 @@ Partial Public Class SBOTools
 
 
                 collabs = Nothing
-                While Not sr.EndOfStream
-                    ligne = sr.ReadLine()
-                    champs = Objets.StrSplitWithDblQuote(ligne, ";")
-                    If champs.Length > 4 Then
-                        Select Case champs(0)
-                            'ajout des colonnes pour la table
-                            Case "TABLE"
-                                ' A TABLE line is the header for the data lines after it, until
-                                ' the next TABLE line. Position n maps to a column name; for
-                                ' "TABLE;TableName;Descr", key "1" gives "TableName".
-                                collabs = New Hashtable
-                                For colnum = 1 To champs.Length - 1
-                                    collabs.Add(colnum.ToString, champs(colnum))
-                                Next
-                            Case "OUTB"
-                                dtb = Me.ds.Tables("OUTB")
-                                drow = dtb.Rows.Add()
-                                For colnum = 1 To champs.Length - 1
-                                    ' Header names that are not columns of the DataSet table are
-                                    ' ignored, so a file may carry extra columns.
-                                    If dtb.Columns.Contains(collabs(colnum.ToString())) Then
-                                        If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
-                                            ' DateTime columns are filled through Str2DateFr.
-                                            ' Every other column takes the raw text.
-                                            drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
-                                        Else
-                                            drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                Try
+                    While Not sr.EndOfStream
+                        ligne = sr.ReadLine()
+                        champs = Objets.StrSplitWithDblQuote(ligne, ";")
+                        If champs.Length > 4 Then
+                            Select Case champs(0)
+                                'ajout des colonnes pour la table
+                                Case "TABLE"
+                                    ' A TABLE line is the header for the data lines after it, until
+                                    ' the next TABLE line. Position n maps to a column name; for
+                                    ' "TABLE;TableName;Descr", key "1" gives "TableName".
+                                    collabs = New Hashtable
+                                    For colnum = 1 To champs.Length - 1
+                                        collabs.Add(colnum.ToString, champs(colnum))
+                                    Next
+                                Case "OUTB"
+                                    dtb = Me.ds.Tables("OUTB")
+                                    drow = dtb.Rows.Add()
+                                    For colnum = 1 To champs.Length - 1
+                                        ' Header names that are not columns of the DataSet table are
+                                        ' ignored, so a file may carry extra columns.
+                                        If dtb.Columns.Contains(collabs(colnum.ToString())) Then
+                                            If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
+                                                ' DateTime columns are filled through Str2DateFr.
+                                                ' Every other column takes the raw text.
+                                                drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
+                                            Else
+                                                drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                            End If
                                         End If
-                                    End If
-                                Next
-                            Case "CUFD"
-                                dtb = Me.ds.Tables("CUFD")
-                                drow = dtb.Rows.Add()
-                                For colnum = 1 To champs.Length - 1
-                                    If dtb.Columns.Contains(collabs(colnum.ToString())) Then
-                                        If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
-                                            drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
-                                        Else
-                                            drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                    Next
+                                Case "CUFD"
+                                    dtb = Me.ds.Tables("CUFD")
+                                    drow = dtb.Rows.Add()
+                                    For colnum = 1 To champs.Length - 1
+                                        If dtb.Columns.Contains(collabs(colnum.ToString())) Then
+                                            If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
+                                                drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
+                                            Else
+                                                drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                            End If
                                         End If
-                                    End If
-                                Next
-                            Case "UFD1"
-                                dtb = Me.ds.Tables("UFD1")
-                                drow = dtb.Rows.Add()
-                                For colnum = 1 To champs.Length - 1
-                                    If dtb.Columns.Contains(collabs(colnum.ToString())) Then
-                                        If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
-                                            drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
-                                        Else
-                                            drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                    Next
+                                Case "UFD1"
+                                    dtb = Me.ds.Tables("UFD1")
+                                    drow = dtb.Rows.Add()
+                                    For colnum = 1 To champs.Length - 1
+                                        If dtb.Columns.Contains(collabs(colnum.ToString())) Then
+                                            If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
+                                                drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
+                                            Else
+                                                drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                            End If
                                         End If
-                                    End If
-                                Next
-                            Case "OUKD"
-                                dtb = Me.ds.Tables("OUKD")
-                                drow = dtb.Rows.Add()
-                                For colnum = 1 To champs.Length - 1
-                                    If dtb.Columns.Contains(collabs(colnum.ToString())) Then
-                                        If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
-                                            drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
-                                        Else
-                                            drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                    Next
+                                Case "OUKD"
+                                    dtb = Me.ds.Tables("OUKD")
+                                    drow = dtb.Rows.Add()
+                                    For colnum = 1 To champs.Length - 1
+                                        If dtb.Columns.Contains(collabs(colnum.ToString())) Then
+                                            If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
+                                                drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
+                                            Else
+                                                drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                            End If
                                         End If
-                                    End If
-                                Next
-                            Case "UKD1"
-                                dtb = Me.ds.Tables("UKD1")
-                                drow = dtb.Rows.Add()
-                                For colnum = 1 To champs.Length - 1
-                                    If dtb.Columns.Contains(collabs(colnum.ToString())) Then
-                                        If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
-                                            drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
-                                        Else
-                                            drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                    Next
+                                Case "UKD1"
+                                    dtb = Me.ds.Tables("UKD1")
+                                    drow = dtb.Rows.Add()
+                                    For colnum = 1 To champs.Length - 1
+                                        If dtb.Columns.Contains(collabs(colnum.ToString())) Then
+                                            If dtb.Columns.Item(collabs(colnum.ToString())).DataType Is GetType(DateTime) Then
+                                                drow.Item(collabs(colnum.ToString())) = Objets.Str2DateFr(champs(colnum))
+                                            Else
+                                                drow.Item(collabs(colnum.ToString())) = champs(colnum)
+                                            End If
                                         End If
-                                    End If
-                                Next
-                        End Select
-                    End If
-                End While
-                sr.Close()
+                                    Next
+                            End Select
+                        End If
+                    End While
+                Finally
+                    sr.Close()
+                End Try
             End Sub
 
             Public Function SearchWhatToDo() As Boolean

@@ -38,8 +38,8 @@ Partial Public Class SBOTools
                 Dim MetaDataAutoRefreshState As Boolean = False
 
                 ' Auto refresh stays off while the structure is created. It is turned back on
-                ' below only if it was on here. An exception thrown in between skips that
-                ' step, along with stopping the progress bar.
+                ' below only if it was on here. That step and stopping the progress bar also
+                ' run when a creation fails.
                 If AppliSBOExists Then
                     'On recupere l'option de mise à jour automatique de la metadata de B1 et on la met à OFF si necessaire
                     MetaDataAutoRefreshState = SBOapp.MetadataAutoRefresh
@@ -57,201 +57,206 @@ Partial Public Class SBOTools
                     pWinFormProgressBar.Maximum = TotalActions
                 End If
 
-                ' Tables are created before fields, and fields before indexes. Fields are
-                ' added to these tables, and indexes are built on these fields.
-                Dim t As DataTable = ds.Tables("OUTB")
-                For Each iTableName As String In ColTablesToCreate
-                    vMsg = "Création de la table utilisateur " & iTableName
-                    If BCreateStatusBarMsg Then SBOapp.StatusBar.SetText(vMsg, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                    If Not pWinFormLabel Is Nothing Then
-                        pWinFormLabel.Text = vMsg
-                    End If
+                Try
+                    ' Tables are created before fields, and fields before indexes. Fields are
+                    ' added to these tables, and indexes are built on these fields.
+                    Dim t As DataTable = ds.Tables("OUTB")
+                    For Each iTableName As String In ColTablesToCreate
+                        vMsg = "Création de la table utilisateur " & iTableName
+                        If BCreateStatusBarMsg Then SBOapp.StatusBar.SetText(vMsg, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        If Not pWinFormLabel Is Nothing Then
+                            pWinFormLabel.Text = vMsg
+                        End If
 
-                    ' Select(...)(0) throws when no definition row matches the name. Every
-                    ' name in ColTablesToCreate must therefore exist in OUTB.
-                    Dim dr As DataRow = t.Select("TableName='" & StrClean(iTableName, False) & "'")(0)
-                    Dim oUserTablesMD As UserTablesMD
-                    oUserTablesMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserTables)
-                    oUserTablesMD.TableName = dr("TableName")
-                    oUserTablesMD.TableDescription = dr("Descr")
-                    oUserTablesMD.TableType = dr("ObjectType")
-                    oUserTablesMD.Archivable = IIf(dr("Archivable") = "Y", BoYesNoEnum.tYES, BoYesNoEnum.tNO)
+                        ' Select(...)(0) throws when no definition row matches the name. Every
+                        ' name in ColTablesToCreate must therefore exist in OUTB.
+                        Dim dr As DataRow = t.Select("TableName='" & StrClean(iTableName, False) & "'")(0)
+                        Dim oUserTablesMD As UserTablesMD
+                        oUserTablesMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserTables)
+                        oUserTablesMD.TableName = dr("TableName")
+                        oUserTablesMD.TableDescription = dr("Descr")
+                        oUserTablesMD.TableType = dr("ObjectType")
+                        oUserTablesMD.Archivable = IIf(dr("Archivable") = "Y", BoYesNoEnum.tYES, BoYesNoEnum.tNO)
 
-                    Dim errCode As Integer = oUserTablesMD.Add
-                    If errCode <> 0 Then
-                        Throw New Exception("Impossible de créer la table " & iTableName & " : " & SBOcomp.GetLastErrorDescription)
-                    End If
+                        Dim errCode As Integer = oUserTablesMD.Add
+                        If errCode <> 0 Then
+                            ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
+                            Throw New Exception("Impossible de créer la table " & iTableName & " : " & SBOcomp.GetLastErrorDescription)
+                        End If
 
-                    ' Each metadata object is released before the next loop pass creates
-                    ' another one.
-                    ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
-                    DoneActions += 1
-                    If BCreateProgressBar Then
-                        ProgressBari.Value = DoneActions
-                    End If
-                    If Not pWinFormProgressBar Is Nothing Then
-                        pWinFormProgressBar.Value = DoneActions
-                    End If
-                Next
-
-                t = ds.Tables("CUFD")
-                Dim t2 As DataTable = ds.Tables("UFD1")
-                t2.DefaultView.Sort = "TableID, FieldID, IndexID"
-
-                For Each iUFName As String In ColFieldsToCreate
-                    vMsg = "Création du champ utilisateur " & iUFName
-                    If BCreateStatusBarMsg Then StatusBarSetText(vMsg, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                    If Not pWinFormLabel Is Nothing Then
-                        pWinFormLabel.Text = vMsg
-                    End If
-
-                    Dim iTableID As String
-                    Dim iAliasID As String
-                    ' The entry must have the form TableID.AliasID, for example
-                    ' "@ZARTICLE.LINKED". Without a ".", IndexOf returns -1 and Substring
-                    ' throws.
-                    iTableID = iUFName.Substring(0, iUFName.IndexOf("."))
-                    iAliasID = iUFName.Substring(iUFName.IndexOf(".") + 1)
-
-                    Dim dr As DataRow = t.Select("TableID='" & iTableID & "' AND AliasID='" & iAliasID & "'")(0)
-                    Dim oUserFieldsMD As UserFieldsMD
-                    oUserFieldsMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserFields)
-                    oUserFieldsMD.TableName = dr("TableID")
-                    oUserFieldsMD.Name = dr("AliasID")
-                    oUserFieldsMD.Description = dr("Descr")
-
-                    ' A TypeID other than these five leaves Type unset on the metadata object.
-                    Select Case dr("TypeID")
-                        Case "A"
-                            oUserFieldsMD.Type = BoFieldTypes.db_Alpha
-                        Case "D"
-                            oUserFieldsMD.Type = BoFieldTypes.db_Date
-                        Case "B"
-                            oUserFieldsMD.Type = BoFieldTypes.db_Float
-                        Case "M"
-                            oUserFieldsMD.Type = BoFieldTypes.db_Memo
-                        Case "N"
-                            oUserFieldsMD.Type = BoFieldTypes.db_Numeric
-                    End Select
-
-                    Dim SubTypeStr As String = GetStr(dr("EditType"), False)
-                    Select Case SubTypeStr
-                        Case "" : oUserFieldsMD.SubType = BoFldSubTypes.st_None
-                        Case "?" : oUserFieldsMD.SubType = BoFldSubTypes.st_Address
-                        Case "Q" : oUserFieldsMD.SubType = BoFldSubTypes.st_Quantity
-                        Case "%" : oUserFieldsMD.SubType = BoFldSubTypes.st_Percentage
-                        Case "I" : oUserFieldsMD.SubType = BoFldSubTypes.st_Image
-                        Case "B" : oUserFieldsMD.SubType = BoFldSubTypes.st_Link
-                        Case "M" : oUserFieldsMD.SubType = BoFldSubTypes.st_Measurement
-                        Case "#" : oUserFieldsMD.SubType = BoFldSubTypes.st_Phone
-                        Case "P" : oUserFieldsMD.SubType = BoFldSubTypes.st_Price
-                        Case "T" : oUserFieldsMD.SubType = BoFldSubTypes.st_Time
-                        Case "R" : oUserFieldsMD.SubType = BoFldSubTypes.st_Rate
-                        Case "S" : oUserFieldsMD.SubType = BoFldSubTypes.st_Sum
-                    End Select
-
-                    oUserFieldsMD.Size = GetVal(dr("SizeID"), 0)
-                    oUserFieldsMD.EditSize = GetVal(dr("EditSize"), 0)
-                    If GetStr(dr("Dflt"), False) <> "" Then oUserFieldsMD.DefaultValue = GetStr(dr("Dflt"), False)
-                    ' Any NotNull value other than "N", including an empty one, makes the
-                    ' field mandatory.
-                    If GetStr(dr("NotNull"), False) <> "N" Then oUserFieldsMD.Mandatory = BoYesNoEnum.tYES
-                    If GetStr(dr("RTable"), False) <> "" Then oUserFieldsMD.LinkedTable = GetStr(dr("RTable"), False)
-
-                    'Boucle sur les valeurs de la liste de choix éventuelle
-                    Dim dr2s As DataRow()
-                    ' Allowed values are matched on the table and the numeric FieldID of the
-                    ' CUFD row, not on the alias.
-                    dr2s = t2.Select("TableID='" & dr("TableID") & "' AND FieldID=" & GetVal(dr("FieldID"), 0).ToString)
-                    For i As Integer = 0 To dr2s.Length - 1
-                        oUserFieldsMD.ValidValues.Value = dr2s(i)("FldValue")
-                        oUserFieldsMD.ValidValues.Description = dr2s(i)("Descr")
-
-                        ' The first value is written into the current ValidValues row, and
-                        ' Add() is called only between values so no empty row is left at the
-                        ' end. For 3 values, Add() runs twice and the field gets 3 rows. With
-                        ' no rows found, the field gets no list of allowed values.
-                        If i < dr2s.Length - 1 Then oUserFieldsMD.ValidValues.Add()
+                        ' Each metadata object is released before the next loop pass creates
+                        ' another one.
+                        ObsaTix.Objets.ReleaseComObject(oUserTablesMD)
+                        DoneActions += 1
+                        If BCreateProgressBar Then
+                            ProgressBari.Value = DoneActions
+                        End If
+                        If Not pWinFormProgressBar Is Nothing Then
+                            pWinFormProgressBar.Value = DoneActions
+                        End If
                     Next
 
-                    Dim errCode As Integer = oUserFieldsMD.Add
-                    If errCode <> 0 Then
-                        Throw New Exception("Impossible de créer le champ " & iUFName & " : " & SBOcomp.GetLastErrorDescription)
-                    End If
+                    t = ds.Tables("CUFD")
+                    Dim t2 As DataTable = ds.Tables("UFD1")
+                    t2.DefaultView.Sort = "TableID, FieldID, IndexID"
 
-                    ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
-                    DoneActions += 1
-                    If BCreateProgressBar Then
-                        ProgressBari.Value = DoneActions
-                    End If
-                    If Not pWinFormProgressBar Is Nothing Then
-                        pWinFormProgressBar.Value = DoneActions
-                    End If
-                Next
+                    For Each iUFName As String In ColFieldsToCreate
+                        vMsg = "Création du champ utilisateur " & iUFName
+                        If BCreateStatusBarMsg Then StatusBarSetText(vMsg, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        If Not pWinFormLabel Is Nothing Then
+                            pWinFormLabel.Text = vMsg
+                        End If
 
-                t = ds.Tables("OUKD")
-                t2 = ds.Tables("UKD1")
-                t2.DefaultView.Sort = "TableName, KeyID, SubKeyID"
+                        Dim iTableID As String
+                        Dim iAliasID As String
+                        ' The entry must have the form TableID.AliasID, for example
+                        ' "@ZARTICLE.LINKED". Without a ".", IndexOf returns -1 and Substring
+                        ' throws.
+                        iTableID = iUFName.Substring(0, iUFName.IndexOf("."))
+                        iAliasID = iUFName.Substring(iUFName.IndexOf(".") + 1)
 
-                For Each iIndexName As String In ColIndexsToCreate
-                    vMsg = "Création de l'index utilisateur " & iIndexName
-                    If BCreateStatusBarMsg Then StatusBarSetText(vMsg, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                    If Not pWinFormLabel Is Nothing Then
-                        pWinFormLabel.Text = vMsg
-                    End If
+                        Dim dr As DataRow = t.Select("TableID='" & iTableID & "' AND AliasID='" & iAliasID & "'")(0)
+                        Dim oUserFieldsMD As UserFieldsMD
+                        oUserFieldsMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserFields)
+                        oUserFieldsMD.TableName = dr("TableID")
+                        oUserFieldsMD.Name = dr("AliasID")
+                        oUserFieldsMD.Description = dr("Descr")
 
-                    Dim iTableName As String
-                    Dim iKeyName As String
-                    ' Same split as for fields: TableName.KeyName. The part before the first
-                    ' "." is the table.
-                    iTableName = iIndexName.Substring(0, iIndexName.IndexOf("."))
-                    iKeyName = iIndexName.Substring(iIndexName.IndexOf(".") + 1)
+                        ' A TypeID other than these five leaves Type unset on the metadata object.
+                        Select Case dr("TypeID")
+                            Case "A"
+                                oUserFieldsMD.Type = BoFieldTypes.db_Alpha
+                            Case "D"
+                                oUserFieldsMD.Type = BoFieldTypes.db_Date
+                            Case "B"
+                                oUserFieldsMD.Type = BoFieldTypes.db_Float
+                            Case "M"
+                                oUserFieldsMD.Type = BoFieldTypes.db_Memo
+                            Case "N"
+                                oUserFieldsMD.Type = BoFieldTypes.db_Numeric
+                        End Select
 
-                    Dim dr As DataRow = t.Select("TableName='" & iTableName & "' AND KeyName='" & iKeyName & "'")(0)
-                    Dim oUserKeysMD As UserKeysMD
-                    oUserKeysMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserKeys)
-                    ' The key's table name is upper-cased. The row lookup above still uses the
-                    ' name as given.
-                    oUserKeysMD.TableName = iTableName.ToUpper
-                    oUserKeysMD.KeyName = iKeyName
-                    oUserKeysMD.Unique = IIf(dr("UniqueKey") = "Y", BoYesNoEnum.tYES, BoYesNoEnum.tNO)
+                        Dim SubTypeStr As String = GetStr(dr("EditType"), False)
+                        Select Case SubTypeStr
+                            Case "" : oUserFieldsMD.SubType = BoFldSubTypes.st_None
+                            Case "?" : oUserFieldsMD.SubType = BoFldSubTypes.st_Address
+                            Case "Q" : oUserFieldsMD.SubType = BoFldSubTypes.st_Quantity
+                            Case "%" : oUserFieldsMD.SubType = BoFldSubTypes.st_Percentage
+                            Case "I" : oUserFieldsMD.SubType = BoFldSubTypes.st_Image
+                            Case "B" : oUserFieldsMD.SubType = BoFldSubTypes.st_Link
+                            Case "M" : oUserFieldsMD.SubType = BoFldSubTypes.st_Measurement
+                            Case "#" : oUserFieldsMD.SubType = BoFldSubTypes.st_Phone
+                            Case "P" : oUserFieldsMD.SubType = BoFldSubTypes.st_Price
+                            Case "T" : oUserFieldsMD.SubType = BoFldSubTypes.st_Time
+                            Case "R" : oUserFieldsMD.SubType = BoFldSubTypes.st_Rate
+                            Case "S" : oUserFieldsMD.SubType = BoFldSubTypes.st_Sum
+                        End Select
 
-                    'Boucle sur les champs qui composent cet index
-                    Dim dr2s As DataRow()
-                    dr2s = t2.Select("TableName='" & dr("TableName") & "' AND KeyID=" & GetVal(dr("KeyID"), 0).ToString)
-                    For i As Integer = 0 To dr2s.Length - 1
-                        oUserKeysMD.Elements.ColumnAlias = dr2s(i)("ColAlias")
-                        ' Same pattern as for the allowed values: Add() only between columns.
-                        ' A 2-column index calls Add() once.
-                        If i < dr2s.Length - 1 Then oUserKeysMD.Elements.Add()
+                        oUserFieldsMD.Size = GetVal(dr("SizeID"), 0)
+                        oUserFieldsMD.EditSize = GetVal(dr("EditSize"), 0)
+                        If GetStr(dr("Dflt"), False) <> "" Then oUserFieldsMD.DefaultValue = GetStr(dr("Dflt"), False)
+                        ' Any NotNull value other than "N", including an empty one, makes the
+                        ' field mandatory.
+                        If GetStr(dr("NotNull"), False) <> "N" Then oUserFieldsMD.Mandatory = BoYesNoEnum.tYES
+                        If GetStr(dr("RTable"), False) <> "" Then oUserFieldsMD.LinkedTable = GetStr(dr("RTable"), False)
+
+                        'Boucle sur les valeurs de la liste de choix éventuelle
+                        Dim dr2s As DataRow()
+                        ' Allowed values are matched on the table and the numeric FieldID of the
+                        ' CUFD row, not on the alias.
+                        dr2s = t2.Select("TableID='" & dr("TableID") & "' AND FieldID=" & GetVal(dr("FieldID"), 0).ToString)
+                        For i As Integer = 0 To dr2s.Length - 1
+                            oUserFieldsMD.ValidValues.Value = dr2s(i)("FldValue")
+                            oUserFieldsMD.ValidValues.Description = dr2s(i)("Descr")
+
+                            ' The first value is written into the current ValidValues row, and
+                            ' Add() is called only between values so no empty row is left at the
+                            ' end. For 3 values, Add() runs twice and the field gets 3 rows. With
+                            ' no rows found, the field gets no list of allowed values.
+                            If i < dr2s.Length - 1 Then oUserFieldsMD.ValidValues.Add()
+                        Next
+
+                        Dim errCode As Integer = oUserFieldsMD.Add
+                        If errCode <> 0 Then
+                            ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
+                            Throw New Exception("Impossible de créer le champ " & iUFName & " : " & SBOcomp.GetLastErrorDescription)
+                        End If
+
+                        ObsaTix.Objets.ReleaseComObject(oUserFieldsMD)
+                        DoneActions += 1
+                        If BCreateProgressBar Then
+                            ProgressBari.Value = DoneActions
+                        End If
+                        If Not pWinFormProgressBar Is Nothing Then
+                            pWinFormProgressBar.Value = DoneActions
+                        End If
                     Next
 
-                    Dim errCode As Integer = oUserKeysMD.Add
-                    If errCode <> 0 Then
-                        Throw New Exception("Impossible de créer l'index " & iIndexName & " : " & SBOcomp.GetLastErrorDescription)
-                    End If
+                    t = ds.Tables("OUKD")
+                    t2 = ds.Tables("UKD1")
+                    t2.DefaultView.Sort = "TableName, KeyID, SubKeyID"
 
-                    ObsaTix.Objets.ReleaseComObject(oUserKeysMD)
-                    DoneActions += 1
+                    For Each iIndexName As String In ColIndexsToCreate
+                        vMsg = "Création de l'index utilisateur " & iIndexName
+                        If BCreateStatusBarMsg Then StatusBarSetText(vMsg, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        If Not pWinFormLabel Is Nothing Then
+                            pWinFormLabel.Text = vMsg
+                        End If
+
+                        Dim iTableName As String
+                        Dim iKeyName As String
+                        ' Same split as for fields: TableName.KeyName. The part before the first
+                        ' "." is the table.
+                        iTableName = iIndexName.Substring(0, iIndexName.IndexOf("."))
+                        iKeyName = iIndexName.Substring(iIndexName.IndexOf(".") + 1)
+
+                        Dim dr As DataRow = t.Select("TableName='" & iTableName & "' AND KeyName='" & iKeyName & "'")(0)
+                        Dim oUserKeysMD As UserKeysMD
+                        oUserKeysMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserKeys)
+                        ' The key's table name is upper-cased. The row lookup above still uses the
+                        ' name as given.
+                        oUserKeysMD.TableName = iTableName.ToUpper
+                        oUserKeysMD.KeyName = iKeyName
+                        oUserKeysMD.Unique = IIf(dr("UniqueKey") = "Y", BoYesNoEnum.tYES, BoYesNoEnum.tNO)
+
+                        'Boucle sur les champs qui composent cet index
+                        Dim dr2s As DataRow()
+                        dr2s = t2.Select("TableName='" & dr("TableName") & "' AND KeyID=" & GetVal(dr("KeyID"), 0).ToString)
+                        For i As Integer = 0 To dr2s.Length - 1
+                            oUserKeysMD.Elements.ColumnAlias = dr2s(i)("ColAlias")
+                            ' Same pattern as for the allowed values: Add() only between columns.
+                            ' A 2-column index calls Add() once.
+                            If i < dr2s.Length - 1 Then oUserKeysMD.Elements.Add()
+                        Next
+
+                        Dim errCode As Integer = oUserKeysMD.Add
+                        If errCode <> 0 Then
+                            ObsaTix.Objets.ReleaseComObject(oUserKeysMD)
+                            Throw New Exception("Impossible de créer l'index " & iIndexName & " : " & SBOcomp.GetLastErrorDescription)
+                        End If
+
+                        ObsaTix.Objets.ReleaseComObject(oUserKeysMD)
+                        DoneActions += 1
+                        If BCreateProgressBar Then
+                            ProgressBari.Value = DoneActions
+                        End If
+                        If Not pWinFormProgressBar Is Nothing Then
+                            pWinFormProgressBar.Value = DoneActions
+                        End If
+                    Next
+                Finally
                     If BCreateProgressBar Then
-                        ProgressBari.Value = DoneActions
+                        ProgressBari.Stop()
+                        ObsaTix.Objets.ReleaseComObject(ProgressBari)
                     End If
-                    If Not pWinFormProgressBar Is Nothing Then
-                        pWinFormProgressBar.Value = DoneActions
-                    End If
-                Next
 
-                If BCreateProgressBar Then
-                    ProgressBari.Stop()
-                    ObsaTix.Objets.ReleaseComObject(ProgressBari)
-                End If
-
-                If AppliSBOExists Then
-                    'On remet l'options d'auto refresh dans son etat initial si necessaire
-                    If MetaDataAutoRefreshState Then
-                        SBOapp.MetadataAutoRefresh = MetaDataAutoRefreshState
+                    If AppliSBOExists Then
+                        'On remet l'options d'auto refresh dans son etat initial si necessaire
+                        If MetaDataAutoRefreshState Then
+                            SBOapp.MetadataAutoRefresh = MetaDataAutoRefreshState
+                        End If
                     End If
-                End If
+                End Try
             End Sub
         End Class
 #End Region
@@ -384,8 +389,11 @@ Partial Public Class SBOTools
                         RunQuery_Tb.DoQuery(pReqSql)
                         If RunQuery_Tb.EoF Then Return "" Else Return RunQuery_Tb.Fields.Item(0).Value
                     Else
+                        ' The shared ADO recordset is closed after each read so the next one can
+                        ' open it again; a null value (MAX on an empty table) reads as "".
                         RunQuery_ADOTb.Open(pReqSql, RunQuery_ADOcnSBO)
-                        If RunQuery_ADOTb.EOF Then Return "" Else Return RunQuery_ADOTb.Fields.Item(0).Value
+                        GetSelect = If(RunQuery_ADOTb.EOF, "", GetStr(RunQuery_ADOTb.Fields.Item(0).Value, False))
+                        RunQuery_ADOTb.Close()
                     End If
                 End Function
 

@@ -67,4 +67,16 @@ Public Class MetaDataInstallTests
         m.DoWhatToDo(False, False)
         Installed()
     End Sub
+
+    <Fact> Sub DoWhatToDo_AFailedCreationTurnsAutoRefreshBackOn()
+        TestCompany.Connect()
+        Dim m As New SBOTools.DI.UserMetaDataDefinitionsManager
+        ' A key on a table that is not there cannot be created.
+        Dim uk As SAPbobsCOM.UserKeysMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserKeys)
+        uk.TableName = "@L30" : uk.KeyName = "IKIND" : uk.Elements.ColumnAlias = "Kind"
+        m.AddDef_UserKeysMD(uk)
+        Assert.True(m.SearchWhatToDo)
+        Assert.ThrowsAny(Of Exception)(Sub() m.DoWhatToDo(False, False))
+        Assert.True(SBOTools.SBOapp.MetadataAutoRefresh)
+    End Sub
 End Class
