@@ -19,6 +19,7 @@ Partial Public Class SBOTools
                 ' GetByKey needs the numeric FieldID, so it is looked up in CUFD from the table
                 ' and the alias, the alias being given without the U_ prefix.
                 If Not lUserFieldsMD.GetByKey(pTableID, SBOTools.GetSelect("SELECT ""FieldID"" FROM ""CUFD"" WHERE ""TableID"" = '" & ObsaTix.Objets.StrClean(pTableID, False) & "' AND ""AliasID"" = '" & ObsaTix.Objets.StrClean(pZUName, False) & "'")) Then
+                    ObsaTix.Objets.ReleaseComObject(lUserFieldsMD)
                     Throw New Exception("La ZU " & pTableID & ".U_" & pZUName & " n'est pas accessible pour l'ajout d'une ValidValue")
                 End If
 
@@ -39,6 +40,7 @@ Partial Public Class SBOTools
                         .Description = pDescription
 
                         If lUserFieldsMD.Update() <> 0 Then
+                            ObsaTix.Objets.ReleaseComObject(lUserFieldsMD)
                             Throw New Exception("L'élément '" & pValidValue & "' n'a pas pu être ajouté dans la ZU " & pTableID & ".U_" & pZUName)
                         End If
 
@@ -56,15 +58,15 @@ Partial Public Class SBOTools
 
             ''' <summary>
             ''' Returns the allowed values of the field as value to description. If the table or
-            ''' alias does not exist in CUFD, the WHERE removes every row and the Hashtable is
-            ''' empty.
+            ''' alias does not exist in CUFD, or the field has no allowed values, the Hashtable
+            ''' is empty.
             ''' </summary>
             Public Shared Function GetValidValues(ByVal pTableID As String, ByVal pZUName As String) As Hashtable
 
                 Using BOM As New BusinessObjectManager(Nothing)
                     Dim lRecordSet As SAPbobsCOM.Recordset = Sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     lRecordSet.DoQuery("SELECT T2.""FldValue"" ,T2.""Descr"" " &
-                                       "FROM CUFD T1 LEFT JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" " &
+                                       "FROM CUFD T1 INNER JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" " &
                                        "WHERE T1.""TableID""='" & ObsaTix.Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & ObsaTix.Objets.StrClean(pZUName, False) & "'")
                     Dim lHashtable As New Hashtable
                     Do Until lRecordSet.EoF

@@ -102,7 +102,7 @@ Partial Public Class SBOTools
                 ' Lists the defined values of the user field given by table and alias. Both are
                 ' passed through StrClean before being placed inside the quoted literals.
                 LoadValidValuesByXML(pFormUID, pItemUID, "SELECT T2.""FldValue"" ,T2.""Descr"" FROM CUFD T1 " & _
-                              "LEFT JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" WHERE T1.""TableID""='" & Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & Objets.StrClean(pZUName, False) & "'", pAppend)
+                              "INNER JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" WHERE T1.""TableID""='" & Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & Objets.StrClean(pZUName, False) & "'", pAppend)
 
             End Sub
 
@@ -142,7 +142,7 @@ Partial Public Class SBOTools
 
             Public Shared Sub LoadUDFValidValuesByInLine(ByVal pCB As SAPbouiCOM.ComboBox, ByVal pTableID As String, ByVal pZUName As String, Optional ByVal pAppend As Boolean = False)
                 LoadValidValuesByInLine(pCB, "SELECT T2.""FldValue"" ,T2.""Descr"" FROM CUFD T1 " & _
-                              "LEFT JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" WHERE T1.""TableID""='" & Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & Objets.StrClean(pZUName, False) & "'", pAppend)
+                              "INNER JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" WHERE T1.""TableID""='" & Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & Objets.StrClean(pZUName, False) & "'", pAppend)
 
             End Sub
 
@@ -191,7 +191,7 @@ Partial Public Class SBOTools
 
             Public Shared Sub LoadUDFValidValuesByInLine(ByVal pCB As ComboBoxColumn, ByVal pTableID As String, ByVal pZUName As String, Optional ByVal pAppend As Boolean = False)
                 LoadValidValuesByInLine(pCB, "SELECT T2.""FldValue"" ,T2.""Descr"" FROM CUFD T1 " & _
-                              "LEFT JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" WHERE T1.""TableID""='" & Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & Objets.StrClean(pZUName, False) & "'", pAppend)
+                              "INNER JOIN UFD1 T2 ON T1.""TableID""=T2.""TableID"" AND T1.""FieldID""=T2.""FieldID"" WHERE T1.""TableID""='" & Objets.StrClean(pTableID, False) & "' AND T1.""AliasID""='" & Objets.StrClean(pZUName, False) & "'", pAppend)
 
             End Sub
 

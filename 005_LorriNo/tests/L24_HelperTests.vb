@@ -6,7 +6,7 @@ Public Class HelperTests
         SBOTools.UI.SBOApp = SBOTools.SBOapp
         SBOTools.SBOcomp.UseTrusted = True
         TestCompany.Exec("CREATE TABLE T (G TEXT, N INTEGER)", "INSERT INTO T VALUES ('A', 1), ('A', 2), ('B', 3)",
-                         "INSERT INTO CUFD (TableID, FieldID, AliasID, TypeID) VALUES ('OCRD', 0, 'Kind', 'A')", "INSERT INTO UFD1 VALUES ('OCRD', 0, 0, 'C', 'Client')")
+                         "INSERT INTO CUFD (TableID, FieldID, AliasID, TypeID) VALUES ('OCRD', 0, 'Kind', 'A'), ('OCRD', 1, 'Note', 'A')", "INSERT INTO UFD1 VALUES ('OCRD', 0, 0, 'C', 'Client')")
         SBOTools.SBOapp.LoadBatchActions("<Application><forms><action type=""add""><form uid=""F24""><datasources><DataTables><DataTable Uid=""DT""><Query>SELECT G, N FROM T ORDER BY G, N</Query></DataTable><DataTable Uid=""DT2""/></DataTables></datasources>" &
             "<items><action type=""add""><item uid=""cb"" type=""113""/><item uid=""gr"" type=""128""><specific DataTable=""DT"" CollapseLevel=""1""/></item></action></items></form></action></forms></Application>")
         Return SBOTools.SBOforms.Item("F24")
@@ -66,5 +66,12 @@ Public Class HelperTests
         ' Date, Float, Integer, AlphaNumeric (5), Text
         Assert.Equal("3,6,5,1,2 5", String.Join(",", Enumerable.Range(0, 5).Select(Function(i) CInt(t.Columns.Item(i).Type))) & " " & t.Columns.Item(3).MaxLength)
         Assert.Equal({#3/5/2024#, 12.5, 4, "ab'c", "m", #12/31/1899#, 0.0, 0, "", ""}, Enumerable.Range(0, 10).Select(Function(i) t.GetValue(i Mod 5, i \ 5)))
+    End Sub
+
+    <Fact> Sub ComboBoxes_AUserFieldWithoutValuesAddsNone()
+        Dim cb = LoadForm().Items.Item("cb").Specific
+        SBOTools.UI.ComboBox.LoadUDFValidValuesByXML("F24", "cb", "OCRD", "Note")
+        SBOTools.UI.ComboBox.LoadUDFValidValuesByInLine(cb, "OCRD", "Note", True)
+        Assert.Equal(0, cb.ValidValues.Count)
     End Sub
 End Class

@@ -20,6 +20,15 @@ Public Class UserFieldTests
         Assert.ThrowsAny(Of Exception)(Sub() SBOTools.DI.UserFields.AddValidValue("OCRD", "Kind", "X", "X"))
     End Sub
 
+    <Fact> Sub GetValidValues_AFieldWithoutValuesListsNone()
+        TestCompany.Connect()
+        TestCompany.Exec("CREATE TABLE OCRD (CardCode TEXT)")
+        Dim f As SAPbobsCOM.UserFieldsMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+        f.TableName = "OCRD" : f.Name = "Note" : f.Size = 10
+        Assert.Equal(0, f.Add)
+        Assert.Equal(0, SBOTools.DI.UserFields.GetValidValues("OCRD", "Note").Count)
+    End Sub
+
     ''' <summary>Closes the message boxes shown on this thread, as the user's OK.</summary>
     Friend Class MsgBoxAnswer
         Implements IDisposable
