@@ -590,6 +590,7 @@ Partial Public Class SBOTools
                 ObsaTix.Objets.ReleaseComObject(cuf)
                 Throw
             End Try
+            ObsaTix.Objets.ReleaseComObject(cuf)
         End Sub
 
     End Class

@@ -15,10 +15,9 @@ Partial Public Class SBOTools
                 Dim _Form As clsSBOForms
                 Dim oItms As SAPbouiCOM.Items
 
-                ' Pick is Static, so one flag is shared by every form and every call. Once an
-                ' after-action picker click is seen it becomes False, nothing here sets it back to
-                ' True, and all picker bookkeeping below is bypassed from then on.
-                Static Pick As Boolean = True
+                ' Pick is set anew on each call. It turns False only on the after-action picker
+                ' click, which needs no further picker handling here.
+                Dim Pick As Boolean = True
 
                 Try
                     If Forms.htForms.ContainsKey(FormUID) Then
@@ -428,6 +427,7 @@ Partial Public Class SBOTools
                         _MenuItem = pParentMenu.AddEx(pMenuItemParams)
                     Catch ex As Exception
                         If ex.Message.Contains("Addition has failed  [66000-5]") Then  'Already existing ID
+                            If pRemoveIfExists Then RemoveEx(pParentMenu, pMenuItemParams.UniqueID)
                             _MenuItem = pParentMenu.AddEx(pMenuItemParams)
                         Else
                             Throw

@@ -38,6 +38,13 @@ Public Class L23_EventTests
         Assert.Equal(BoEventTypes.et_CLICK, Flt.Item(0).EventType)
         Assert.Equal(1, Flt.Count)
     End Sub
+
+    <Fact> Sub PickerEvent_ComesAfterEachPickerClick()
+        Dim f = EvForm.Open("L23C", EvForm.Srf("L23C", "L23FORM", "tDate:16:Date"))
+        f.SBOForm.Items.Item("tDate").Specific.ClickPicker()
+        f.SBOForm.Items.Item("tDate").Specific.ClickPicker()
+        Assert.Equal(2, f.Log.Where(Function(l) l = "P tDate").Count)
+    End Sub
 End Class
 
 ''' <summary>A form class of an add-on: it loads its form from XML and logs the events it gets.</summary>
