@@ -160,7 +160,7 @@ La:
                             ' Nothing and does not affect the result.
                             val_ClesourceValue_rev = val_DestHT_rev(val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty(PropInfo.Name).GetValue(pObjectDest, Nothing).ToString)
                             ''? Quelle valeur a t on pour cette clé dans la destination
-                            valDst = val_DestHT(val_ClesourceValue)
+                            valDst = If(val_ClesourceValue Is Nothing, Nothing, val_DestHT(val_ClesourceValue))
                             ''' -- Dans le document courant, y a t il une differente entre source et dest ?
 
                             ''' ** Vérification que l'on a bien trouvé une équivalence
@@ -178,7 +178,7 @@ La:
                             ElseIf Not ofileLog Is Nothing Then
                                 ' No equivalence in the destination table is logged as an index
                                 ' not found, and it counts as a difference.
-                                ofileLog.WriteLine(PropInfo.Name & ";" & val_ClesourceValue.ToString & ";Index introuvable (Valeur Actuelle : " & val_ClesourceValue_rev & ");'")
+                                ofileLog.WriteLine(PropInfo.Name & ";" & val_ClesourceValue & ";Index introuvable (Valeur Actuelle : " & val_ClesourceValue_rev & ");'")
                                 NoError = False
                             Else
                                 Return False
@@ -243,10 +243,9 @@ Lb:
                             val_ClesourceValue = val_SourceHT(val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty("PriceList").GetValue(pObjectSource, Nothing))
                             ' The destination table value is used as a 1-based line position,
                             ' hence the minus one. For example, a destination entry of 2 selects
-                            ' destination line index 1. A missing key yields Nothing, which
-                            ' late-bound subtraction treats as zero, so the index becomes -1 and
-                            ' the line is reported as a price list not found.
-                            css(0) = val_DestHT(val_ClesourceValue) - 1
+                            ' destination line index 1. A key missing from either table makes the
+                            ' index -1, and the line is reported as a price list not found.
+                            css(0) = If(val_ClesourceValue Is Nothing, -1, val_DestHT(val_ClesourceValue) - 1)
                         Else
                             ''' --------------  --------------  --------------
                             ''' *************** Je verifie le contenu de toutes ces lignes avec la premiere que j'ai trouvée ***********
@@ -327,7 +326,7 @@ Lg:
                                         val_ClesourceValue = val_SourceHT(val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty(PropInfo.Name).GetValue(pObjectSource, Nothing).ToString)
                                         val_ClesourceValue_rev = val_DestHT_rev(val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty(PropInfo.Name).GetValue(pObjectDest, Nothing).ToString)
                                         ''? Quelle valeur a t on pour cette clé dans la destination
-                                        valDst = val_DestHT(val_ClesourceValue)
+                                        valDst = If(val_ClesourceValue Is Nothing, Nothing, val_DestHT(val_ClesourceValue))
 
                                         ''' ** Vérification que l'on a bien trouvé une équivalence
                                         If Not valDst Is Nothing Then
@@ -342,7 +341,7 @@ Lg:
                                                 End If
                                             End If
                                         ElseIf Not ofileLog Is Nothing Then
-                                            ofileLog.WriteLine(PropInfo.Name & " (Ligne " & CountLIneValueSrc.ToString & ");" & val_ClesourceValue.ToString & ";Index introuvable (Valeur Actuelle : " & val_ClesourceValue_rev & ");'")
+                                            ofileLog.WriteLine(PropInfo.Name & " (Ligne " & CountLIneValueSrc.ToString & ");" & val_ClesourceValue & ";Index introuvable (Valeur Actuelle : " & val_ClesourceValue_rev & ");'")
                                             NoError = False
                                         Else
                                             Return False
@@ -373,39 +372,36 @@ Lo:
                         ReDim css(0)
                         '' Traitement de toutes les champs field dans cette ligne
                         css(0) = Index - 1
-                        ' A source field is checked only when the destination has at least as many
-                        ' fields as its position. Destination fields beyond the source count are
-                        ' never read.
-                        If val_TypeFields.GetInterface("I" & pTypeObjSBO).GetProperty("Count").GetValue(pObjectDest, Nothing) >= Index Then
-                            oFieldSrc = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetMethod("Item").Invoke(pObjectSource, css)
-                            css = New Object()
-                            ReDim css(0)
-                            ' The destination field is looked up by the source field's name, so
-                            ' the two collections may list their fields in different orders.
-                            css(0) = oFieldSrc.Name
-                            Try
-                                oFieldDest = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetMethod("Item").Invoke(pObjectDest, css)
+                        ' Every source field is looked up in the destination by name. Destination
+                        ' fields missing from the source are never read.
+                        oFieldSrc = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetMethod("Item").Invoke(pObjectSource, css)
+                        css = New Object()
+                        ReDim css(0)
+                        ' The destination field is looked up by the source field's name, so
+                        ' the two collections may list their fields in different orders.
+                        css(0) = oFieldSrc.Name
+                        Try
+                            oFieldDest = val_TypeFields.GetInterface("I" & pTypeObjSBO).GetMethod("Item").Invoke(pObjectDest, css)
 
-                                If oFieldDest.Value <> oFieldSrc.Value Then
-                                    ' Exclusions are tested only after a value difference is
-                                    ' found, so an excluded field is still read from both sides.
-                                    If Not exclusions.Contains(oFieldSrc.Name) Then
-                                        If Not ofileLog Is Nothing Then
-                                            NoError = False
-                                            ofileLog.WriteLine(oFieldSrc.Name & ";'" & oFieldSrc.Value.ToString.Replace(vbCr, " ") & "';'" & oFieldDest.Value.ToString.Replace(vbCr, " ") & "'")
-                                        Else
-                                            Return False
-                                        End If
+                            If oFieldDest.Value <> oFieldSrc.Value Then
+                                ' Exclusions are tested only after a value difference is
+                                ' found, so an excluded field is still read from both sides.
+                                If Not exclusions.Contains(oFieldSrc.Name) Then
+                                    If Not ofileLog Is Nothing Then
+                                        NoError = False
+                                        ofileLog.WriteLine(oFieldSrc.Name & ";'" & oFieldSrc.Value.ToString.Replace(vbCr, " ") & "';'" & oFieldDest.Value.ToString.Replace(vbCr, " ") & "'")
+                                    Else
+                                        Return False
                                     End If
                                 End If
-                            Catch
-                                ' A field missing in the destination is logged here but leaves
-                                ' NoError unchanged. Without a log it is passed over silently.
-                                If Not ofileLog Is Nothing Then
-                                    ofileLog.WriteLine(oFieldSrc.Name & ";'" & oFieldSrc.Value.ToString.Replace(vbCr, " ") & "';Le Champ n'existe pas")
-                                End If
-                            End Try
-                        End If
+                            End If
+                        Catch
+                            ' A field missing in the destination is logged here but leaves
+                            ' NoError unchanged. Without a log it is passed over silently.
+                            If Not ofileLog Is Nothing Then
+                                ofileLog.WriteLine(oFieldSrc.Name & ";'" & oFieldSrc.Value.ToString.Replace(vbCr, " ") & "';Le Champ n'existe pas")
+                            End If
+                        End Try
                     Next 'Boucle emp
 
                 End If

@@ -97,4 +97,24 @@ Public Class L10_ReflectionCopyTests
         SBOTools.DI.UserFieldsCopy(a, b, False)
         Assert.Equal("n", b.UserFields.Fields.Item("U_Note").Value)
     End Sub
+
+    <Fact> Sub CompareSboObjectFromAnother_ReportsValuesWithoutEquivalenceAndFieldsPastTheDestinationCount()
+        Tables()
+        Dim ex As New ArrayList From {"CardCode"}
+        Dim a = BP("A", "N", "Ann"), b = BP("B", "N", "Ann")
+        ' A value missing from the source table has no equivalence: a difference, in the header as in a line.
+        Dim src As New Hashtable From {{"CardName", New Hashtable}}, dst As New Hashtable From {{"CardName", New Hashtable From {{"K", "N"}}}}
+        Assert.False(SBOTools.CompareSboObjectFromAnother(a, b, "BusinessPartners", ex, Nothing, src, dst, New Hashtable From {{"CardName", New Hashtable}}))
+        Dim f = IO.Path.GetTempFileName
+        Using sw As New IO.StreamWriter(f)
+            Assert.False(SBOTools.CompareSboObjectFromAnother(a, b, "BusinessPartners", ex, sw, New Hashtable From {{"Name", New Hashtable}},
+                                                              New Hashtable From {{"Name", New Hashtable From {{"K", "Ann"}}}}, New Hashtable From {{"Name", New Hashtable}}))
+        End Using
+        Assert.Contains("Name (Ligne 1);;Index introuvable", IO.File.ReadAllText(f))
+        ' The source has one user field more, in front: its last field is still compared by name.
+        TestCompany.Exec("INSERT INTO CUFD (TableID, FieldID, AliasID, TypeID) VALUES ('OCRD', -1, 'First', 'A')")
+        Dim c = BP("C", "N", "Ann")
+        c.UserFields.Fields.Item("U_Note").Value = "n"
+        Assert.False(SBOTools.CompareSboObjectFromAnother(c, b, "BusinessPartners", ex))
+    End Sub
 End Class
