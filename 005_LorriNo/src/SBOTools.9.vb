@@ -96,8 +96,8 @@ Partial Public Class SBOTools
                 vXMLDoc.SelectSingleNode("//BOM/BO/BusinessPartners/row").RemoveChild(vXMLDoc.SelectSingleNode("//BOM/BO/BusinessPartners/row/Series"))
             End If
 
-            ' The import runs only while LastErrorNum is 0. This routine never resets it, so an
-            ' error left by an earlier call makes it return the empty target object.
+            ' XMLRemoveReadOnly sets LastErrorNum, so the import runs only when it cleaned the
+            ' XML.
             If LastErrorNum = 0 Then
                 ' Written on every copy, because the older-version branch loads the object back
                 ' from this file.
@@ -119,9 +119,9 @@ Partial Public Class SBOTools
 
         Catch ex As Exception
 
-            ' Keeps the XML as it stood at failure. If this Save throws, the exception leaves the
-            ' function.
-            vXMLDoc.Save("C:\CopyFailed.xml")
+            ' Keeps the XML as it stood at failure, where the folder can be written; the error
+            ' fields below are set either way.
+            Try : vXMLDoc.Save("C:\CopyFailed.xml") : Catch : End Try
             LastErrorNum = -1
             LastErrorString = ex.Message
             Return Nothing
@@ -148,11 +148,10 @@ Partial Public Class SBOTools
             ObjTypeReference = Type.[GetType]("SAPbobsCOM.CustomerEquipmentCards,Interop.SAPbobsCOM", False, True)
 
             For Each propInfo In ObjTypeReference.GetInterface("ICustomerEquipmentCards").GetProperties
-                ' "//" searches the whole document, yet removal is from row, so the matched node
-                ' must be a direct child of row or RemoveChild throws and the copy returns
-                ' Nothing.
-                If propInfo.CanWrite = False AndAlso (xmlDoc.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").SelectSingleNode("//" & propInfo.Name) IsNot Nothing) Then
-                    xmlDoc.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").RemoveChild(xmlDoc.SelectSingleNode("//" & propInfo.Name))
+                ' Only a direct child of row is removed; a node of that name elsewhere in the
+                ' document is left.
+                If propInfo.CanWrite = False AndAlso (xmlDoc.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").SelectSingleNode(propInfo.Name) IsNot Nothing) Then
+                    xmlDoc.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").RemoveChild(xmlDoc.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").SelectSingleNode(propInfo.Name))
                 End If
             Next
 
@@ -186,9 +185,9 @@ Partial Public Class SBOTools
             ObjTypeReference = Type.[GetType]("SAPbobsCOM.ServiceContracts,Interop.SAPbobsCOM", False, True)
 
             For Each propInfo In ObjTypeReference.GetInterface("IServiceContracts").GetProperties
-                ' The same rule applies: the matched node must be a direct child of row.
-                If propInfo.CanWrite = False AndAlso (xmlDoc.SelectSingleNode("/BOM/BO/ServiceContracts/row").SelectSingleNode("//" & propInfo.Name) IsNot Nothing) Then
-                    xmlDoc.SelectSingleNode("/BOM/BO/ServiceContracts/row").RemoveChild(xmlDoc.SelectSingleNode("//" & propInfo.Name))
+                ' The same rule applies: only a direct child of row is removed.
+                If propInfo.CanWrite = False AndAlso (xmlDoc.SelectSingleNode("/BOM/BO/ServiceContracts/row").SelectSingleNode(propInfo.Name) IsNot Nothing) Then
+                    xmlDoc.SelectSingleNode("/BOM/BO/ServiceContracts/row").RemoveChild(xmlDoc.SelectSingleNode("/BOM/BO/ServiceContracts/row").SelectSingleNode(propInfo.Name))
                 End If
             Next
 
@@ -315,8 +314,8 @@ Partial Public Class SBOTools
         Else
             AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") : Infos : Aucune FE à délinker, le contrat sera simplement passé en type ""groupe d'articles""", 5)
         End If
-        ' Added before Update and kept if Update fails. Collection.Add throws on a duplicate key,
-        ' so unlinking the same contract twice without relinking throws out of this function.
+        ' Added before Update and removed again if Update fails, so the contract can be unlinked
+        ' again later.
         colBackupLinkServiceContract.Add(backup, pContractID.ToString)
         oServiceContracts.ContractType = SAPbobsCOM.BoContractTypes.ct_ItemGroup
         For i = 0 To oServiceContracts.Lines.Count - 1
@@ -335,6 +334,7 @@ Partial Public Class SBOTools
             Return True
         Else
             SBOcomp.GetLastError(LastErrorNum, LastErrorString)
+            colBackupLinkServiceContract.Remove(pContractID.ToString)
             LastErrorSource = "UnLinkServiceContract"
             AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") FAILED : " & LastErrorString, 0)
             ObsaTix.Objets.ReleaseComObject(oRecordSet)

@@ -51,4 +51,21 @@ Public Class L11_XmlCopyTests
         b.DiscountGroups.SetCurrentLine(0)
         Assert.Equal({"100", ""}, {b.DiscountGroups.ObjectEntry, If(b.DefaultBankCode, "")})
     End Sub
+
+    <Fact> Sub CopyBusinessPartner_ReportsAFailureWhereItsXmlCannotBeKept()
+        TestCompany.Connect("L11C")
+        TestCompany.Exec("CREATE TABLE OCRD (CardCode TEXT, CardName TEXT, Series INT)", "INSERT INTO OCRD VALUES ('C1', 'Alpha', 7)")
+        Dim b As SAPbobsCOM.BusinessPartners = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
+        Assert.True(b.GetByKey("C1"))
+        ' No folder "c:" here: the XML cannot be written.
+        Dim Cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)).FullName
+        Try
+            SBOTools.LastErrorNum = 0
+            Assert.Null(SBOTools.CopyBusinessPartner(b))
+            Assert.Equal(-1, SBOTools.LastErrorNum)
+        Finally
+            Environment.CurrentDirectory = Cwd
+        End Try
+    End Sub
 End Class

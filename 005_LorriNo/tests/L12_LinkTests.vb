@@ -39,4 +39,14 @@ Public Class L12_LinkTests
         Assert.True(SBOTools.ReLinkServiceContract("3"))
         Assert.Equal("S", SBOTools.GetSelect("SELECT ContractType FROM OCTR"))
     End Sub
+
+    <Fact> Sub UnLinkServiceContract_ARefusedUpdateCanBeTriedAgain()
+        TestCompany.Connect("L12C")
+        Contract()
+        TestCompany.Exec("CREATE TRIGGER R BEFORE UPDATE ON OCTR BEGIN SELECT RAISE(ABORT, 'refusé'); END")
+        Assert.False(SBOTools.UnLinkServiceContract("3"))
+        Assert.False(SBOTools.UnLinkServiceContract("3"))
+        Assert.Contains("refusé", SBOTools.LastErrorString)
+        Assert.Equal("S|PUMP", SBOTools.GetSelect("SELECT ContractType||'|'||ItemCode FROM OCTR JOIN CTR1 USING (ContractID)"))
+    End Sub
 End Class
