@@ -20,6 +20,8 @@ Partial Public Class SBOTools
         If Not oldQuot.GetByKey(pDocEntry) Then
             LastErrorNum = 0
             LastErrorString = "Devis " & pDocEntry & " inaccessible."
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             Return ""
         End If
         ' True when the target customer is the current one. Together with pForceNouveauDevis off
@@ -34,9 +36,10 @@ Partial Public Class SBOTools
                 oldQuot.DocDueDate = Now
                 oldQuot.TaxDate = Now
             End If
-            If pShipTo <> "<N/A>" Then
-                oldQuot.ShipToCode = pShipTo
+            If pShipTo <> "<N/A>" OrElse pInitDate OrElse pUDFname <> "" OrElse pUDF2name <> "" Then
+                If pShipTo <> "<N/A>" Then oldQuot.ShipToCode = pShipTo
                 If pUDFname <> "" Then oldQuot.UserFields.Fields.Item(pUDFname).Value = pUDFvalue
+                If pUDF2name <> "" Then oldQuot.UserFields.Fields.Item(pUDF2name).Value = pUDF2value
                 If oldQuot.Update <> 0 Then
                     SBOcomp.GetLastError(LastErrorNum, LastErrorString)
                     ObsaTix.Objets.ReleaseComObject(oldQuot)
@@ -202,6 +205,8 @@ Partial Public Class SBOTools
         If Not oldQuot.GetByKey(pDocEntry) Then
             LastErrorNum = 0
             LastErrorString = "Devis " & pDocEntry & " inaccessible."
+            ObsaTix.Objets.ReleaseComObject(oldQuot)
+            ObsaTix.Objets.ReleaseComObject(newQuot)
             Return ""
         End If
 
@@ -297,9 +302,9 @@ Partial Public Class SBOTools
         Try
             oRS = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' Sets the next contract key to one above the highest ContractID. For example, a
-            ' highest ContractID of 57 gives 58. With no contracts, the subquery yields NULL.
+            ' highest ContractID of 57 gives 58. With no contracts, the next key is 1.
             ' Object code 190 is the row this update targets.
-            oRS.DoQuery("UPDATE ""ONNM"" SET ""AutoKey""=(SELECT MAX(""ContractID"")+1 FROM ""OCTR"") WHERE ""ObjectCode""='190'")
+            oRS.DoQuery("UPDATE ""ONNM"" SET ""AutoKey""=(SELECT COALESCE(MAX(""ContractID""),0)+1 FROM ""OCTR"") WHERE ""ObjectCode""='190'")
             ObsaTix.Objets.ReleaseComObject(oRS)
             Return True
         Catch ex As Exception

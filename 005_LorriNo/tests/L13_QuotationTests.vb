@@ -31,4 +31,12 @@ Public Class L13_QuotationTests
         Assert.Equal("", SBOTools.QuotationSuperUpdate(99, "C2", False, False))
         Assert.Equal("Devis N°99 introuvable.", SBOTools.LastErrorString)
     End Sub
+
+    <Fact> Sub QuotationSuperUpdate_SamePartnerSavesTheUserFieldsGiven()
+        TestCompany.Connect("L13C")
+        Quotation()
+        TestCompany.Exec("ALTER TABLE OQUT ADD U_Ref2 TEXT", "INSERT INTO CUFD (TableID, FieldID, AliasID, TypeID) VALUES ('OQUT', 1, 'Ref2', 'A')")
+        Assert.Equal("1", SBOTools.QuotationSuperUpdate("1", "C1", False, False, , "U_Ref", "R1", , , , "U_Ref2", "X"))
+        Assert.Equal("R1|X|S1|1", SBOTools.GetSelect("SELECT U_Ref||'|'||U_Ref2||'|'||ShipToCode||'|'||(SELECT COUNT(*) FROM OQUT) FROM OQUT WHERE DocEntry=1"))
+    End Sub
 End Class
