@@ -25,10 +25,12 @@ Partial Public Class SBOTools
         ' The parameters row is looked up by Name = pAppname. If there is no row, nothing is
         ' created and the exception below is raised.
         If LinkedServeParams.EoF = False Then
+            ' The server's name and provider string go in as parameters of the procedure.
+            Dim AddLinkedServer As New ADODB.Command With {.ActiveConnection = Adocn, .CommandText = "EXEC master.dbo.sp_addlinkedserver @server = ?, @srvproduct = ?, @provider = N'MSDASQL', @provstr = ?"}
             If ADOS.Fields(0).Value.ToString.Contains("64-bit") = True Then
-                Adocn.Execute("EXEC master.dbo.sp_addlinkedserver @server = N'" & StrClean(LinkedServerName, False) & "', @srvproduct=N'" & StrClean(LinkedServerName, False) & "', @provider=N'MSDASQL', @provstr=N'DRIVER={HDBODBC};UID=" & StrClean(LinkedServeParams.Fields.Item("U_Login").Value.ToString, False) & ";PWD=" & StrClean(StrDecrypt(LinkedServeParams.Fields.Item("U_Password").Value.ToString, UUK, False), False) & ";SERVERNODE= " + LinkedServeParams.Fields.Item("U_Server").Value.ToString + ":" + LinkedServeParams.Fields.Item("U_Port").Value.ToString + ";DATABASE=" & StrClean(SBOcomp.CompanyDB, False) & "'")
+                AddLinkedServer.Execute(Nothing, New Object() {LinkedServerName, LinkedServerName, "DRIVER={HDBODBC};UID=" & LinkedServeParams.Fields.Item("U_Login").Value.ToString & ";PWD=" & StrDecrypt(LinkedServeParams.Fields.Item("U_Password").Value.ToString, UUK, False) & ";SERVERNODE= " + LinkedServeParams.Fields.Item("U_Server").Value.ToString + ":" + LinkedServeParams.Fields.Item("U_Port").Value.ToString + ";DATABASE=" & SBOcomp.CompanyDB})
             Else
-                Adocn.Execute("EXEC master.dbo.sp_addlinkedserver @server = N'" & StrClean(LinkedServerName, False) & "', @srvproduct=N'" & StrClean(LinkedServerName, False) & "', @provider=N'MSDASQL', @provstr=N'DRIVER={HDBODBC32};UID=" & StrClean(LinkedServeParams.Fields.Item("U_Login").Value.ToString, False) & ";PWD=" & StrClean(StrDecrypt(LinkedServeParams.Fields.Item("U_Password").Value.ToString, UUK, False), False) & ";SERVERNODE= " + LinkedServeParams.Fields.Item("U_Server").Value.ToString + ":" + LinkedServeParams.Fields.Item("U_Port").Value.ToString + ";DATABASE=" & StrClean(SBOcomp.CompanyDB, False) & "'")
+                AddLinkedServer.Execute(Nothing, New Object() {LinkedServerName, LinkedServerName, "DRIVER={HDBODBC32};UID=" & LinkedServeParams.Fields.Item("U_Login").Value.ToString & ";PWD=" & StrDecrypt(LinkedServeParams.Fields.Item("U_Password").Value.ToString, UUK, False) & ";SERVERNODE= " + LinkedServeParams.Fields.Item("U_Server").Value.ToString + ":" + LinkedServeParams.Fields.Item("U_Port").Value.ToString + ";DATABASE=" & SBOcomp.CompanyDB})
             End If
             ' @locallogin NULL maps every local login to the remote user and password read from
             ' the parameters table.

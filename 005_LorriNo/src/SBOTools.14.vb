@@ -132,6 +132,7 @@ Partial Public Class SBOTools
             ' A country is required because its address template comes from it. A missing state is
             ' allowed.
             If oRcSet.EoF Then
+                ObsaTix.Objets.ReleaseComObject(oRcSet)
                 Throw New Exception("Country not found.")
             End If
             vFormat = SBOTools.GetSelect("SELECT ""Format"" FROM OADF WHERE ""Code""=" & oRcSet.Fields.Item("AddrFormat").Value.ToString())
@@ -218,22 +219,25 @@ Partial Public Class SBOTools
             Dim SRecT As New StreamReader(pFileName)
             Dim vSboApp As SAPbouiCOM.Application
             vSboApp = If(pSboApp IsNot Nothing, pSboApp, SBOApp)
-            While (SRecT.EndOfStream <> True)
-                StrLine = SRecT.ReadLine
-                ' A line starting with "Events" opens a new event. The text after its second space
-                ' must convert to a BoEventTypes value. Each following line adds the text after
-                ' its first ">", or the whole line if there is none. Lines before the first
-                ' "Events" line are ignored.
-                If StrLine.StartsWith("Events") Then
-                    Evt = StrLine.Substring(StrLine.IndexOf(" ") + 1)
-                    temAddIn = vEventFilters.Add(CType(Evt.Substring(Evt.IndexOf(" ")), SAPbouiCOM.BoEventTypes))
-                ElseIf temAddIn IsNot Nothing Then
-                    temAddIn.AddEx(StrLine.Substring(StrLine.IndexOf(">") + 1))
-                End If
-            End While
-            ' Replaces every filter the application had.
-            vSboApp.SetFilter(vEventFilters)
-            SRecT.Close()
+            Try
+                While (SRecT.EndOfStream <> True)
+                    StrLine = SRecT.ReadLine
+                    ' A line starting with "Events" opens a new event. The text after its second space
+                    ' must convert to a BoEventTypes value. Each following line adds the text after
+                    ' its first ">", or the whole line if there is none. Lines before the first
+                    ' "Events" line are ignored.
+                    If StrLine.StartsWith("Events") Then
+                        Evt = StrLine.Substring(StrLine.IndexOf(" ") + 1)
+                        temAddIn = vEventFilters.Add(CType(Evt.Substring(Evt.IndexOf(" ")), SAPbouiCOM.BoEventTypes))
+                    ElseIf temAddIn IsNot Nothing Then
+                        temAddIn.AddEx(StrLine.Substring(StrLine.IndexOf(">") + 1))
+                    End If
+                End While
+                ' Replaces every filter the application had.
+                vSboApp.SetFilter(vEventFilters)
+            Finally
+                SRecT.Close()
+            End Try
         End Sub
 
         Public Shared Sub CheckEventFilter(pEventType As BoEventTypes, Optional pFormType As String = Nothing)
