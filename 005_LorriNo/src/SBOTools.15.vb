@@ -545,7 +545,9 @@ Partial Public Class SBOTools
                         ' same transaction as the first.
                         ret = doc.Update()
                         If ret <> 0 Then
-                            doc.SaveXML("c:\errdoc.xml")
+                            ' The refused document is kept where the folder can be written; the
+                            ' error code is returned either way.
+                            Try : doc.SaveXML("c:\errdoc.xml") : Catch : End Try
                             If InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
                             Return ret
                         End If

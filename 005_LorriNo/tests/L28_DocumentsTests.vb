@@ -76,9 +76,14 @@ Public Class DocumentsTests
         Connect()
         TestCompany.Exec("CREATE TRIGGER P AFTER INSERT ON QUT1 BEGIN UPDATE QUT1 SET UnitPrice = 1 WHERE rowid = NEW.rowid; END",
                          "CREATE TRIGGER U BEFORE UPDATE ON OQUT BEGIN SELECT RAISE(ABORT, 'refusé'); END")
-        IO.Directory.CreateDirectory("c:") ' the C: drive, as Mono maps it, where the refused document is written
-        Assert.Equal(-1, SBOTools.DI.Documents.Add(Quote("A")))
-        IO.File.Delete("c:\errdoc.xml")
+        ' No folder "c:" here: the refused document cannot be written, and its error code still comes back.
+        Dim Cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)).FullName
+        Try
+            Assert.Equal(-1, SBOTools.DI.Documents.Add(Quote("A")))
+        Finally
+            Environment.CurrentDirectory = Cwd
+        End Try
         Assert.False(SBOTools.SBOcomp.InTransaction)
         Assert.Equal("0", SBOTools.GetSelect("SELECT COUNT(*) FROM OQUT"))
     End Sub
