@@ -430,7 +430,9 @@ Partial Public Class SBOTools
                     Return CnxADOSBO
                 Catch ex As Exception
                     ' Any failure to build or open the connection returns Nothing instead of
-                    ' throwing. This connection is not stored as the shared ADO connection.
+                    ' throwing, and a connection already opened is closed. This connection is not
+                    ' stored as the shared ADO connection.
+                    If CnxADOSBO.State <> 0 Then CnxADOSBO.Close()
                     Return Nothing
                 End Try
             End If

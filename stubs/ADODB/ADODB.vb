@@ -21,6 +21,17 @@ Public Class Connection
         Execute = New Recordset
         Execute.Open(sql, Me)
     End Function
+
+    ' 1 (adStateOpen) while open, else 0 (adStateClosed).
+    Public ReadOnly Property State As Integer
+        Get
+            Return If(Db IsNot Nothing AndAlso Db.State = Data.ConnectionState.Open, 1, 0)
+        End Get
+    End Property
+
+    Public Sub Close()
+        Db.Close()
+    End Sub
 End Class
 
 ' A command: the values of Parameters take the places of the "?" marks of CommandText, in order.
