@@ -262,7 +262,7 @@ Public Class clsDocMonitor
     ' shifts the computed age.
     Dim execQuery As String = "begin tran" & vbNewLine _
                             & "declare @NextCode as varchar(8) ;" & vbNewLine _
-                            & "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_DocOuverts] updlock ; " & vbNewLine _
+                            & "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_DocOuverts] WITH (UPDLOCK, HOLDLOCK) ; " & vbNewLine _
                             & "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbNewLine _
                             & "insert into [@IXVINOR_DocOuverts] (Code,Name, U_AppName, U_HostName,U_ProcessID, U_LoginWin, U_LoginSBO, U_Series, U_DocNum, U_FirstSeen, U_LastSeen) VALUES (@NextCode, @NextCode, '" & Objets.StrClean(pAppName, False) & "', '" & Objets.StrClean(System.Environment.MachineName, False) & "', '" & System.Diagnostics.Process.GetCurrentProcess().Id.ToString & "', '" & Objets.StrClean(System.Environment.UserName, False) & "', '" & Objets.StrClean(SBOcomp.UserName, False) & "', '" & pSeries.ToString & "', '" & pDocNum.ToString & "', '" & Objets.StrClean(Format(Date.Now, "yyyy-MM-dd HH:mm:ss"), False) & "', '" & Objets.StrClean(Format(Date.Now, "yyyy-MM-dd HH:mm:ss"), False) & "' ) ;" & vbNewLine _
                             & "commit"
@@ -304,9 +304,10 @@ Public Class clsDocMonitor
 
     If Not Enabled Then Exit Sub
 
-    ' Deletes every matching row, whatever host, process or login wrote it. Only -1 drops the
-    ' series filter here, unlike the negative test in WriteUpdate.
-    Dim execQuery As String = "DELETE FROM """ & "@IXVINOR_DOCOUVERTS" & """ WHERE ""U_DocNum""='" & pDocNum.ToString & "'"
+    ' Deletes the matching rows that this process wrote on this workstation, so another user
+    ' holding the same document keeps his row. Only -1 drops the series filter here, unlike the
+    ' negative test in WriteUpdate.
+    Dim execQuery As String = "DELETE FROM """ & "@IXVINOR_DOCOUVERTS" & """ WHERE ""U_DocNum""='" & pDocNum.ToString & "' AND ""U_HostName""='" & Objets.StrClean(System.Environment.MachineName, False) & "' AND ""U_ProcessID""='" & System.Diagnostics.Process.GetCurrentProcess().Id.ToString & "'"
     If pSeries <> -1 Then
       execQuery &= " AND ""U_Series""='" & pSeries.ToString & "'"
     End If
@@ -328,8 +329,8 @@ Public Class clsDocMonitor
 
     If Not Enabled Then Exit Sub
 
-    ' Matches on process ID alone, with no host or Windows login condition.
-    Dim execQuery As String = "DELETE FROM """ & "@IXVINOR_DOCOUVERTS" & """ WHERE ""U_ProcessID""='" & pID.ToString & "'"
+    ' Matches the process ID on this workstation only, since other workstations reuse the same IDs.
+    Dim execQuery As String = "DELETE FROM """ & "@IXVINOR_DOCOUVERTS" & """ WHERE ""U_ProcessID""='" & pID.ToString & "' AND ""U_HostName""='" & Objets.StrClean(System.Environment.MachineName, False) & "'"
     If pOnlyAppName <> "" Then
       execQuery &= " AND ""U_AppName""='" & Objets.StrClean(pOnlyAppName, False) & "'"
     End If
@@ -520,12 +521,13 @@ Public Class clsDocMonitor
     End If
 
     ' A pSecondsMax of 0 or more sets the freshness limit directly. Otherwise a running timer's
-    ' interval is used: with 30000 ms, rows not refreshed for 30 seconds are ignored as stale.
+    ' interval is used, doubled since each row is only rewritten once per period: with 30000 ms,
+    ' rows not refreshed for 60 seconds are ignored as stale.
     If pSecondsMax > -1 Then
       execQuery &= " AND DATEDIFF(s,U_LastSeen,GetDate())<" & pSecondsMax.ToString
     ElseIf pGetSecondsMaxFromTimer Then
       If TimerAutoActu IsNot Nothing AndAlso TimerAutoActu.Enabled Then
-        execQuery &= " AND DATEDIFF(s,U_LastSeen,GetDate())<" & (TimerAutoActu.Interval / 1000).ToString
+        execQuery &= " AND DATEDIFF(s,U_LastSeen,GetDate())<" & (2 * TimerAutoActu.Interval / 1000).ToString
       End If
     End If
 
@@ -563,9 +565,8 @@ Public Class clsDocMonitor
           Dim iSerie As Integer = CInt(Objets.xVal(CType(oForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Value))
           Dim lDocNum As Long = CLng(Objets.xVal(CType(oForm.Items.Item("8").Specific, SAPbouiCOM.EditText).Value))
           If BusinessObjectInfo.BeforeAction Then
-            ' A disabled item "1" means the form was blocked on load and skipped WriteOpen.
-            ' WriteClose matches rows from any workstation, so calling it here would also erase
-            ' the holder's row.
+            ' A disabled item "1" means the form was blocked on load and skipped WriteOpen, so
+            ' there is no row of this form to remove.
             If oForm.Items.Item("1").Enabled Then
               WriteClose(iSerie, lDocNum, "SAP")
             End If

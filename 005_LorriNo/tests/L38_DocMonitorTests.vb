@@ -89,4 +89,12 @@ Public Class L38_DocMonitorTests
         clsDocMonitor.SBOcomp = Nothing
         Assert.Contains("champ 'DocNum'", Assert.ThrowsAny(Of Exception)(Sub() clsDocMonitor.CheckInstall()).Message)
     End Sub
+
+    <Fact> Sub ClosingTheQuotation_LeavesTheRowOfAnotherClientHoldingIt()
+        Dim F = Start("L38E", clsDocMonitor.en_TypeAction.Informe, clsDocMonitor.en_TypeAction.Informe)
+        Row("1", "SAP", 1) : Row("2", "SAP", MyPid)
+        F.Mode = BoFormMode.fm_OK_MODE
+        F.Close()
+        Assert.Equal("1", Codes())
+    End Sub
 End Class
