@@ -431,7 +431,7 @@ Partial Public Class clsEcotaxe
 
         AddLog("Vérification du système d'Ecotaxe ZalteRen embarqué dans la base", 6)
 
-        Dim SBOUserObjectsMD As SAPbobsCOM.UserObjectsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD)
+        Dim SBOUserObjectsMD As SAPbobsCOM.UserObjectsMD = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD)
 
         AddLog("Vérification par présence de l'UDO """ & eridUDO_Ecotaxe & """", 6)
 
@@ -441,7 +441,10 @@ Partial Public Class clsEcotaxe
             AddLog("L'UDO """ & eridUDO_Ecotaxe & """ n'existe pas => vérification par présence de l'UDT ""OPT1_DEEE""", 6)
             ' The metadata object is released on each branch before returning.
             ObsaTix.Objets.ReleaseComObject(SBOUserObjectsMD)
-            If UDTExists("OPT1_DEEE") Then
+            Dim SBOUserTablesMD As SAPbobsCOM.UserTablesMD = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+            Dim bUDT As Boolean = SBOUserTablesMD.GetByKey("OPT1_DEEE")
+            ObsaTix.Objets.ReleaseComObject(SBOUserTablesMD)
+            If bUDT Then
                 AddLog("L'UDT ""OPT1_DEEE"" existe => mode de gestion = " & en_EcotaxeManagement.DEEE_SORECOP_UDT.ToString, 6)
                 Return en_EcotaxeManagement.DEEE_SORECOP_UDT
             Else

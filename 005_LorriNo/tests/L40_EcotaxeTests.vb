@@ -67,4 +67,19 @@ Public Class L40_EcotaxeTests
         Assert.True(clsEcotaxe.CardCodeIsExclude("C1"))
         Assert.False(clsEcotaxe.CardCodeIsExclude("C2"))
     End Sub
+
+    <Fact> Sub ManagementMode_IsReadInTheCompanyGiven()
+        TestCompany.Connect("L40B")
+        Dim Other As New SAPbobsCOM.Company With {.Server = SBOTools.SBOcomp.Server, .CompanyDB = "L40C"}
+        Assert.Equal(0, Other.Connect())
+        Dim T As SAPbobsCOM.UserTablesMD = Other.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        T.TableName = "OPT1_DEEE"
+        Assert.Equal(0, T.Add)
+        Assert.Equal(clsEcotaxe.en_EcotaxeManagement.DEEE_SORECOP_UDT, clsEcotaxe.GetEcotaxeManagementInCompany(Other))
+        Dim U As SAPbobsCOM.UserObjectsMD = Other.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD)
+        U.Code = clsEcotaxe.eridUDO_Ecotaxe : U.Name = "Ecotaxe" : U.TableName = "OPT1_DEEE"
+        Assert.Equal(0, U.Add)
+        Assert.Equal(clsEcotaxe.en_EcotaxeManagement.Ecotaxe_UDO, clsEcotaxe.GetEcotaxeManagementInCompany(Other))
+        Assert.Equal(clsEcotaxe.en_EcotaxeManagement.None, clsEcotaxe.GetEcotaxeManagementInCompany(SBOTools.SBOcomp))
+    End Sub
 End Class
