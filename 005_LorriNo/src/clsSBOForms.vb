@@ -57,7 +57,8 @@ Public MustInherit Class clsSBOForms
         End Sub
         ''' <summary>
         ''' Returns the DI Add/Update return code. Returns -1, after rolling back its own
-        ''' transaction, when Code is empty and CodeAuto is off.
+        ''' transaction, when Code is empty and CodeAuto is off. An exception also rolls back its
+        ''' own transaction before it is thrown on.
         ''' </summary>
         Public Function Save() As Integer
 
@@ -78,86 +79,92 @@ Public MustInherit Class clsSBOForms
             bInTransaction = SBOTools.SBOcomp.InTransaction
             If bInTransaction = False Then SBOTools.StartTransaction()
 
-            SBOTools.LastErrorString = ""
-            Dim bAdd As Boolean
+            Try
+                SBOTools.LastErrorString = ""
+                Dim bAdd As Boolean
 
-            bAdd = False
+                bAdd = False
 
-            ' If the Code exists, this is an update; otherwise a new row is added.
-            If KeyField = "Code" Then
-                bAdd = oUserTable.GetByKey(oDatasources.Item(KeyField).ValueEx)
-                If bAdd = False Then
-                    'On Regarde si l'id n'est pas renseigné 
-                    oUserTable.Code = oDatasources.Item("Code").ValueEx
-                    If oUserTable.Code = "" Then
-                        If CodeAuto Then
-                            ' The new Code is the highest numeric Code plus one, padded to eight
-                            ' digits, so a maximum of 41 gives "00000042". Every existing Code
-                            ' must be numeric for the CAST to succeed. The padding also keeps text
-                            ' ordering in the Move methods in line with numeric order.
-                            oUserTable.Code = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
-                            oDatasources.Item("Code").ValueEx = oUserTable.Code
-                        Else
-                            If bInTransaction = False Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                            SBOTools.LastErrorString = KeyField & " non renseigné."
-                            Return -1
-                        End If
+                ' If the Code exists, this is an update; otherwise a new row is added.
+                If KeyField = "Code" Then
+                    bAdd = oUserTable.GetByKey(oDatasources.Item(KeyField).ValueEx)
+                    If bAdd = False Then
+                        'On Regarde si l'id n'est pas renseigné 
+                        oUserTable.Code = oDatasources.Item("Code").ValueEx
+                        If oUserTable.Code = "" Then
+                            If CodeAuto Then
+                                ' The new Code is the highest numeric Code plus one, padded to eight
+                                ' digits, so a maximum of 41 gives "00000042". Every existing Code
+                                ' must be numeric for the CAST to succeed. The padding also keeps text
+                                ' ordering in the Move methods in line with numeric order.
+                                oUserTable.Code = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
+                                oDatasources.Item("Code").ValueEx = oUserTable.Code
+                            Else
+                                If bInTransaction = False Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                                SBOTools.LastErrorString = KeyField & " non renseigné."
+                                Return -1
+                            End If
 
-                    End If
-                End If
-            Else
-                ' With a non-Code key, the record is found through its U_ key value. When nothing
-                ' matches, a new Code is generated even if CodeAuto is off.
-                Dim sCode As String = SBOTools.GetSelect("SELECT Code FROM [@" & UserTable & "] WHERE [U_" & KeyField & "]='" & StrClean(oDatasources.Item(KeyField).ValueEx, False) & "'")
-                If sCode <> "" Then
-                    bAdd = oUserTable.GetByKey(sCode)
-                Else
-                    bAdd = False
-                End If
-
-                If bAdd = False Then
-                    sCode = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
-                    oUserTable.Code = sCode
-                End If
-            End If
-            CheckhtChampsTable()
-            Dim sVal As String, sChampsSBO As String
-            Dim sChamps As String
-            Dim k As Integer
-            For k = 0 To oDatasources.Count - 1
-                sChamps = oDatasources.Item(k).UID
-                sVal = oDatasources.Item(k).ValueEx
-
-                If sChamps = "Name" Then
-                    oUserTable.Name = sVal
-                Else
-                    sChampsSBO = "U_" & sChamps
-                    If htChampsTable.ContainsKey(sChampsSBO) Then
-                        If oDatasources.Item(k).DataType = BoDataType.dt_DATE Then
-                            oFields.Item(sChampsSBO).Value = SBOTools.DStr2Date(sVal)
-                        Else
-                            oFields.Item(sChampsSBO).Value = sVal
                         End If
                     End If
+                Else
+                    ' With a non-Code key, the record is found through its U_ key value. When nothing
+                    ' matches, a new Code is generated even if CodeAuto is off.
+                    Dim sCode As String = SBOTools.GetSelect("SELECT Code FROM [@" & UserTable & "] WHERE [U_" & KeyField & "]='" & StrClean(oDatasources.Item(KeyField).ValueEx, False) & "'")
+                    If sCode <> "" Then
+                        bAdd = oUserTable.GetByKey(sCode)
+                    Else
+                        bAdd = False
+                    End If
+
+                    If bAdd = False Then
+                        sCode = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
+                        oUserTable.Code = sCode
+                    End If
+                End If
+                CheckhtChampsTable()
+                Dim sVal As String, sChampsSBO As String
+                Dim sChamps As String
+                Dim k As Integer
+                For k = 0 To oDatasources.Count - 1
+                    sChamps = oDatasources.Item(k).UID
+                    sVal = oDatasources.Item(k).ValueEx
+
+                    If sChamps = "Name" Then
+                        oUserTable.Name = sVal
+                    Else
+                        sChampsSBO = "U_" & sChamps
+                        If htChampsTable.ContainsKey(sChampsSBO) Then
+                            If oDatasources.Item(k).DataType = BoDataType.dt_DATE Then
+                                oFields.Item(sChampsSBO).Value = SBOTools.DStr2Date(sVal)
+                            Else
+                                oFields.Item(sChampsSBO).Value = sVal
+                            End If
+                        End If
+                    End If
+
+                Next
+
+                ' An empty Name is filled with the Code when NameAuto is set.
+                If oUserTable.Name = "" Then
+                    If NameAuto Then oUserTable.Name = oUserTable.Code
                 End If
 
-            Next
-
-            ' An empty Name is filled with the Code when NameAuto is set.
-            If oUserTable.Name = "" Then
-                If NameAuto Then oUserTable.Name = oUserTable.Code
-            End If
-
-            Dim lRetCode As Integer
-            If bAdd Then
-                lRetCode = oUserTable.Update
-            Else
-                lRetCode = oUserTable.Add
-            End If
+                Dim lRetCode As Integer
+                If bAdd Then
+                    lRetCode = oUserTable.Update
+                Else
+                    lRetCode = oUserTable.Add
+                End If
 
 
-            If bInTransaction = False Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
-            Return lRetCode
+                If bInTransaction = False Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+                Return lRetCode
+            Catch ex As Exception
+                ' The transaction opened here is rolled back before the error goes on to the caller.
+                If bInTransaction = False AndAlso SBOTools.InTransaction Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                Throw
+            End Try
 
         End Function
         Public Sub Clear()

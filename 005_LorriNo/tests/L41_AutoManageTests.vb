@@ -71,4 +71,13 @@ Public Class L41_AutoManageTests
         Dim Q = SBOTools.GetSelect("SELECT QString FROM OUQR WHERE QName='Search L41FORM'")
         Assert.Equal("X1", SBOTools.GetSelect(Regex.Replace(Q, "\$\[[^\]]*\]", "''")))
     End Sub
+
+    <Fact> Sub SaveStoppedByAnError_RollsBackItsTransaction()
+        Dim f = Open("L41D")
+        ' Ref as a date data source, given a day that does not exist.
+        f.SBOForm.DataSources.UserDataSources.Item("Ref").DataType = BoDataType.dt_DATE
+        Assert.Contains("SBOapp_ItemEvent", EvForm.Out(Sub() Add(f, "20240230")))
+        Assert.False(SBOTools.SBOcomp.InTransaction)
+        Assert.False(SBOTools.InTransaction)
+    End Sub
 End Class
