@@ -302,7 +302,7 @@ Partial Public Class XMLHelper
             End If
         End Function
         Public Overrides Function SetCurrentLineBy2Fields(ByVal pField1Name As String, ByVal pField1Value As String, ByVal pField2Name As String, ByVal pField2Value As String, Optional ByVal pExceptionIfNotFound As Boolean = False) As Boolean
-            ' Unlike SetCurrentLineByField, this does not move the AddressExtension row.
+            ' A matching row is selected through SetCurrentLine, which moves the AddressExtension row too.
             Return MyBase.SetCurrentLineBy2Fields(pField1Name, pField1Value, pField2Name, pField2Value, pExceptionIfNotFound)
         End Function
         Public Overloads Function SetCurrentLineBy2Fields(ByVal pField1Name As String, ByVal pField1Value As String, ByVal pField2Name As String, ByVal pField2Value As String, ByVal pExceptionIfNotFound As Boolean, ByVal pFromAddressExtension As Boolean) As Boolean
@@ -448,7 +448,7 @@ Partial Public Class XMLHelper
             End If
         End Function
         Public Overrides Function SetCurrentLineBy2Fields(ByVal pField1Name As String, ByVal pField1Value As String, ByVal pField2Name As String, ByVal pField2Value As String, Optional ByVal pExceptionIfNotFound As Boolean = False) As Boolean
-            ' Does not move the TaxExtension row.
+            ' A matching row is selected through SetCurrentLine, which moves the TaxExtension row too.
             Return MyBase.SetCurrentLineBy2Fields(pField1Name, pField1Value, pField2Name, pField2Value, pExceptionIfNotFound)
         End Function
         Public Overloads Function SetCurrentLineBy2Fields(ByVal pField1Name As String, ByVal pField1Value As String, ByVal pField2Name As String, ByVal pField2Value As String, ByVal pExceptionIfNotFound As Boolean, ByVal pFromTaxExtension As Boolean) As Boolean
