@@ -349,7 +349,7 @@ Partial Public Class SBOTools
                 ' numeric, or the cast fails.
                 sql = "begin tran" & vbNewLine & _
                     "declare @NextCode as varchar(8) ;" & vbNewLine & _
-                    "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_SBOTLog] with (updlock) ; " & vbNewLine & _
+                    "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_SBOTLog] WITH (UPDLOCK, HOLDLOCK) ; " & vbNewLine & _
                     "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbNewLine
             End If
 
