@@ -58,14 +58,10 @@ Public Class L11_XmlCopyTests
         Dim b As SAPbobsCOM.BusinessPartners = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
         Assert.True(b.GetByKey("C1"))
         ' No folder "c:" here: the XML cannot be written.
-        Dim Cwd As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)).FullName
-        Try
-            SBOTools.LastErrorNum = 0
-            Assert.Null(SBOTools.CopyBusinessPartner(b))
-            Assert.Equal(-1, SBOTools.LastErrorNum)
-        Finally
-            Environment.CurrentDirectory = Cwd
-        End Try
+        TestCompany.InFolderWithoutC(Sub()
+                                         SBOTools.LastErrorNum = 0
+                                         Assert.Null(SBOTools.CopyBusinessPartner(b))
+                                         Assert.Equal(-1, SBOTools.LastErrorNum)
+                                     End Sub)
     End Sub
 End Class

@@ -77,13 +77,7 @@ Public Class DocumentsTests
         TestCompany.Exec("CREATE TRIGGER P AFTER INSERT ON QUT1 BEGIN UPDATE QUT1 SET UnitPrice = 1 WHERE rowid = NEW.rowid; END",
                          "CREATE TRIGGER U BEFORE UPDATE ON OQUT BEGIN SELECT RAISE(ABORT, 'refusé'); END")
         ' No folder "c:" here: the refused document cannot be written, and its error code still comes back.
-        Dim Cwd As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)).FullName
-        Try
-            Assert.Equal(-1, SBOTools.DI.Documents.Add(Quote("A")))
-        Finally
-            Environment.CurrentDirectory = Cwd
-        End Try
+        TestCompany.InFolderWithoutC(Sub() Assert.Equal(-1, SBOTools.DI.Documents.Add(Quote("A"))))
         Assert.False(SBOTools.SBOcomp.InTransaction)
         Assert.Equal("0", SBOTools.GetSelect("SELECT COUNT(*) FROM OQUT"))
     End Sub

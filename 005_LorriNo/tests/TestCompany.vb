@@ -14,6 +14,17 @@ Public Module TestCompany
         Return Dir
     End Function
 
+    ''' <summary>Runs pAction in a new empty current folder: no folder "c:" there stands for the C: drive.</summary>
+    Public Sub InFolderWithoutC(ByVal pAction As Action)
+        Dim Cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName)).FullName
+        Try
+            pAction()
+        Finally
+            Environment.CurrentDirectory = Cwd
+        End Try
+    End Sub
+
     ''' <summary>Runs statements on the company file (business tables and rows that a test needs).</summary>
     Public Sub Exec(ParamArray pSql() As String)
         Dim Rs As SAPbobsCOM.Recordset = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
