@@ -1,4 +1,4 @@
-' S9: the service's settings, connection and log.
+' The service's settings, connection and log.
 Public Class ConnectionTests
     <Fact> Sub InitCnx_ConnectsTheCompanyOfTheSettingsOnceAndLogs()
         Dim s = NewCompany("CNX")

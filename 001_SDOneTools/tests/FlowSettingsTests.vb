@@ -1,4 +1,4 @@
-' S2: the flow settings of a company.
+' The flow settings of a company.
 Public Class FlowSettingsTests
     <Fact> Sub FlowSettings_SavedAndLoaded_OneFlowRunByHand()
         NewCompany("FLOWS")

@@ -1,4 +1,4 @@
-' S1: the SD-One service run.
+' The SD-One service run.
 Public Class ServiceTests
     Private Function StartService() As Process
         Return Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SDOneTools.exe") & """") With {.UseShellExecute = False})

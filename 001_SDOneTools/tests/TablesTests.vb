@@ -1,4 +1,4 @@
-' S4 expense lines, S5 entry options, S6 working hours, S8 attachment code: the job file's side tables.
+' Expense lines, entry options, working hours, attachment code: the job file's side tables.
 Public Class TablesTests
     ''' <summary>The rows as "Code Name columns...", separated by ';'.</summary>
     Private Function Rows(pTable As String, pColumns As String) As String

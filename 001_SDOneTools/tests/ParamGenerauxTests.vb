@@ -1,6 +1,6 @@
 Imports P = SD_One_Tools.clsParamGeneraux
 
-' S7: the general settings (one row of @IXVINOR_PARAMGENERAUX), read by the add-on and edited in its settings form.
+' The general settings (one row of @IXVINOR_PARAMGENERAUX), read by the add-on and edited in its settings form.
 Public Class ParamGenerauxTests
     Private Sub NewParams(pName As String)
         NewCompany(pName)

@@ -1,4 +1,4 @@
-' S3: the job file record.
+' The job file record.
 Public Class DossierTests
     <Fact> Sub Dossier_AddLoadUpdate()
         NewCompany("DOSS")
