@@ -1,6 +1,6 @@
-' Q1: a program whose folder lacks QualeLia.dll loads it as an extension from another folder holding QualeLia.dll and QualeLia.ver.xml;
+' A program whose folder lacks QualeLia.dll loads it as an extension from another folder holding QualeLia.dll and QualeLia.ver.xml;
 ' a right-click on a document line opens SYMETIX_frmupdl, whose OK gives the new value to the line and to its linked lines.
-Public Class Q1_LoadExtensionTests
+Public Class LoadExtensionTests
     <Fact> Sub LoadExtension_CopiesLoadsAndInitialisesClsUpdateLinesDocs_WhoseRightClickUpdatesALineAndItsLinks()
         Dim Tmp = Directory.CreateDirectory(Path.Combine(Path.GetTempPath, Path.GetRandomFileName)).FullName
         Environment.SetEnvironmentVariable("B1STUB_SERVER", Tmp)
