@@ -1,7 +1,7 @@
 Imports System.Data.Odbc
 Imports System.Data.SqlClient
 
-' O1-O4. The Odbc path runs for real on SQLite (unixODBC, driver SQLite3); SqlClient and OleDb
+' The Odbc path runs for real on SQLite (unixODBC, driver SQLite3); SqlClient and OleDb
 ' need a server or a provider that this machine lacks, so their tests stop at that boundary.
 Public Class ADONETToolsTests
 

@@ -1,4 +1,4 @@
-' O5: the Objets rules that the parts' SQL, values and settings rest on.
+' The Objets rules that the parts' SQL, values and settings rest on.
 Public Class ObjetsTests
 
     <Fact> Sub SqlValues_AreQuotedAndFormattedForSql()
