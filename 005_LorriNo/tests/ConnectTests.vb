@@ -1,4 +1,4 @@
-' L1: connecting to the B1 client.
+' Connecting to the B1 client.
 Public Class ConnectTests
     <Fact> Sub Connect_GivesTheUIAndTheDICompanyOfTheClient()
         TestCompany.Connect("SBOCONNECT")
@@ -13,7 +13,7 @@ Public Class ConnectTests
         SBOTools.SQLSaveMode = SBOTools.enSQLSaveMode.Local_Registre
         SBOTools.SQLLogin = "sa" : SBOTools.SQLPassword = "pw"
         Dim asked = 0
-        Using L15_SqlCredentialsTests.Answer(Of AskSqlCon)(Sub(f)
+        Using SqlCredentialsTests.Answer(Of AskSqlCon)(Sub(f)
                                                                asked += 1
                                                                f.Login = "alt" : f.Pass = "secret"
                                                            End Sub)
