@@ -93,7 +93,7 @@ Public Class clsUpdateLinesDocs
 
     Private Sub DefineRightClick_AndDataLoadFilter(ByRef filter As SAPbouiCOM.EventFilter)
         Dim ColType As New Hashtable
-        Dim cfl As SAPbobsCOM.SBObob
+        Dim oSBObob As SAPbobsCOM.SBObob
         Dim rs As SAPbobsCOM.Recordset
 
         'verification qu existe pas deja
@@ -102,8 +102,8 @@ Public Class clsUpdateLinesDocs
         Next
 
 
-        cfl = CType(sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SAPbobsCOM.SBObob)
-        rs = cfl.GetFieldValidValues("@SYMETIX_DIMAJ_DOCL", "U_FormType")
+        oSBObob = CType(sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SAPbobsCOM.SBObob)
+        rs = oSBObob.GetFieldValidValues("@SYMETIX_DIMAJ_DOCL", "U_FormType")
 
         While Not rs.EoF
             If Not ColType.Contains(rs.Fields.Item(0).Value.ToString) Then
