@@ -15,8 +15,7 @@ Public Module Objets
 #Region "Chaînes"
     ''' <summary>Double les apostrophes pour une chaîne SQL ; Nothing ou DBNull donne "".</summary>
     Public Function StrClean(ByVal pStr As Object, Optional ByVal pTrim As Boolean = True) As String
-        Dim s As String = GetStr(pStr, pTrim)
-        Return s.Replace("'", "''")
+        Return GetStr(pStr, pTrim).Replace("'", "''")
     End Function
 
     ''' <summary>Echappe une valeur d'attribut ou de texte XML.</summary>
