@@ -264,7 +264,7 @@ Public Class clsDossier
 
         sqlInsert &= """U_Retenue"", "
         ' Retenue goes in unquoted as a number. The quoted values above are text.
-        sqlValues &= "" & ValClean(Retenue) & ", "
+        sqlValues &= ValClean(Retenue) & ", "
 
         sqlInsert &= """U_DateRetenue"", "
         sqlValues &= ValidDate2SQL(DateRetenue) & ", "

@@ -106,7 +106,7 @@ Public Class clsSDOne
         ' cached DI companies.
         If _Settings Is Nothing OrElse forceRefresh Then
             'Chargement depuis le registre
-            Dim strXML As String = CStr(Objets.GlobalGetSetting(appName, clsSDOne.RegEntryService, "ConnectionSettings", (New clsGeneralSetting).ToXML, Nothing))
+            Dim strXML As String = Objets.GlobalGetSetting(appName, clsSDOne.RegEntryService, "ConnectionSettings", (New clsGeneralSetting).ToXML, Nothing)
             ' Going through the setter sets clsGeneralSetting.Key along with _Settings.
             Settings(False) = clsGeneralSetting.FromXML(strXML)
 
