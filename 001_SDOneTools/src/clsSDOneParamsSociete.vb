@@ -12,11 +12,11 @@ Imports LorriNo
     Public AutoCreateFluxDossier As New Collection
 
     Public Shared Function Load(pSocieteName As String) As clsSDOneParamsSociete
-        If GlobalGetSetting(appName, "ConfigSociété", pSocieteName, "/", Nothing) = "/" Then Return Nothing
-        Return FromXML(GlobalGetSetting(appName, "ConfigSociété", pSocieteName, "/", Nothing))
+        If GlobalGetSetting(appName, RegEntrySociété, pSocieteName, "/", Nothing) = "/" Then Return Nothing
+        Return FromXML(GlobalGetSetting(appName, RegEntrySociété, pSocieteName, "/", Nothing))
     End Function
     Public Sub Save()
-        GlobalSaveSetting(appName, "ConfigSociété", SocieteName, ToXML, Nothing)
+        GlobalSaveSetting(appName, RegEntrySociété, SocieteName, ToXML, Nothing)
     End Sub
     Public LastErrorString As String
     Public Function Execute(Optional pManuelMode As Boolean = False, Optional pFluxName As String = Nothing) As Boolean
