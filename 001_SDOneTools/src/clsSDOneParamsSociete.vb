@@ -108,7 +108,7 @@ Imports LorriNo
         Private CurrentDossier As String = ""
         Private Sub adderror(ByVal ErrorString As String, Optional ByVal errorcode As Integer = -1)
             _LastErrorCode = errorcode
-            clsSDOne.logger.AddLog(Name & " : " & IIf(CurrentDossier <> "", "(Dossier '" & CurrentDossier & "') ", "") & ErrorString, 1)
+            clsSDOne.logger.AddLog(Name & " : " & IIf(CurrentDossier <> "", "(Dossier '" & CurrentDossier & "') ", "") & ErrorString, clsGeneralSetting.Logger.En_LogDetail.Normal)
 
             If ErrCount <= 100 Then
                 _LastErrorString += IIf(_LastErrorString = "", "", vbNewLine) & ErrorString
