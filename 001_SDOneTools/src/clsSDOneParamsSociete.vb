@@ -12,11 +12,11 @@ Imports LorriNo
     Public AutoCreateFluxDossier As New Collection
 
     Public Shared Function Load(pSocieteName As String) As clsSDOneParamsSociete
-        If GlobalGetSetting(appName, "ConfigSociété", pSocieteName, "/", Nothing) = "/" Then Return Nothing
-        Return FromXML(GlobalGetSetting(appName, "ConfigSociété", pSocieteName, "/", Nothing))
+        If GlobalGetSetting(appName, RegEntrySociété, pSocieteName, "/", Nothing) = "/" Then Return Nothing
+        Return FromXML(GlobalGetSetting(appName, RegEntrySociété, pSocieteName, "/", Nothing))
     End Function
     Public Sub Save()
-        GlobalSaveSetting(appName, "ConfigSociété", SocieteName, ToXML, Nothing)
+        GlobalSaveSetting(appName, RegEntrySociété, SocieteName, ToXML, Nothing)
     End Sub
     Public LastErrorString As String
     Public Function Execute(Optional pManuelMode As Boolean = False, Optional pFluxName As String = Nothing) As Boolean
@@ -108,7 +108,7 @@ Imports LorriNo
         Private CurrentDossier As String = ""
         Private Sub adderror(ByVal ErrorString As String, Optional ByVal errorcode As Integer = -1)
             _LastErrorCode = errorcode
-            clsSDOne.logger.AddLog(Name & " : " & IIf(CurrentDossier <> "", "(Dossier '" & CurrentDossier & "') ", "") & ErrorString, 1)
+            clsSDOne.logger.AddLog(Name & " : " & IIf(CurrentDossier <> "", "(Dossier '" & CurrentDossier & "') ", "") & ErrorString, clsGeneralSetting.Logger.En_LogDetail.Normal)
 
             If ErrCount <= 100 Then
                 _LastErrorString += IIf(_LastErrorString = "", "", vbNewLine) & ErrorString
