@@ -19,24 +19,15 @@ Partial Public Class SBOTools
 
         Try
 
-            Dim uop As Object
-            Dim uop2 As Object
-            Dim xmlDict As Type
-            Dim otemp As Object
-            Dim log2 As Date
+            Dim oSource As Object
+            Dim oDest As Object
+            Dim bpType As Type
             Dim parentclasstype As String
             Dim pBP2CardCode As String
-            Dim pBP1CardCode As String
-
-            otemp = New Object
 
             parentclasstype = "BusinessPartners"
 
             pBP2CardCode = pBP2.CardCode
-            pBP1CardCode = pBP1.CardCode
-
-            Dim log3 = Now
-            log2 = Now
 
             Dim exclusionsTemp As New ArrayList
             ' This is a private copy, so the names added below never change the caller's list. The
@@ -61,16 +52,14 @@ Partial Public Class SBOTools
                 End If
             End If
 
-            log3 = Now
-
             ' The third argument makes the type lookup ignore case. The second means a missing
             ' type gives Nothing rather than an error here.
-            xmlDict = Type.[GetType]("SAPbobsCOM." & parentclasstype & ",Interop.SAPbobsCOM", False, True)
+            bpType = Type.[GetType]("SAPbobsCOM." & parentclasstype & ",Interop.SAPbobsCOM", False, True)
 
             Dim props As System.Reflection.PropertyInfo
 
             'Mise à jour des sous-objets
-            For Each props In xmlDict.GetInterface("I" & parentclasstype).GetProperties
+            For Each props In bpType.GetInterface("I" & parentclasstype).GetProperties
                 ' Only sub-object members pass: types in the SAPbobsCOM namespace that neither
                 ' start with "SAPbobsCOM.Bo" nor end in "Enum". BPBankAccounts is handled in its
                 ' own loop below.
@@ -87,12 +76,12 @@ Partial Public Class SBOTools
                         exclusionsTemp.Add(props.Name)
 
 
-                        uop = xmlDict.GetInterface("I" & parentclasstype).GetProperty(props.Name).GetValue(pBP1, Nothing)
-                        uop2 = xmlDict.GetInterface("I" & parentclasstype).GetProperty(props.Name).GetValue(pBP2, Nothing)
+                        oSource = bpType.GetInterface("I" & parentclasstype).GetProperty(props.Name).GetValue(pBP1, Nothing)
+                        oDest = bpType.GetInterface("I" & parentclasstype).GetProperty(props.Name).GetValue(pBP2, Nothing)
 
                         ' The type name loses its namespace, e.g. "SAPbobsCOM.ContactEmployees"
                         ' becomes "ContactEmployees".
-                        UpdateSboObjectFromAnother(uop, uop2, props.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, False, linkedObjectListSource, linkedObjectListDest)
+                        UpdateSboObjectFromAnother(oSource, oDest, props.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, False, linkedObjectListSource, linkedObjectListDest)
 
                         Select Case props.Name
 
@@ -187,8 +176,6 @@ Partial Public Class SBOTools
 
                         CleanBP(pBP2)
 
-                        log3 = Now
-
 
                         ' Each sub-object is saved and then reloaded by card code before the next
                         ' one, so every step reads the stored state.
@@ -197,7 +184,6 @@ Partial Public Class SBOTools
                             LastErrorString = "Echec de la mise à jour du sous objet " & props.PropertyType.ToString.Substring("SAPbobsCOM.".Length)
                             Exit Sub
                         Else
-                            log3 = Now
                             If Not pBP2.GetByKey(pBP2CardCode) Then
                                 LastErrorNum = -1
                                 LastErrorString = "Echec de la recherche du partenaire " & pBP2CardCode
@@ -209,8 +195,6 @@ Partial Public Class SBOTools
                         Exit Sub
                     End If
 
-                    log3 = Now
-
                 End If
 
             Next
@@ -220,12 +204,12 @@ Partial Public Class SBOTools
 
                 ' This runs once per source bank account and not at all when the source has none.
                 For otIndex As Integer = 1 To pBP1.BPBankAccounts.Count Step 1
-                    uop = pBP1.BPBankAccounts
+                    oSource = pBP1.BPBankAccounts
 
-                    uop2 = pBP2.BPBankAccounts
+                    oDest = pBP2.BPBankAccounts
 
 
-                    UpdateSboObjectFromAnother(uop, uop2, "BPBankAccounts", exclusions, ofileLog, True, linkedObjectListSource, linkedObjectListDest)
+                    UpdateSboObjectFromAnother(oSource, oDest, "BPBankAccounts", exclusions, ofileLog, True, linkedObjectListSource, linkedObjectListDest)
 
 
                     'The second address is updated inside the class, but the first not
@@ -249,8 +233,6 @@ Partial Public Class SBOTools
                         End If
                     End If
 
-                    log3 = Now
-
                 Next
 
 
@@ -260,15 +242,15 @@ Partial Public Class SBOTools
             exclusionsTemp.Insert(0, "BPBankAccounts")
 
 
-            uop = pBP1
-            uop2 = pBP2
+            oSource = pBP1
+            oDest = pBP2
 
             ' The final pass copies the remaining fields and skips the caller's exclusions plus
             ' every member handled above.
-            UpdateSboObjectFromAnother(uop, uop2, parentclasstype, exclusionsTemp, ofileLog, False, linkedObjectListSource, linkedObjectListDest)
+            UpdateSboObjectFromAnother(oSource, oDest, parentclasstype, exclusionsTemp, ofileLog, False, linkedObjectListSource, linkedObjectListDest)
 
-            pBP2 = uop2
-            pBP1 = uop
+            pBP2 = oDest
+            pBP1 = oSource
 
             CleanBP(pBP2)
 
