@@ -177,7 +177,6 @@ Partial Public Class SBOTools
                         If (Not ofileLog Is Nothing) Then
                             ofileLog.WriteLine("Copie du SousObjet indéxé " & pTypeObjSBO & " (" & vi.ToString & ")")
                         End If
-                        args = New Object
                         args = New Object(0) {}
                         ' SetCurrentLine is zero-based, while vi counts from 1.
                         args(0) = vi - 1
@@ -198,8 +197,7 @@ Partial Public Class SBOTools
                             If value Is Nothing Then Continue For
                             ' CInt of a missing destination entry gives 0.
                             Dim valueTrouve As Integer = CInt(xDst.Item(value.ToString))
-                            Dim args2 As Object = New Object
-                            args2 = New Object(0) {}
+                            Dim args2 As Object = New Object(0) {}
                             Dim lineMissing As Boolean = False
 
                             For k3 As Integer = 1 To CInt(pTypeOBjectSBOInterface.GetProperty("Count").GetValue(pObjectDest, Nothing))
@@ -303,13 +301,11 @@ Partial Public Class SBOTools
                         Next
                     Else
                         'Cas particulier de la collection des Champs définis par l'utilisateur.
-                        args = New Object
                         args = New Object(0) {}
                         args(0) = vi - 1
                         Dim FieldSrc As SAPbobsCOM.Field = Nothing
                         Dim FieldDest As SAPbobsCOM.Field = Nothing
                         FieldSrc = CType(pTypeOBjectSBOInterface.GetMethod("Item").Invoke(pObjectSource, args), SAPbobsCOM.Field)
-                        args = New Object
                         args = New Object(0) {}
                         ' The destination is looked up by the source field name.
                         args(0) = FieldSrc.Name
@@ -338,10 +334,10 @@ Partial Public Class SBOTools
                         ' Both field references are released on every pass, so one COM reference
                         ' is not held per field across the loop.
                         If Not FieldSrc Is Nothing Then
-                            ObsaTix.Objets.ReleaseComObject(CType(FieldSrc, Object))
+                            ObsaTix.Objets.ReleaseComObject(FieldSrc)
                         End If
                         If Not FieldDest Is Nothing Then
-                            ObsaTix.Objets.ReleaseComObject(CType(FieldDest, Object))
+                            ObsaTix.Objets.ReleaseComObject(FieldDest)
                         End If
 
                     End If
