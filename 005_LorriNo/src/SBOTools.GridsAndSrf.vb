@@ -2,8 +2,6 @@ Imports System.Xml
 
 Partial Public Class SBOTools
 
-    Private Shared s As Boolean
-
 #Region " funcs de sélection dans grid "
 
     Public Shared Sub SelectGridRow(ByRef pGrid As SAPbouiCOM.Grid, ByVal pEvent As SAPbouiCOM.ItemEvent)
@@ -158,11 +156,11 @@ Partial Public Class SBOTools
         Dim oDtColumn As Data.DataColumn
         Dim oSAPDT As SAPbouiCOM.DataTable = pGrid.DataTable
         ' These are last indices; an empty grid gives -1 and the loops do not run.
-        Dim oCol As Integer = oSAPDT.Columns.Count - 1
-        Dim oRow1 As Integer = oSAPDT.Rows.Count - 1
+        Dim lastCol As Integer = oSAPDT.Columns.Count - 1
+        Dim lastRow As Integer = oSAPDT.Rows.Count - 1
         Dim i, j As Integer
         'creation des columns de la datatable
-        For i = 0 To oCol
+        For i = 0 To lastCol
             oDtColumn = New System.Data.DataColumn(oSAPDT.Columns.Item(i).Name)
             Select Case oSAPDT.Columns.Item(i).Type
                 Case SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, SAPbouiCOM.BoFieldsType.ft_Text
@@ -178,13 +176,13 @@ Partial Public Class SBOTools
             oDtData.Columns.Add(oDtColumn)
         Next
         'creation des lignes
-        Dim oRow2 As Data.DataRow
-        For j = 0 To oRow1
-            oRow2 = oDtData.NewRow
-            For i = 0 To oCol
-                oRow2.Item(oSAPDT.Columns.Item(i).Name) = oSAPDT.GetValue(i, j)
+        Dim oRow As Data.DataRow
+        For j = 0 To lastRow
+            oRow = oDtData.NewRow
+            For i = 0 To lastCol
+                oRow.Item(oSAPDT.Columns.Item(i).Name) = oSAPDT.GetValue(i, j)
             Next
-            oDtData.Rows.Add(oRow2)
+            oDtData.Rows.Add(oRow)
         Next
 
         Return oDtData
