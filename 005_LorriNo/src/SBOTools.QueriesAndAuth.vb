@@ -114,10 +114,8 @@ Partial Public Class SBOTools
     ''' <param name="pStr">Chaine de caractère à transformer</param>
     ''' <returns>Date SAP</returns>
     Public Shared Function DStr2Date(ByVal pStr As String) As Date
-        Dim dt As DateTime
         If pStr.Length > 6 Then
-            dt = New DateTime(CInt(pStr.Substring(0, 4)), CInt(pStr.Substring(4, 2)), CInt(pStr.Substring(6)))
-            Return dt
+            Return New DateTime(CInt(pStr.Substring(0, 4)), CInt(pStr.Substring(4, 2)), CInt(pStr.Substring(6)))
         End If
     End Function
 
@@ -184,15 +182,15 @@ Partial Public Class SBOTools
         ' Parcours de toutes les colonnes de la table associée à la grille
         With ZeGrid.DataTable.Columns
             For i As Integer = 0 To .Count - 1
-                Dim columnType As SAPbouiCOM.DataColumn = .Item(i)
-                If columnType.Type = SAPbouiCOM.BoFieldsType.ft_Float OrElse _
-                   columnType.Type = SAPbouiCOM.BoFieldsType.ft_Quantity OrElse _
-                   columnType.Type = SAPbouiCOM.BoFieldsType.ft_Measure OrElse _
-                   columnType.Type = SAPbouiCOM.BoFieldsType.ft_Percent OrElse _
-                   columnType.Type = SAPbouiCOM.BoFieldsType.ft_Price OrElse _
-                    columnType.Type = SAPbouiCOM.BoFieldsType.ft_Rate OrElse _
-                    columnType.Type = SAPbouiCOM.BoFieldsType.ft_Sum OrElse _
-                    columnType.Type = SAPbouiCOM.BoFieldsType.ft_Integer Then
+                Dim column As SAPbouiCOM.DataColumn = .Item(i)
+                If column.Type = SAPbouiCOM.BoFieldsType.ft_Float OrElse _
+                   column.Type = SAPbouiCOM.BoFieldsType.ft_Quantity OrElse _
+                   column.Type = SAPbouiCOM.BoFieldsType.ft_Measure OrElse _
+                   column.Type = SAPbouiCOM.BoFieldsType.ft_Percent OrElse _
+                   column.Type = SAPbouiCOM.BoFieldsType.ft_Price OrElse _
+                    column.Type = SAPbouiCOM.BoFieldsType.ft_Rate OrElse _
+                    column.Type = SAPbouiCOM.BoFieldsType.ft_Sum OrElse _
+                    column.Type = SAPbouiCOM.BoFieldsType.ft_Integer Then
                     ZeGrid.Columns.Item(i).RightJustified = True
                 End If
 
@@ -287,38 +285,38 @@ Partial Public Class SBOTools
         End If
 
         CatID = Rec.Fields.Item("CategoryId").Value
-        Dim ozRsc As SAPbobsCOM.UserQueries
-        ozRsc = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserQueries)
+        Dim oUserQuery As SAPbobsCOM.UserQueries
+        oUserQuery = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserQueries)
         Rec.DoQuery("SELECT ""IntrnalKey"" FROM ""OUQR"" WHERE ""QCategory""=" & CatID.ToString & " AND ""QName""='" & StrClean(QueryName, False) & "'")
         If Not Rec.EoF Then
-            If Not ozRsc.GetByKey(Rec.Fields.Item(0).Value, CatID) Then
+            If Not oUserQuery.GetByKey(Rec.Fields.Item(0).Value, CatID) Then
                 Throw New Exception("La requête '" & QueryName & "' existe bien dans la base mais son accès est impossible.")
             End If
         End If
-        ozRsc.Query = Query
-        ozRsc.QueryCategory = CatID
-        ozRsc.QueryDescription = QueryName
+        oUserQuery.Query = Query
+        oUserQuery.QueryCategory = CatID
+        oUserQuery.QueryDescription = QueryName
         Dim ret As Integer
 
         If Not Rec.EoF Then
             If OverwriteQuery Then
-                ret = ozRsc.Update
+                ret = oUserQuery.Update
             Else
                 ret = 0
             End If
         Else
-            ret = ozRsc.Add
+            ret = oUserQuery.Add
         End If
 
         If ret Then
-            ObsaTix.Objets.ReleaseComObject(ozRsc)
+            ObsaTix.Objets.ReleaseComObject(oUserQuery)
             ObsaTix.Objets.ReleaseComObject(Rec)
             Return -1
         End If
 
         Rec.DoQuery("SELECT ""IntrnalKey"" FROM ""OUQR"" WHERE ""QCategory""=" & CatID.ToString & " AND ""QName""='" & StrClean(QueryName, False) & "'")
         If Rec.EoF Then
-            ObsaTix.Objets.ReleaseComObject(ozRsc)
+            ObsaTix.Objets.ReleaseComObject(oUserQuery)
             ObsaTix.Objets.ReleaseComObject(Rec)
             Return -1
         End If
@@ -373,7 +371,7 @@ Partial Public Class SBOTools
             End If
 
             If ret Then
-                ObsaTix.Objets.ReleaseComObject(ozRsc)
+                ObsaTix.Objets.ReleaseComObject(oUserQuery)
                 ObsaTix.Objets.ReleaseComObject(oFS)
                 ObsaTix.Objets.ReleaseComObject(Rec)
                 Return -1
@@ -381,7 +379,7 @@ Partial Public Class SBOTools
                 ObsaTix.Objets.ReleaseComObject(oFS)
             End If
         End If
-        ObsaTix.Objets.ReleaseComObject(ozRsc)
+        ObsaTix.Objets.ReleaseComObject(oUserQuery)
         ObsaTix.Objets.ReleaseComObject(Rec)
         Return 0
 
