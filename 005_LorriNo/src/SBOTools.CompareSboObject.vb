@@ -121,7 +121,7 @@ Partial Public Class SBOTools
                             ' The mapped comparison is used only when all three tables have an
                             ' entry for this property name. Otherwise the raw values are compared
                             ' directly.
-                            If pConcordanceSrc(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDst(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDstReverse(PropInfo.Name) IsNot Nothing Then GoTo La
+                            If pConcordanceSrc(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDst(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDstReverse(PropInfo.Name) IsNot Nothing Then GoTo CompareWithConcordance
 
                             '' ---------- Propriétés simples sans Concordance ---------
                             '' Dans le document courant, y a t il une differente entre source et dest ?
@@ -141,7 +141,7 @@ Lc:
                             Continue For
 
                             '' *** ---- Propriétés avec définition de concordance d'index ----- ***
-La:
+CompareWithConcordance:
                             '~~' récupération de l'équivalence de l'index source
                             ''' -- Dans le document courant, y a t il une differente entre source et dest ?
                             ''' 
@@ -276,7 +276,7 @@ Lb:
                                     '' ** Sinon + distingue différent type de propriété
                                     Try
                                         ' An excluded sub-object is skipped without being read.
-                                        If exclusions.Contains(PropInfo.Name) Then GoTo Lf
+                                        If exclusions.Contains(PropInfo.Name) Then GoTo NextProperty
 
                                         'Création OU mise à jour d'un enregistrement dans la base de l'objet Document et ses lignes
                                         Dim oSrcObj, oDstObj As Object
@@ -286,7 +286,7 @@ Lb:
                                             If ofileLog Is Nothing Then Return False
                                             NoError = False
                                         End If
-Lf:
+NextProperty:
 
                                     Catch
                                     End Try
@@ -295,7 +295,7 @@ Lf:
                                     'Création OU mise à jour d'un enregistrement dans la base
                                     '' ********  Propriétés simples avec Concordance ******
                                     Try
-                                        If pConcordanceSrc(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDst(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDstReverse(PropInfo.Name) IsNot Nothing Then GoTo Lg
+                                        If pConcordanceSrc(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDst(PropInfo.Name) IsNot Nothing AndAlso pConcordanceDstReverse(PropInfo.Name) IsNot Nothing Then GoTo CompareLineWithConcordance
 
                                         '' ---------- Propriétés simples sans Concordance ---------
                                         '' Dans le document courant, y a t il une differente entre source et dest ?
@@ -314,7 +314,7 @@ Lh:
                                         Continue For
 
                                         '' *** ---- Propriétés avec définition de concordance d'index ----- ***
-Lg:
+CompareLineWithConcordance:
                                         '~~' récupération de l'équivalence de l'index source
                                         ''' -- Dans le document courant, y a t il une differente entre source et dest ?
                                         ''' 
