@@ -13,7 +13,7 @@ Partial Public Class SBOTools
         Dim oldQuot, newQuot As SAPbobsCOM.Documents
         Dim xmlDoc As New XmlDocument
         Dim line, tmp As XmlNode
-        Dim newCC As Boolean
+        Dim sameCardCode As Boolean
         LastErrorSource = "QuotationSuperUpdate(" & pDocEntry & "," & pNewCardCode & "," & pShipTo & "," & pUDFname & "," & pUDFvalue & "," & pNewSouche.ToString & ")"
         oldQuot = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
         newQuot = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
@@ -27,9 +27,9 @@ Partial Public Class SBOTools
         ' True when the target customer is the current one. Together with pForceNouveauDevis off
         ' and the series -1 or unchanged, the quotation is changed in place and its own DocEntry
         ' is returned. Otherwise a new quotation is added.
-        newCC = (oldQuot.CardCode = pNewCardCode)
+        sameCardCode = (oldQuot.CardCode = pNewCardCode)
         ' quick mode if not create a new egaly devis (keep same customer or do not use super udpate with a different num serie
-        If Not pForceNouveauDevis AndAlso newCC AndAlso (pNewSouche = -1 OrElse pNewSouche = oldQuot.Series) Then
+        If Not pForceNouveauDevis AndAlso sameCardCode AndAlso (pNewSouche = -1 OrElse pNewSouche = oldQuot.Series) Then
             'changed customer for same souche -> only update document ship to code head and line
             If pInitDate Then
                 oldQuot.DocDate = Now
@@ -67,7 +67,7 @@ Partial Public Class SBOTools
         ' first match in document order is taken.
         If pNewSouche <> -1 Then xmlDoc.SelectSingleNode("//row").SelectSingleNode("//Series").InnerText = pNewSouche.ToString
 
-        If Not newCC Then
+        If Not sameCardCode Then
             ' For another customer, the old customer's name, addresses, pay-to and contact are
             ' dropped so they are not carried onto the new one. Sales person and payment method
             ' are dropped unless the caller asks to keep them.
@@ -86,7 +86,7 @@ Partial Public Class SBOTools
 
 
         If pShipTo = "<N/A>" Then
-            If Not newCC Then
+            If Not sameCardCode Then
                 ' The header ShipToCode is removed first because the loop below selects every
                 ' remaining ShipToCode in the document, not only those of the first line. After
                 ' the removal, only line values are cleared. A quotation with no lines makes the
