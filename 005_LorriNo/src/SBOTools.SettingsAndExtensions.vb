@@ -366,16 +366,16 @@ Partial Public Class SBOTools
 
     End Sub
 
-    Private Shared aa As String
+    Private Shared menuIndent As String
 
     ''' <summary>
-    ''' Walks the menu tree depth first from pUID. aa grows by two spaces on entry, and the same two
-    ''' are removed on exit. The Try lets the removal run even when a submenu fails, so aa returns
+    ''' Walks the menu tree depth first from pUID. menuIndent grows by two spaces on entry, and the same two
+    ''' are removed on exit. The Try lets the removal run even when a submenu fails, so menuIndent returns
     ''' to its length before the call.
     ''' </summary>
     Public Shared Sub ShowMenuItem(ByVal pUID As String)
 
-        aa &= "  "
+        menuIndent &= "  "
         Try
             If SBOapp.Menus.Item(pUID).SubMenus IsNot Nothing Then
                 For i As Integer = 0 To SBOapp.Menus.Item(pUID).SubMenus.Count - 1
@@ -386,7 +386,7 @@ Partial Public Class SBOTools
 
         End Try
 
-        aa = aa.Substring(0, aa.Length - "  ".Length)
+        menuIndent = menuIndent.Substring(0, menuIndent.Length - "  ".Length)
 
     End Sub
 
