@@ -424,8 +424,7 @@ Partial Public Class SBOTools
 
                     If sLogin = "" AndAlso SBOcomp IsNot Nothing AndAlso SBOcomp.Connected Then
                         If Not InitIXVINOR_SBOTSQL() Then
-                            Dim Msg As String = "Echec de la création de la table IXVINOR_SBOTSQL : " & SBOcomp.GetLastErrorDescription
-                            Throw New Exception(Msg)
+                            Throw New Exception("Echec de la création de la table IXVINOR_SBOTSQL : " & SBOcomp.GetLastErrorDescription)
                         End If
 
                         sLogin = GetSelect("SELECT ""U_SQLLogin"" FROM ""@IXVINOR_SBOTSQL""")
