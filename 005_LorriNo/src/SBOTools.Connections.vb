@@ -390,12 +390,11 @@ Partial Public Class SBOTools
         If Not rs.EoF Then
             ' HANA ODBC string. The server node is host:port and the database is the current
             ' company.
-            Dim retour = "DRIVER={HDBODBC32};" &
+            Return "DRIVER={HDBODBC32};" &
                          "UID=" & rs.Fields.Item("U_Login").Value & ";" &
                          "PWD=" & StrDecrypt(rs.Fields.Item("U_Password").Value, K, False) & ";" &
                          "SERVERNODE=" & rs.Fields.Item("U_Server").Value & ":" & rs.Fields.Item("U_Port").Value & ";" &
                          "DATABASE=" & SBOcomp.CompanyDB
-            Return retour
         End If
 
         Return Nothing
