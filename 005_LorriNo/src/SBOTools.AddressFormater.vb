@@ -277,7 +277,7 @@ Partial Public Class SBOTools
                     htf = Nothing
                     Exit Sub
                 Catch ex As Exception
-                    SBOTools.SetStatusBarMessage(My.Application.Info.ProductName & " : SBOapp_FormDataEvent : " & ex.Message & " (Détails: FormType=" & BusinessObjectInfo.FormTypeEx.ToString & "," & "FormUID=" & StrValeur.ToString & "," & "Evt=" & DirectCast(BusinessObjectInfo.EventType, SAPbouiCOM.BoEventTypes).ToString & " " & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
+                    SBOTools.SetStatusBarMessage(My.Application.Info.ProductName & " : SBOapp_FormDataEvent : " & ex.Message & " (Détails: FormType=" & BusinessObjectInfo.FormTypeEx.ToString & "," & "FormUID=" & StrValeur.ToString & "," & "Evt=" & BusinessObjectInfo.EventType.ToString & " " & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
                 End Try
                 Exit Sub
             Catch ex As Exception
