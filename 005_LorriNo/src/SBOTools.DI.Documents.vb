@@ -337,10 +337,8 @@ Partial Public Class SBOTools
             ''' <param name="pBaseDoc">Document source servant de base pour les données d'adresses</param>
             ''' <param name="ptargetDoc">Document cible (à mettre à jour)</param>
             Public Shared Function UpdateAdressesfromBaseDocument(ByRef pBaseDoc As SAPbobsCOM.Documents, ByRef ptargetDoc As SAPbobsCOM.Documents, Optional ByVal pCheck_billTo As Boolean = True, Optional ByVal pCheck_ShipTo As Boolean = True) As Integer
-                ' trg_AddressExtension is read from pBaseDoc, and bill_ShipAddressExtension
-                ' belongs to ptargetDoc, which is the one written.
-                Dim trg_AddressExtension As SAPbobsCOM.AddressExtension = pBaseDoc.AddressExtension
-                Dim bill_ShipAddressExtension As SAPbobsCOM.AddressExtension = ptargetDoc.AddressExtension
+                Dim baseAddressExtension As SAPbobsCOM.AddressExtension = pBaseDoc.AddressExtension
+                Dim targetAddressExtension As SAPbobsCOM.AddressExtension = ptargetDoc.AddressExtension
                 Dim doUpdate As Boolean = False
 
                 ' The decision to copy depends only on the Address2 text. When the base
@@ -349,19 +347,19 @@ Partial Public Class SBOTools
                 If pCheck_ShipTo AndAlso pBaseDoc.Address2 <> ptargetDoc.Address2 Then
                     doUpdate = True
 
-                    If trg_AddressExtension.ShipToCity <> "" Then
-                        bill_ShipAddressExtension.ShipToAddress2 = trg_AddressExtension.ShipToAddress2
-                        bill_ShipAddressExtension.ShipToAddress3 = trg_AddressExtension.ShipToAddress3
-                        bill_ShipAddressExtension.ShipToBlock = trg_AddressExtension.ShipToBlock
-                        bill_ShipAddressExtension.ShipToBuilding = trg_AddressExtension.ShipToBuilding
-                        bill_ShipAddressExtension.ShipToCity = trg_AddressExtension.ShipToCity
-                        bill_ShipAddressExtension.ShipToCountry = trg_AddressExtension.ShipToCountry
-                        bill_ShipAddressExtension.ShipToCounty = trg_AddressExtension.ShipToCounty
-                        bill_ShipAddressExtension.ShipToGlobalLocationNumber = trg_AddressExtension.ShipToGlobalLocationNumber
-                        bill_ShipAddressExtension.ShipToState = trg_AddressExtension.ShipToState
-                        bill_ShipAddressExtension.ShipToStreet = trg_AddressExtension.ShipToStreet
-                        bill_ShipAddressExtension.ShipToStreetNo = trg_AddressExtension.ShipToStreetNo
-                        bill_ShipAddressExtension.ShipToZipCode = trg_AddressExtension.ShipToZipCode
+                    If baseAddressExtension.ShipToCity <> "" Then
+                        targetAddressExtension.ShipToAddress2 = baseAddressExtension.ShipToAddress2
+                        targetAddressExtension.ShipToAddress3 = baseAddressExtension.ShipToAddress3
+                        targetAddressExtension.ShipToBlock = baseAddressExtension.ShipToBlock
+                        targetAddressExtension.ShipToBuilding = baseAddressExtension.ShipToBuilding
+                        targetAddressExtension.ShipToCity = baseAddressExtension.ShipToCity
+                        targetAddressExtension.ShipToCountry = baseAddressExtension.ShipToCountry
+                        targetAddressExtension.ShipToCounty = baseAddressExtension.ShipToCounty
+                        targetAddressExtension.ShipToGlobalLocationNumber = baseAddressExtension.ShipToGlobalLocationNumber
+                        targetAddressExtension.ShipToState = baseAddressExtension.ShipToState
+                        targetAddressExtension.ShipToStreet = baseAddressExtension.ShipToStreet
+                        targetAddressExtension.ShipToStreetNo = baseAddressExtension.ShipToStreetNo
+                        targetAddressExtension.ShipToZipCode = baseAddressExtension.ShipToZipCode
                     Else ' SINON, l'adresse est saisie en mono-ligne ("Shipto" standard).
                         ptargetDoc.Address2 = pBaseDoc.Address2
                     End If
@@ -372,21 +370,21 @@ Partial Public Class SBOTools
 
                     ' As for ship-to: the structured bill-to fields are copied only when the
                     ' base document has a BillToCity. Otherwise the Address text is copied.
-                    If trg_AddressExtension.BillToCity <> "" Then
+                    If baseAddressExtension.BillToCity <> "" Then
                         ' L'adresse est saisie en mode "Multi lignes". On colle ici toutes les lignes d'adresses du document initial dans la (les) "mémo(s)".
 
-                        bill_ShipAddressExtension.BillToAddress2 = trg_AddressExtension.BillToAddress2
-                        bill_ShipAddressExtension.BillToAddress3 = trg_AddressExtension.BillToAddress3
-                        bill_ShipAddressExtension.BillToBlock = trg_AddressExtension.BillToBlock
-                        bill_ShipAddressExtension.BillToBuilding = trg_AddressExtension.BillToBuilding
-                        bill_ShipAddressExtension.BillToCity = trg_AddressExtension.BillToCity
-                        bill_ShipAddressExtension.BillToCountry = trg_AddressExtension.BillToCountry
-                        bill_ShipAddressExtension.BillToCounty = trg_AddressExtension.BillToCounty
-                        bill_ShipAddressExtension.BillToGlobalLocationNumber = trg_AddressExtension.BillToGlobalLocationNumber
-                        bill_ShipAddressExtension.BillToState = trg_AddressExtension.BillToState
-                        bill_ShipAddressExtension.BillToStreet = trg_AddressExtension.BillToStreet
-                        bill_ShipAddressExtension.BillToStreetNo = trg_AddressExtension.BillToStreetNo
-                        bill_ShipAddressExtension.BillToZipCode = trg_AddressExtension.BillToZipCode
+                        targetAddressExtension.BillToAddress2 = baseAddressExtension.BillToAddress2
+                        targetAddressExtension.BillToAddress3 = baseAddressExtension.BillToAddress3
+                        targetAddressExtension.BillToBlock = baseAddressExtension.BillToBlock
+                        targetAddressExtension.BillToBuilding = baseAddressExtension.BillToBuilding
+                        targetAddressExtension.BillToCity = baseAddressExtension.BillToCity
+                        targetAddressExtension.BillToCountry = baseAddressExtension.BillToCountry
+                        targetAddressExtension.BillToCounty = baseAddressExtension.BillToCounty
+                        targetAddressExtension.BillToGlobalLocationNumber = baseAddressExtension.BillToGlobalLocationNumber
+                        targetAddressExtension.BillToState = baseAddressExtension.BillToState
+                        targetAddressExtension.BillToStreet = baseAddressExtension.BillToStreet
+                        targetAddressExtension.BillToStreetNo = baseAddressExtension.BillToStreetNo
+                        targetAddressExtension.BillToZipCode = baseAddressExtension.BillToZipCode
                     Else  ' SINON, l'adresse est saisie en mono-ligne ("Shipto" standard).
                         ptargetDoc.Address = pBaseDoc.Address
                     End If
