@@ -348,7 +348,7 @@ Partial Public Class SBOTools
                 Dim rowvalue As Object
                 Dim i As Integer
                 Dim col As System.Data.DataColumn
-                Dim columnValue As String
+                Dim columnName As String
                 Dim typeSBO As Dictionary(Of String, BoFieldsType)
 
                 ' The column pass must run before the row pass because it fills typeSBO, which
@@ -409,46 +409,46 @@ Partial Public Class SBOTools
 
                     For c As Integer = 0 To pSrc.Columns.Count - 1
 
-                        columnValue = pSrc.Columns(c).ColumnName
+                        columnName = pSrc.Columns(c).ColumnName
                         rowvalue = dr.Item(c)
 
                         If rowvalue IsNot DBNull.Value Then
 
                             ' The cell format follows the type chosen in the column pass,
                             ' overrides included.
-                            Select Case typeSBO(columnValue)
+                            Select Case typeSBO(columnName)
                                 Case BoFieldsType.ft_Date
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>" & Format(CDate(rowvalue), "yyyyMMdd") & "</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>" & Format(CDate(rowvalue), "yyyyMMdd") & "</Value></Cell>")
 
                                 Case BoFieldsType.ft_Float, BoFieldsType.ft_Percent, BoFieldsType.ft_Price, _
                                      BoFieldsType.ft_Measure, BoFieldsType.ft_Rate, BoFieldsType.ft_Sum, BoFieldsType.ft_Quantity
                                     ' Numbers are formatted with six decimals before ValClean, so
                                     ' 12.5 becomes "12.500000".
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>" & Objets.ValClean(Format(Objets.xVal(CStr(rowvalue)), "0.000000"), False, True) & "</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>" & Objets.ValClean(Format(Objets.xVal(CStr(rowvalue)), "0.000000"), False, True) & "</Value></Cell>")
 
                                 Case BoFieldsType.ft_Integer, BoFieldsType.ft_ShortNumber
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>" & Objets.ValClean(CInt(rowvalue), False, True) & "</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>" & Objets.ValClean(CInt(rowvalue), False, True) & "</Value></Cell>")
 
                                 Case Else
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>" & Objets.StrCleanXML(CStr(rowvalue)) & "</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>" & Objets.StrCleanXML(CStr(rowvalue)) & "</Value></Cell>")
                             End Select
                         Else
-                            Select Case typeSBO(columnValue)
+                            Select Case typeSBO(columnName)
                                 Case BoFieldsType.ft_Date
                                     ' A DBNull still produces a cell so every row carries every
                                     ' column. Dates get a fixed placeholder in the same yyyyMMdd
                                     ' form, numbers get zero and anything else gets an empty
                                     ' value.
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>18991231</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>18991231</Value></Cell>")
 
                                 Case BoFieldsType.ft_Float, BoFieldsType.ft_Percent, BoFieldsType.ft_Price, _
                                      BoFieldsType.ft_Measure, BoFieldsType.ft_Rate, BoFieldsType.ft_Sum, BoFieldsType.ft_Quantity
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>0.000000</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>0.000000</Value></Cell>")
 
                                 Case BoFieldsType.ft_Integer, BoFieldsType.ft_ShortNumber
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value>0</Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value>0</Value></Cell>")
                                 Case Else
-                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnValue) & "</ColumnUid><Value></Value></Cell>")
+                                    sb.Append("<Cell><ColumnUid>" & Objets.StrCleanXML(columnName) & "</ColumnUid><Value></Value></Cell>")
                             End Select
 
 
