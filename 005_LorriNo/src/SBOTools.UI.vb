@@ -31,15 +31,15 @@ Partial Public Class SBOTools
 
             Private Shared cnx As ADODB.Connection
             Public Shared Sub LoadValidValuesByXML(ByVal pFormUID As String, ByVal pItemUID As String, ByVal pReqSql As String, Optional ByVal pAppend As Boolean = False)
-                Dim dejaLue As Boolean
+                Dim hasDescColumn As Boolean
 
                 Dim Val As String
-                Dim Val2 As String
+                Dim batchResult As String
                 Dim Rec As ADODB.Recordset
                 Dim Desc As String
                 Dim sb As System.Text.StringBuilder
 
-                dejaLue = False
+                hasDescColumn = False
 
                 ' The ADO connection is opened on first use and then shared by every later call.
                 If cnx Is Nothing Then
@@ -48,7 +48,7 @@ Partial Public Class SBOTools
                 Rec = cnx.Execute(pReqSql)
                 ' With two or more columns, column 0 is the value and column 1 the description.
                 ' With a single column, that column serves as both.
-                dejaLue = (Rec.Fields.Count > 1)
+                hasDescColumn = (Rec.Fields.Count > 1)
 
                 If Not pAppend Then
                     ' The combo is emptied before the batch runs, so a failed batch leaves it
@@ -67,7 +67,7 @@ Partial Public Class SBOTools
                 While Not Rec.EOF
 
                     Val = Rec.Fields(0).Value
-                    If dejaLue Then
+                    If hasDescColumn Then
                         Desc = Objets.GetStr(Rec.Fields(1).Value, False)
                     Else
                         Desc = Objets.GetStr(Rec.Fields(0).Value, False)
@@ -87,14 +87,14 @@ Partial Public Class SBOTools
 
                 ' All values are added in one batch action rather than one Add per row.
                 SBOApp.LoadBatchActions(sb.ToString())
-                Val2 = SBOApp.GetLastBatchResults
+                batchResult = SBOApp.GetLastBatchResults
                 ' Success is recognised only by an empty errors element in the batch result, with
                 ' spaces removed before comparing. On any other result the XML that was sent is
                 ' written to a file on drive C named after the item, and the exception carries the
                 ' batch result.
-                If Not Val2.Replace(" ", "").Contains("<result><errors/></result>") Then
+                If Not batchResult.Replace(" ", "").Contains("<result><errors/></result>") Then
                     Objets.FileWrite("c:\dbg_LoadValidValues_" & Objets.CleanNomChamp(pItemUID) & ".xml", sb.ToString, False, False, Nothing)
-                    Throw New Exception("Une erreur s'est produite lors du chargement des valeurs de la combobox " & pItemUID & vbNewLine & vbNewLine & "Détails : " & vbNewLine & Val2)
+                    Throw New Exception("Une erreur s'est produite lors du chargement des valeurs de la combobox " & pItemUID & vbNewLine & vbNewLine & "Détails : " & vbNewLine & batchResult)
                 End If
 
             End Sub
@@ -110,15 +110,15 @@ Partial Public Class SBOTools
                 Dim Rec As SAPbobsCOM.Recordset
                 Dim Val As String
                 Dim Desc As String
-                Dim dejaLue As Boolean
+                Dim hasDescColumn As Boolean
 
                 Rec = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
 
-                dejaLue = False
+                hasDescColumn = False
                 Rec.DoQuery(pReqSql)
                 ' Same value and description rule as the XML loader: with a single column, that
                 ' column serves as both.
-                dejaLue = (Rec.Fields.Count > 1)
+                hasDescColumn = (Rec.Fields.Count > 1)
 
                 If Not pAppend Then
                     Clear(pCB)
@@ -127,7 +127,7 @@ Partial Public Class SBOTools
                 While Not Rec.EoF
 
                     Val = Rec.Fields.Item(0).Value
-                    If dejaLue Then
+                    If hasDescColumn Then
                         Desc = Rec.Fields.Item(1).Value
                     Else
                         Desc = Rec.Fields.Item(0).Value
@@ -160,14 +160,14 @@ Partial Public Class SBOTools
                 Dim Rec As SAPbobsCOM.Recordset
                 Dim Val As String
                 Dim Desc As String
-                Dim dejaLue As Boolean
+                Dim hasDescColumn As Boolean
 
                 Rec = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
 
-                dejaLue = False
+                hasDescColumn = False
                 Rec.DoQuery(pReqSql)
                 ' Same value and description rule as the combo box loaders.
-                dejaLue = (Rec.Fields.Count > 1)
+                hasDescColumn = (Rec.Fields.Count > 1)
 
                 If Not pAppend Then
                     ClearComboBoxColumn(pCB)
@@ -176,7 +176,7 @@ Partial Public Class SBOTools
                 While Not Rec.EoF
 
                     Val = Rec.Fields.Item(0).Value
-                    If dejaLue Then
+                    If hasDescColumn Then
                         Desc = Rec.Fields.Item(1).Value
                     Else
                         Desc = Rec.Fields.Item(0).Value
