@@ -21,12 +21,9 @@ Partial Public Class SBOTools
                 ' connected. The WinForms controls are updated whenever they are passed in.
                 Dim AppliSBOExists As Boolean = (Not SBOapp Is Nothing)
 
-                Dim pUseB1ProgressBar_AND_AppliSBOExists As Boolean = pUseB1ProgressBar AndAlso AppliSBOExists
-                Dim pUseB1StatusBar_AND_AppliSBOExists As Boolean = pUseB1StatusBar AndAlso AppliSBOExists
-
                 Dim vMsg As String
-                Dim BCreateProgressBar As Boolean = pUseB1ProgressBar_AND_AppliSBOExists
-                Dim BCreateStatusBarMsg As Boolean = pUseB1StatusBar_AND_AppliSBOExists
+                Dim BCreateProgressBar As Boolean = pUseB1ProgressBar AndAlso AppliSBOExists
+                Dim BCreateStatusBarMsg As Boolean = pUseB1StatusBar AndAlso AppliSBOExists
 
                 Dim ProgressBari As SAPbouiCOM.ProgressBar = Nothing
                 ' The progress maximum covers every planned action: 2 tables, 5 fields and 1
