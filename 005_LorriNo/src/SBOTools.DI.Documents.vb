@@ -100,7 +100,7 @@ Partial Public Class SBOTools
                     ' slides into position LoopUtil, so the pointer moves only when a line is
                     ' skipped.
                     While tdLignesDocLines.ItemCode.ToUpper <> tsLignesDocLines.ItemCode.ToUpper AndAlso LoopUtil < tdLignesDocLines.Count
-                        SBOTools.AddLog("Suppr ligne " & tdLignesDocLines.LineNum.ToString & " (VisOrder=" & tdLignesDocLines.VisualOrder.ToString & ") ItemCodeSource=" & tsLignesDocLines.ItemCode & ", ItemCodeDest=" & tdLignesDocLines.ItemCode & ", Qte=" & tdLignesDocLines.Quantity.ToString & ", TreeType=" & CType(tdLignesDocLines.TreeType, SAPbobsCOM.BoItemTreeTypes).ToString, BoMessageTypes.mt_Debug)
+                        SBOTools.AddLog("Suppr ligne " & tdLignesDocLines.LineNum.ToString & " (VisOrder=" & tdLignesDocLines.VisualOrder.ToString & ") ItemCodeSource=" & tsLignesDocLines.ItemCode & ", ItemCodeDest=" & tdLignesDocLines.ItemCode & ", Qte=" & tdLignesDocLines.Quantity.ToString & ", TreeType=" & tdLignesDocLines.TreeType.ToString, BoMessageTypes.mt_Debug)
 
                         ' Bill-of-materials component lines are never deleted. They are
                         ' stepped over, so they stay in the destination and shift the pairing
