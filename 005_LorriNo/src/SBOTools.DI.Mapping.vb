@@ -224,7 +224,7 @@ Partial Public Class SBOTools
 
 
                 Dim lGzip As Compression.GZipStream = Nothing
-                Dim lFileLength As FileInfo
+                Dim lFileInfo As FileInfo
                 Dim lLoadedDataReadLen As Integer
                 Dim lLoadedData As Byte()
                 Dim lSourceFile As System.IO.FileStream = Nothing
@@ -236,11 +236,11 @@ Partial Public Class SBOTools
                     If DecryptPassword = "" Then
                         lSourceFile = New System.IO.FileStream(pSourceFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                         lGzip = New Compression.GZipStream(lSourceFile, Compression.CompressionMode.Decompress)
-                        lFileLength = New FileInfo(pSourceFile)
+                        lFileInfo = New FileInfo(pSourceFile)
                         ' Initial guess of 20 times the compressed size plus one byte, e.g. 1,000
                         ' bytes gives 20,001. ReadAllBytesFromStream grows the buffer if needed
                         ' and trims it to the real length.
-                        ReDim lLoadedData(Convert.ToInt32(lFileLength.Length) * 20)
+                        ReDim lLoadedData(Convert.ToInt32(lFileInfo.Length) * 20)
                         lLoadedDataReadLen = ReadAllBytesFromStream(lGzip, lLoadedData)
                         If lSourceFile IsNot Nothing Then lSourceFile.Close()
                         If lGzip IsNot Nothing Then lGzip.Close()
