@@ -309,8 +309,8 @@ Partial Public Class SBOTools
                 _SeqNumber += 1
 
                 If _FormUID = "" Then
-                    Dim _Suffix As String = _xmldoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value
-                    _FormUID = _Suffix & _SeqNumber.ToString
+                    Dim _FormType As String = _xmldoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value
+                    _FormUID = _FormType & _SeqNumber.ToString
                 End If
 
                 ' The uid attribute is overwritten so the same XML can be opened several times. If
