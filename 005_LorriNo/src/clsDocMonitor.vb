@@ -648,7 +648,7 @@ Public Class clsDocMonitor
           ' Before menus 1281 or 1282 run on a quote form showing a document, that document's row
           ' is removed.
           If pVal.MenuUID = "1282" OrElse pVal.MenuUID = "1281" Then
-            Dim oSBOapp As SAPbouiCOM.Forms = SBOapp.Forms
+            Dim oForms As SAPbouiCOM.Forms = SBOapp.Forms
             If SBOTools.SboActiveForm IsNot Nothing Then
               If SBOTools.SboActiveForm.TypeEx = "149" AndAlso SBOTools.SboActiveForm.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE AndAlso SBOTools.SboActiveForm.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
                 With SBOTools.SboActiveForm
