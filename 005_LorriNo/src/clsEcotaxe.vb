@@ -206,7 +206,7 @@ Partial Public Class clsEcotaxe
 
     Private Shared Sub CheckInstallDEEE(ByRef pGS As SAPbobsCOM.GeneralService, ByVal pExpnsCode As Integer)
         Try
-            Dim oRS As Integer = 0
+            Dim oCount As Integer = 0
             Dim oData As String
             Dim oNewData As String
             Dim oSplitData As String()
@@ -216,14 +216,14 @@ Partial Public Class clsEcotaxe
             Dim oGDC_Child As SAPbobsCOM.GeneralData
 
             Try
-                ' A failing count, such as a missing table, leaves oRS at 0, so the standard rows
+                ' A failing count, such as a missing table, leaves oCount at 0, so the standard rows
                 ' are seeded. Seeding happens only when no row is found.
-                oRS = GetSelect("SELECT COUNT(""Code"") FROM ""@OPT1_DEEE""")
+                oCount = GetSelect("SELECT COUNT(""Code"") FROM ""@OPT1_DEEE""")
             Catch ex As Exception
                 'Rien
             End Try
 
-            If oRS = 0 Then
+            If oCount = 0 Then
                 oData = FileRead(My.Application.Info.DirectoryPath & "\Ecotaxe\ParamsStdO1_DEEE.csv", False, True, Nothing, True)
 
                 oReader = New System.IO.StringReader(oData)
@@ -285,7 +285,7 @@ Partial Public Class clsEcotaxe
 
     Private Shared Sub CheckInstallSORECOP(ByRef pGS As SAPbobsCOM.GeneralService, ByVal pExpnsCode As Integer)
         Try
-            Dim oRS As Integer = 0
+            Dim oCount As Integer = 0
             Dim oData As String
             Dim oNewData As String
             Dim oSplitData As String()
@@ -295,12 +295,12 @@ Partial Public Class clsEcotaxe
             Dim oGDC_Child As SAPbobsCOM.GeneralData
 
             Try
-                oRS = GetSelect("SELECT COUNT(""Code"") FROM ""@OPT1_SORECOP""")
+                oCount = GetSelect("SELECT COUNT(""Code"") FROM ""@OPT1_SORECOP""")
             Catch ex As Exception
                 'Rien
             End Try
 
-            If oRS = 0 Then
+            If oCount = 0 Then
                 oData = FileRead(My.Application.Info.DirectoryPath & "\Ecotaxe\ParamsStdO1_SORECOP.csv", False, True, Nothing, True)
 
                 oReader = New System.IO.StringReader(oData)
