@@ -403,9 +403,9 @@ Partial Public Class clsEcotaxe
 
     Public Shared Function GetVatCode(ByVal pCardCode As String) As String
 
-        Dim oRet As String = "SELECT ""ECVatGroup"" FROM OCRD WHERE ""CardCode"" = '" & StrClean(pCardCode, False) & "'"
+        Dim oSQLReq As String = "SELECT ""ECVatGroup"" FROM OCRD WHERE ""CardCode"" = '" & StrClean(pCardCode, False) & "'"
 
-        Return GetSelect(oRet)
+        Return GetSelect(oSQLReq)
     End Function
 
     Public Shared Function CardCodeIsExclude(ByVal pCardCode As String) As Boolean
