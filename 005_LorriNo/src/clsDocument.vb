@@ -663,7 +663,7 @@ TryNext:
 
             Res = ""
             ' The line table name is this table name followed by "1".
-            Dim BoDocType As String = DI.Documents.ObjectTypeToTableName(XMLDoc.SelectSingleNode("/BOM/BO/AdmInfo/Object").InnerText)
+            Dim TableName As String = DI.Documents.ObjectTypeToTableName(XMLDoc.SelectSingleNode("/BOM/BO/AdmInfo/Object").InnerText)
 
             Dim DocEntry As String = ""
             If Not XMLDoc.SelectSingleNode("/BOM/BO/Documents/row/DocEntry") Is Nothing Then _
@@ -681,7 +681,7 @@ TryNext:
                 Try
                     Rqt = BOManager.GetBusinessObject(BoObjectTypes.BoRecordset)
                     ' CInt makes a non-numeric DocEntry throw before the query runs.
-                    Rqt.DoQuery("SELECT ""LineNum"", ""ItemCode"" from " & BoDocType & "1 where ""DocEntry""=" & CInt(DocEntry))
+                    Rqt.DoQuery("SELECT ""LineNum"", ""ItemCode"" from " & TableName & "1 where ""DocEntry""=" & CInt(DocEntry))
                     While Not Rqt.EoF
                         htLineOldItem.Add(Rqt.Fields.Item(0).Value, Rqt.Fields.Item(1).Value)
                         Rqt.MoveNext()
