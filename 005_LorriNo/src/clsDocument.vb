@@ -137,7 +137,7 @@ Partial Public Class XMLHelper
                     End If
                     ' Only field type 3 gets the date handling. 1899-12-30 and Date.MinValue both
                     ' count as no date and are stored empty.
-                    If pReformatDate AndAlso CInt(htDocFieldType.Item(pProperty)) = 3 Then
+                    If pReformatDate AndAlso CInt(htDocFieldType.Item(pProperty)) = SAPbobsCOM.BoFieldTypes.db_Date Then
                         DateVal = CDate(DftValue)
                         If Not (DateVal = New Date(1899, 12, 30)) AndAlso Not (CDate(DftValue) = New Date) Then
                             DftValue = Date2Str(CDate(DftValue))

@@ -62,7 +62,7 @@ Partial Public Class XMLHelper
                         End If
                         htDocFieldType.Add(pProperty, oRecordset.Fields.Item(pProperty).Type)
                     End If
-                    If pReformatDate AndAlso CInt(htDocFieldType.Item(pProperty)) = 3 Then
+                    If pReformatDate AndAlso CInt(htDocFieldType.Item(pProperty)) = SAPbobsCOM.BoFieldTypes.db_Date Then
                         DateVal = CDate(DftValue)
                         If Not (DateVal = New Date(1899, 12, 30)) AndAlso Not (CDate(DftValue) = New Date) Then
                             DftValue = Date2Str(CDate(DftValue))
